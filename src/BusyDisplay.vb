@@ -29,12 +29,13 @@ Friend Class BusyDisplay
     ''' Inline variant: attaches to the parent right away as a full-width strip at offset, showing
     ''' the title and Force Stop.
     ''' </summary>
-    Public Sub New(ByVal parent As Control, ByVal offset As Integer, ByVal title As String)
+    Public Sub New(ByVal parent As Control, ByVal offset As Integer, ByVal title As String, ByVal pool As ThreadPool)
 
         ' This call is required by Visual Studio.
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
+        _pool = pool
         _parent = parent
         Me.Parent = parent
 

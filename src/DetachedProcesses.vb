@@ -28,7 +28,7 @@ Class DetachedProcesses
 
         ' Create the display control
         Dim offset As Integer = pnlProcesses.Controls.Count * 62
-        Dim display = New BusyDisplay(pnlProcesses, offset, title)
+        Dim display = New BusyDisplay(pnlProcesses, offset, title, pool)
 
         _pools.Add(pool)
 
@@ -86,6 +86,7 @@ Class DetachedProcesses
             Sub()
                 _instance = New DetachedProcesses()
                 _instance.ShowDialog()
+                _instance = Nothing
             End Sub)
 
         t.Start()

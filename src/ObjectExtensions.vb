@@ -80,11 +80,13 @@ Public Module ObjectExtensions
     End Function
 
     ''' <summary>
-    ''' Compares every public property of this object's type. Date properties are compared after
+    ''' Values such as numbers, strings and dates are compared directly. For other objects every
+    ''' public property of this object's type is compared. Date properties are compared after
     ''' Clip, so any two out-of-range dates count as equal.
     ''' </summary>
     <Extension()>
     Public Function IsEqualTo(this As Object, other As Object) As Boolean
+        If TypeOf this Is IComparable Then Return this = other
 
         For Each prop In this.GetType.GetProperties
             If prop.PropertyType Is GetType(Date) Then

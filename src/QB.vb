@@ -112,7 +112,7 @@ Public Class QBCustomer
     ''' </summary>
     Public Shared Function DoesNameExist(name As String) As Boolean
         ' Returns True if the given name is an existing customer in the system
-        Using cust As New Customer()
+        Using cust As New nsoftware.InQB.Customer()
             cust.GetByName(name)
 
             Return (Not String.IsNullOrEmpty(cust.RefId))
@@ -122,7 +122,7 @@ Public Class QBCustomer
 
     Public Sub Create()
         ' -- Creates a customer record in the system with incomplete information
-        Using cust As New Customer()
+        Using cust As New nsoftware.InQB.Customer()
             cust.CustomerName = Me.CustomerName
             ' Addr1 holds the customer name, so Street1 and Street2 move down to Addr2 and
             ' Addr3.

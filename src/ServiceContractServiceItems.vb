@@ -88,7 +88,7 @@ Public Class ServiceContractServiceItems
             cmd.Parameters.AddWithValue("editedBy", "")
             cmd.Parameters.AddWithValue("editedDate", (DateExtensions.NullDate).Clip)
             cmd.Parameters.AddWithValue("checked", False)
-            For Each data In _serviceItems
+            For Each data As ServiceItemData In _serviceItems
                 cmd.Parameters("serviceItemId").Value = data.id
                 cmd.Parameters("editedBy").Value = data.EditedBy
                 cmd.Parameters("editedDate").Value = data.EditedDate
