@@ -63,6 +63,11 @@ Class DetachedProcesses
         _readySignal.Set()
     End Sub
 
+    Private Sub Me_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+        ' A later Instance opens a new window.
+        _instance = Nothing
+    End Sub
+
     Private Sub Me_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ' Abort whatever's running
         For Each pool In _pools
@@ -86,7 +91,6 @@ Class DetachedProcesses
             Sub()
                 _instance = New DetachedProcesses()
                 _instance.ShowDialog()
-                _instance = Nothing
             End Sub)
 
         t.Start()
