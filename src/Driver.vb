@@ -916,7 +916,7 @@ Public Class Driver
                 ' compared.
                 .LogIfChanged("Terminated:", old.terminatedReason, terminatedReason)
                 .LogIfChanged("Suspended:", old.suspended, suspended)
-                .LogIfChanged("TWICE Expiration", old.twic, twic)
+                .LogIfChanged("TWICE Expiration", old.twicExpiration, twicExpiration)
 
                 ' log doc events
                 .LogIfChanged("Application", old.docApplication, docApplication)

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 
 Public Class DriverMoveApplicationSummary
     ''' <summary>
-    ''' Read-only values are set only in the constructor.
+    ''' Read-only values are set only in the constructor, and isComplete also by Complete.
     ''' </summary>
     Public ReadOnly Property id As Integer
     Public ReadOnly Property appId As Integer
@@ -47,7 +47,22 @@ Public Class DriverMoveApplicationSummary
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Stamps the transfer complete and puts the application back to the status that Driver.Move
+    ''' saved in previousStatus before it set 'transfer pending'.
+    ''' </summary>
     Public Sub Complete()
+        Using conn As New SqlConnection(Database.ConnectionString)
+            conn.Open()
+            Dim cmd = New SqlCommand("UPDATE web_DriverMoveApplication SET transferCompleteDate=GETDATE() WHERE id=@xferId;
+                UPDATE web_DriverApplication
+                SET status=(SELECT previousStatus FROM web_DriverMoveApplication WHERE id=@xferId)
+                WHERE id=@appId;", conn)
+            cmd.Parameters.AddWithValue("xferId", id)
+            cmd.Parameters.AddWithValue("appId", appId)
+            cmd.ExecuteNonQuery()
+        End Using
+        _isComplete = True
     End Sub
 
     ''' <summary>
