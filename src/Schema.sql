@@ -1663,7 +1663,7 @@ INSERT INTO Company (
     emailReassignedDriverBody, emailDrugTestScheduledFromId, emailDrugTestScheduledSubject, emailDrugTestScheduledBody, emailDriverAppLinkFromId, emailDriverAppLinkSubject,
     emailDriverAppLinkBody, emailNewDriverFromId, emailNewDriverSubject, emailNewDriverBody
 ) VALUES (
-    1, '', '', '', '', '',
+    1, '', 'Example Company', '', '', '',
     '', '', '', '', '', '',
     '', 'logo.png', 1, 0x89504E470D0A1A0A0000000D4948445200000001000000010802000000907753DE0000000C49444154789C63F8FFFF3F0005FE02FE0DEF46B80000000049454E44AE426082, 500, 0,
     1048576, '', '', '', 60, '',
