@@ -1,3 +1,17 @@
+<Assembly: TestFramework("Logic.Tests.ConnectedTestFramework", "Logic.Tests")>
+
+''' <summary>
+''' The xunit framework, with the library pointed at the stand-in before any test runs, so no test
+''' reaches the fixed addresses in src/Database.vb.
+''' </summary>
+Public Class ConnectedTestFramework
+    Inherits Xunit.Sdk.XunitTestFramework
+    Public Sub New(messageSink As Xunit.Abstractions.IMessageSink)
+        MyBase.New(messageSink)
+        Connect()
+    End Sub
+End Class
+
 ''' <summary>
 ''' Points the library at the SQL Server stand-in that test.sh starts (its connection string comes in
 ''' LOGIC_TEST_CONNECTION), and gives the tests a few plain ways to put rows in and read them back.
