@@ -6,7 +6,8 @@ Public Class DriverAccountTests
     ''' </summary>
     Private Shared Sub WithSubmittedMail(action As Action)
         Connect()
-        Dim fromId = Insert("CompanyEmails", "Address", "apps@example.com")
+        Dim fromId = CInt(Scalar("INSERT INTO CompanyEmails (id, Address) SELECT ISNULL(MAX(id), 0) + 1, 'apps@example.com' FROM CompanyEmails;
+            SELECT MAX(id) FROM CompanyEmails"))
         Dim saved = {Scalar("SELECT emailWebAppSubmittedFromId FROM Company"), Scalar("SELECT emailWebAppSubmittedSubject FROM Company"),
                      Scalar("SELECT emailWebAppSubmittedBody FROM Company")}
         Scalar("UPDATE Company SET emailWebAppSubmittedFromId=@f, emailWebAppSubmittedSubject='Application', emailWebAppSubmittedBody='#APPLICANTNAME# for #CUSTOMERNAME#'", "f", fromId)
@@ -63,8 +64,9 @@ Public Class DriverAccountTests
     Public Sub ChangePasswordStoresSaltAndHashAndDropsDriverResets()
         Connect()
         Dim a = NewAccount("Ann", "Lee")
-        Insert("web_PasswordReset", "dateCreated", Now, "accountType", "DriverAccount", "accountId", a.id, "code", Unique("d"))
-        Insert("web_PasswordReset", "dateCreated", Now, "accountType", "ClientAccount", "accountId", a.id, "code", Unique("c"))
+        For Each type In {"DriverAccount", "ClientAccount"}
+            Scalar("INSERT INTO web_PasswordReset (dateCreated, accountType, accountId, code) VALUES (GETDATE(), @t, @id, @c)", "t", type, "id", a.id, "c", Unique(type))
+        Next
         a.ChangePassword("S3cret!")
 
         Assert.Equal(64, CType(Scalar("SELECT passwordSalt FROM web_DriverAccount WHERE id=@id", "id", a.id), Byte()).Length)
@@ -97,7 +99,7 @@ Public Class DriverAccountTests
     Public Sub LoadApplicationWithClientAndLicence()
         Connect()
         Dim appId = NewApplication(NewAccount("Ann", "Lee").id, NewContract("Acme"), "submitted")
-        Insert("web_DriverApplicationLicenses", "appId", appId, "Endorsements", "CDL-A")
+        Scalar("INSERT INTO web_DriverApplicationLicenses (appId, Endorsements) VALUES (@id, 'CDL-A')", "id", appId)
 
         Dim s As New DriverApplicationSummary(appId)
         Assert.Equal("submitted", s.status)

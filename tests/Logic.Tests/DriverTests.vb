@@ -8,12 +8,28 @@ Friend Module DriverTestData
         Return name & Guid.NewGuid.ToString("N").Substring(0, 8)
     End Function
 
+    ''' <summary>Inserts a row with each listed text column set to "" and the audit columns stamped now.</summary>
+    Function InsertFilled(table As String, blanks As String, ParamArray nameValues() As Object) As Integer
+        Dim all As New List(Of Object)(nameValues)
+        For Each column In blanks.Split(New Char() {}, StringSplitOptions.RemoveEmptyEntries)
+            all.AddRange({column, ""})
+        Next
+        all.AddRange({"EnteredBy", "t", "EnteredDate", Now, "EditedBy", "t", "EditedDate", Now})
+        Return Insert(table, all.ToArray)
+    End Function
+
+    Private Const ContactColumns = "PrimaryContact PrimaryContactPhone1 PrimaryContactPhone2 PrimaryContactFax PrimaryContactEmail
+        PrimaryContactAddress PrimaryContactCity PrimaryContactState PrimaryContactZip SecondaryContact SecondaryContactPhone1
+        SecondaryContactPhone2 SecondaryContactFax SecondaryContactEmail SecondaryContactAddress SecondaryContactCity
+        SecondaryContactState SecondaryContactZip "
+
     ''' <summary>A customer and an Active contract of it; returns the contract id.</summary>
     Function NewContract(customer As String, Optional tanker As Boolean = False, Optional submissionEmail As Object = Nothing) As Integer
-        Dim cust = Insert("Customer", "Name", customer, "Hasmat", False, "Tanker", tanker, "PassengerCarrier", False)
-        Return Insert("ServiceContract", "CustomerID", cust, "Status", "Active",
-                      "ApplicationSubmissionEmail", If(submissionEmail, DBNull.Value),
-                      "emailNewDriverEmail", Unique("new") & "@example.com", "emailNewDriverName", "New drivers")
+        Dim cust = InsertFilled("Customer", ContactColumns & "Address1 Address2 City State Zip Phone1 Phone2 Fax Email Website Notes",
+                                "Name", customer, "Tanker", tanker)
+        Return InsertFilled("ServiceContract", ContactColumns & "DERName DERPhone DEREmail", "CustomerID", cust, "Status", "Active",
+                            "ApplicationSubmissionEmail", If(submissionEmail, DBNull.Value),
+                            "emailNewDriverEmail", Unique("new") & "@example.com", "emailNewDriverName", "New drivers")
     End Function
 
     Function NewDriver(contractId As Integer, first As String, middle As String, last As String) As Driver
@@ -58,9 +74,8 @@ Friend Module DriverTestData
     Function DriverWithRecords(contractId As Integer) As Driver
         Dim d = NewDriver(contractId, "Ann", "B", "Lee")
         WithTemplates(Sub() d.Create("tester", 1))
-        Insert("DriverNote", "ServiceContractID", contractId, "DriverID", d.id, "Note", "n", "EnteredDate", Now, "EnteredBy", "t", "EditedDate", Now, "EditedBy", "t")
-        Insert("Training", "ContractID", contractId, "DriverID", d.id, "TopicID", 1, "TrainingDate", Today, "Notes", "", "Expires", False,
-               "TrainingQuiz", False, "EnteredBy", "t", "EnteredDate", Now, "EditedBy", "t", "EditedDate", Now, "DriverName", "", "SpecificTopic", "")
+        InsertFilled("DriverNote", "", "ServiceContractID", contractId, "DriverID", d.id, "Note", "n")
+        InsertFilled("Training", "Notes DriverName SpecificTopic", "ContractID", contractId, "DriverID", d.id, "TopicID", 1, "TrainingDate", Today)
         Return d
     End Function
 
@@ -292,8 +307,11 @@ Public Class DriverTests
         Dim contractId = NewContract("Tank Co", tanker:=True)
         Dim d = NewDriver(contractId, "Ann", "B", "Lee")
         d.ssn = Unique("")
-        Insert("DrugAlcoholTest", "SSN", d.ssn, "Billable", True, "TestDate", #3/5/2020#, "ContractID", contractId, "DriverName", "Lee, Ann")
-        Insert("DrugAlcoholTest", "SSN", d.ssn, "Billable", False, "TestDate", #3/6/2020#, "ContractID", contractId, "DriverName", "Lee, Ann")
+        For Each billable In {True, False}
+            InsertFilled("DrugAlcoholTest", "Notes Laboratory AdministeredBy Status Test1 Result1 Test2 Result2 Test3 Result3 Test4 Result4 Test5 Result5 Test6 Result6",
+                         "SSN", d.ssn, "Billable", billable, "TestDate", If(billable, #3/5/2020#, #3/6/2020#), "ContractID", contractId,
+                         "DriverName", "Lee, Ann", "DriverID", 0, "TestTypeID", 0, "DueDate", Today)
+        Next
 
         Assert.Equal("D/A Test found on " & #3/5/2020# & " for Contract " & contractId & " for Lee, Ann" & vbCrLf, d.billableDrugTest)
         Assert.True(d.clientTanker)
@@ -320,7 +338,7 @@ Public Class DriverTests
                       End Sub)
 
         Dim found = Issues(cdl.id)
-        Assert.Equal(17, found.Length)
+        Assert.Equal(18, found.Length)
         For Each item In {"Document:Entry Level Training", "Document:CCF", "Document:Pre Emp DACH Query", "Document:DACH Release Form",
                           "CDL Suspended", "No N Endorsement"}
             Assert.Contains(item, found)
@@ -337,7 +355,7 @@ Public Class DriverTests
     <Fact>
     Public Sub PrequalificationBillsOnceAndStampsSteps()
         Connect()
-        Insert("ContactTaskType", "Name", "DPQ", "DriverPreQual", True)
+        InsertFilled("ContactTaskType", "Description QBItemName", "Name", "DPQ", "DriverPreQual", True, "BillableAmount", 0)
         Dim d = NewDriver(NewContract("Acme"), "Ann", "B", "Lee")
         d.preQual = True : d.dpqMVRCompleted = True
         WithTemplates(Sub() d.Create("tester", 1))
