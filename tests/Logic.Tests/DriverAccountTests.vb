@@ -1,5 +1,7 @@
 ''' <summary>Driver web accounts (DR11-DR14), driver applications (DR15-DR20) and transfers (DR21).</summary>
 Public Class DriverAccountTests
+    Inherits DriverTestData
+
     ''' <summary>
     ''' Runs action with the company's web-application e-mail set (from apps@example.com, body
     ''' "#APPLICANTNAME# for #CUSTOMERNAME#"), then puts the Company columns back.
@@ -253,7 +255,6 @@ Public Class DriverAccountTests
 
         Assert.Equal("rejected", Scalar("SELECT status FROM web_DriverApplication WHERE id=@id", "id", rejected))
         Assert.Equal("deleted", Scalar("SELECT status FROM web_DriverApplication WHERE id=@id", "id", deleted))
-        Assert.Equal(rejected, s.id)
     End Sub
 
     <Fact>

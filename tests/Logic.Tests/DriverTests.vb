@@ -1,15 +1,15 @@
 ''' <summary>Rows the driver tests build on: customers, contracts, drivers, web accounts and applications.</summary>
-Friend Module DriverTestData
-    Function Count(sql As String, ParamArray nameValues() As Object) As Integer
+Public MustInherit Class DriverTestData
+    Protected Shared Function Count(sql As String, ParamArray nameValues() As Object) As Integer
         Return CInt(Scalar(sql, nameValues))
     End Function
 
-    Function Unique(name As String) As String
+    Protected Shared Function Unique(name As String) As String
         Return name & Guid.NewGuid.ToString("N").Substring(0, 8)
     End Function
 
     ''' <summary>Inserts a row with each listed text column set to "" and the audit columns stamped now.</summary>
-    Function InsertFilled(table As String, blanks As String, ParamArray nameValues() As Object) As Integer
+    Protected Shared Function InsertFilled(table As String, blanks As String, ParamArray nameValues() As Object) As Integer
         Dim all As New List(Of Object)(nameValues)
         For Each column In blanks.Split(New Char() {}, StringSplitOptions.RemoveEmptyEntries)
             all.AddRange({column, ""})
@@ -24,7 +24,7 @@ Friend Module DriverTestData
         SecondaryContactState SecondaryContactZip "
 
     ''' <summary>A customer and an Active contract of it; returns the contract id.</summary>
-    Function NewContract(customer As String, Optional tanker As Boolean = False, Optional submissionEmail As Object = Nothing) As Integer
+    Protected Shared Function NewContract(customer As String, Optional tanker As Boolean = False, Optional submissionEmail As Object = Nothing) As Integer
         Dim cust = InsertFilled("Customer", ContactColumns & "Address1 Address2 City State Zip Phone1 Phone2 Fax Email Website Notes",
                                 "Name", customer, "Tanker", tanker)
         Return InsertFilled("ServiceContract", ContactColumns & "DERName DERPhone DEREmail", "CustomerID", cust, "Status", "Active",
@@ -32,18 +32,18 @@ Friend Module DriverTestData
                             "emailNewDriverEmail", Unique("new") & "@example.com", "emailNewDriverName", "New drivers")
     End Function
 
-    Function NewDriver(contractId As Integer, first As String, middle As String, last As String) As Driver
+    Protected Shared Function NewDriver(contractId As Integer, first As String, middle As String, last As String) As Driver
         Return New Driver With {.contractID = contractId, .firstName = first, .middleName = middle, .lastName = last, .suffix = ""}
     End Function
 
-    Function NewAccount(first As String, last As String) As DriverAccount
+    Protected Shared Function NewAccount(first As String, last As String) As DriverAccount
         Dim a As New DriverAccount With {.nameFirst = first, .nameMiddle = "B", .nameLast = last, .nameSuffix = "",
             .social = "123-45-6789", .dateBirth = #1/2/1980#, .email = Unique("acct") & "@example.com", .phone = "555-0100"}
         a.Create()
         Return a
     End Function
 
-    Function NewApplication(accountId As Integer, contractId As Integer, status As String, Optional started As Date = #1/1/2020#) As Integer
+    Protected Shared Function NewApplication(accountId As Integer, contractId As Integer, status As String, Optional started As Date = #1/1/2020#) As Integer
         Return Insert("web_DriverApplication", "driverAccountId", accountId, "clientId", contractId, "dateStarted", started,
                       "dateUpdated", started, "status", status, "canDriverEdit", status = "incomplete", "currentFile", "",
                       "applicantSocial", "123456789", "applicantNameFirst", "Ann", "applicantNameMiddle", "",
@@ -51,7 +51,7 @@ Friend Module DriverTestData
     End Function
 
     ''' <summary>Runs action with CompanySettings' cached e-mail templates set, then puts them back.</summary>
-    Sub WithTemplates(action As Action, Optional dpqSend As Boolean = False)
+    Protected Shared Sub WithTemplates(action As Action, Optional dpqSend As Boolean = False)
         Connect()
         Dim cs = CompanySettings.LoadCached
         Dim saved = {cs.emailNewDriverSubject, cs.emailNewDriverBody, cs.emailReassignDriverBody, cs.dpqCompleteEmailBody}
@@ -71,7 +71,7 @@ Friend Module DriverTestData
     End Sub
 
     ''' <summary>A created driver Ann B Lee with one note and one training row.</summary>
-    Function DriverWithRecords(contractId As Integer) As Driver
+    Protected Shared Function DriverWithRecords(contractId As Integer) As Driver
         Dim d = NewDriver(contractId, "Ann", "B", "Lee")
         WithTemplates(Sub() d.Create("tester", 1))
         InsertFilled("DriverNote", "", "ServiceContractID", contractId, "DriverID", d.id, "Note", "n")
@@ -83,7 +83,7 @@ Friend Module DriverTestData
     ''' A driver with records (and a 'submitted' web application) on a contract of Acme, moved by
     ''' Driver.Move to a contract of Beta. Returns driver, application, old and new contract ids.
     ''' </summary>
-    Function MovedDriver(Optional sendEmail As Boolean = True, Optional withApp As Boolean = True) As Integer()
+    Protected Shared Function MovedDriver(Optional sendEmail As Boolean = True, Optional withApp As Boolean = True) As Integer()
         Dim c1 = NewContract("Acme"), c2 = NewContract("Beta")
         Dim d = DriverWithRecords(c1)
         Dim appId = 0
@@ -94,9 +94,11 @@ Friend Module DriverTestData
         WithTemplates(Sub() Driver.Move(d.id, c2, "ops", sendEmail))
         Return {d.id, appId, c1, c2}
     End Function
-End Module
+End Class
 
 Public Class DriverTests
+    Inherits DriverTestData
+
     ''' <summary>The AUTO_Item of each open driver issue of the driver, sorted.</summary>
     Private Shared Function Issues(driverId As Integer) As String()
         Dim list As New List(Of String)
