@@ -327,7 +327,7 @@ Public Class Prospect
                         ContractDate, DERName, DERPhone, DEREmail, Notes, 
                         ProjectedMileage,
                         MileageBillFrom, SplitMileageWith, HourlyRate, CreditCardAuth, PaidAmountAtSigning, DERTitle,
-                        NonDOTRequested, OBDAVIOOnSiteTest, QualifyDA, OBDAVIOHandle, LabToUse, SendCCFsTo, AccessToOnlineFiles, 
+                        NonDOTRequested, TCSOnSiteTest, QualifyDA, TCSHandle, LabToUse, SendCCFsTo, AccessToOnlineFiles, 
                         CollaboratorEmail1, AccessLevel1, CollaboratorEmail2, AccessLevel2, 
                         ClientAccessToCams, CamsInstallBillable, OvernightNeeded, OvernightBillable,
                         Phone1Type, Phone2Type, Phone3Type, PrimaryContactPhone1Type, PrimaryContactPhone2Type, PrimaryContactPhone3Type, 
@@ -473,7 +473,8 @@ Public Class Prospect
     ''' <summary>
     ''' Compares every field, including the audit values and the three collections. Reading those
     ''' collections loads them from the database for both objects if they are not loaded yet. Two
-    ''' NaN hourly rates count as equal, which = alone would reject because NaN never equals itself.
+    ''' NaN values of trucksNonCDL, driversNonCDL, bmsFee, hourlyRate or paidAmountAtSigning count
+    ''' as equal, which = alone would reject because NaN never equals itself.
     ''' other must not be Nothing.
     ''' </summary>
     Public Function IsEqualTo(other As Prospect) As Boolean
@@ -535,10 +536,10 @@ Public Class Prospect
                 logsRequired = other.logsRequired AndAlso
                 timeSheetsRequired = other.timeSheetsRequired AndAlso
                 trucks = other.trucks AndAlso
-                trucksNonCDL = other.trucksNonCDL AndAlso
+                (trucksNonCDL = other.trucksNonCDL OrElse (Double.IsNaN(trucksNonCDL) AndAlso Double.IsNaN(other.trucksNonCDL))) AndAlso
                 trailers = other.trailers AndAlso
                 drivers = other.drivers AndAlso
-                driversNonCDL = other.driversNonCDL AndAlso
+                (driversNonCDL = other.driversNonCDL OrElse (Double.IsNaN(driversNonCDL) AndAlso Double.IsNaN(other.driversNonCDL))) AndAlso
                 status = other.status AndAlso
                 nextActionID = other.nextActionID AndAlso
                 actionDate = other.actionDate AndAlso
@@ -546,9 +547,9 @@ Public Class Prospect
                 sourceID = other.sourceID AndAlso
                 reference = other.reference AndAlso
                 soldByID = other.soldByID AndAlso
-                bmsFee = other.bmsFee AndAlso
+                (bmsFee = other.bmsFee OrElse (Double.IsNaN(bmsFee) AndAlso Double.IsNaN(other.bmsFee))) AndAlso
                 (hourlyRate = other.hourlyRate OrElse (Double.IsNaN(hourlyRate) AndAlso Double.IsNaN(other.hourlyRate))) AndAlso
-                paidAmountAtSigning = other.paidAmountAtSigning AndAlso
+                (paidAmountAtSigning = other.paidAmountAtSigning OrElse (Double.IsNaN(paidAmountAtSigning) AndAlso Double.IsNaN(other.paidAmountAtSigning))) AndAlso
                 billingStartDate = other.billingStartDate AndAlso
                 creditCardAuth = other.creditCardAuth AndAlso
                 mileageBillFrom = other.mileageBillFrom AndAlso
@@ -585,7 +586,7 @@ Public Class Prospect
     End Sub
 
     ''' <summary>
-    ''' Columns read without Conversion, such as Name, Address1, Trucks or Status, must not be NULL,
+    ''' Columns read without Conversion, such as Name, Address1 or Status, must not be NULL,
     ''' because converting DBNull to String, Integer, Double or Date throws InvalidCastException.
     ''' Collections are not read here; they load on first access.
     ''' </summary>
@@ -644,10 +645,10 @@ Public Class Prospect
         logsRequired = Conversion.ToBoolean(dReader("LogsRequired"))
         timeSheetsRequired = Conversion.ToBoolean(dReader("TimeSheetsRequired"))
 
-        trucks = dReader("Trucks")
+        trucks = Conversion.ToDouble(dReader("Trucks"))
         trucksNonCDL = Conversion.ToDouble(dReader("TrucksNonCDL"))
-        trailers = dReader("Trailers")
-        drivers = dReader("Drivers")
+        trailers = Conversion.ToDouble(dReader("Trailers"))
+        drivers = Conversion.ToDouble(dReader("Drivers"))
         driversNonCDL = Conversion.ToDouble(dReader("DriversNonCDL"))
 
         status = dReader("Status")
@@ -1064,10 +1065,11 @@ Public Class Prospect
         cmdContractInfo.Parameters.AddWithValue("soldId", soldByID)
         Using dReader As SqlDataReader = cmdContractInfo.ExecuteReader
             ' The query has no FROM clause, so it always returns exactly one row. A subquery that
-            ' finds nothing yields NULL, and converting that NULL to String for Replace throws,
+            ' finds nothing yields NULL. No assignee or seller (ID 0) gives an empty name, but a
+            ' client type with no row throws when its NULL is converted to String for Replace,
             ' which leaves the conversion uncommitted.
             dReader.Read()
-            emailBody = emailBody.Replace("%clientType%", dReader("ClientType")).Replace("%assignedTo%", dReader("AssignedTo")).Replace("%soldBy%", dReader("SoldBy"))
+            emailBody = emailBody.Replace("%clientType%", dReader("ClientType")).Replace("%assignedTo%", Conversion.ToString(dReader("AssignedTo"))).Replace("%soldBy%", Conversion.ToString(dReader("SoldBy")))
         End Using
 
         ' Checked items are grouped by category name in query order. Example: rows (Testing,

@@ -48,7 +48,7 @@ Public Class ProspectLoad
                 ' Populates current object
                 _Load(dReader)
             Else
-                Throw New ArgumentOutOfRangeException("typeId", "Cannot find specified prospect load.")
+                Throw New ArgumentOutOfRangeException("loadId", "Cannot find specified prospect load.")
             End If
         End Using
     End Sub
@@ -99,8 +99,8 @@ Public Class ProspectLoad
 #Region "Database Methods"
 
     ''' <summary>
-    ''' Columns are assigned through implicit conversion, so a NULL in any of them throws
-    ''' InvalidCastException.
+    ''' Columns other than TravelLoad (NULL gives NaN) are assigned through implicit conversion, so
+    ''' a NULL in any of them throws InvalidCastException.
     ''' </summary>
     Private Sub _Load(ByVal dReader As SqlDataReader)
         ' Actually populates this current object with data
@@ -109,7 +109,7 @@ Public Class ProspectLoad
         contractSpecialistId = dReader("ContractSpecialistId")
         contractLoad = dReader("ContractLoad")
         contractOvernight = dReader("ContractOverNight")
-        travelLoad = dReader("TravelLoad")
+        travelLoad = Conversion.ToDouble(dReader("TravelLoad"))
         _enteredBy = dReader("EnteredBy")
         _enteredDate = dReader("EnteredDate")
         _editedBy = dReader("EditedBy")
