@@ -221,7 +221,7 @@ Public Class ProspectTests
             RemoveHandler Prospect.DataEventing.Update, onUpdate
         End Try
 
-        Assert.Equal({"SC" & contractId & name & "True", "P" & p.id & name & "False"}, heard)
+        Assert.Equal({"SC" & contractId & name & " - " & contractId & "True", "P" & p.id & name & "False"}, heard)
         Dim customerId = CInt(Scalar("SELECT CustomerID FROM ServiceContract WHERE ID=@id", "id", contractId))
         Assert.Equal(1, Count("SELECT COUNT(*) FROM Customer WHERE ID=@id AND InActive=0 AND EnteredBy='tester" & jane & "'", customerId))
         Assert.Equal(name, CStr(Scalar("SELECT Name FROM Customer WHERE ID=@id", "id", customerId)))
