@@ -32,7 +32,7 @@ Public Class EmployeeTime
                 _LoadData(dr)
             Else
                 ' A missing row throws instead of leaving an empty entry.
-                Throw New ArgumentOutOfRangeException(timeId)
+                Throw New ArgumentOutOfRangeException("timeId", "Cannot find specified employee time entry.")
             End If
         End Using
     End Sub

@@ -42,7 +42,7 @@ Public Class TrainingTopic
             If dReader.Read Then
                 _Load(dReader)
             Else
-                Throw New ArgumentOutOfRangeException("typeId", "Cannot find specified training topic.")
+                Throw New ArgumentOutOfRangeException("topicId", "Cannot find specified training topic.")
             End If
         End Using
     End Sub
