@@ -290,7 +290,7 @@ Public Class DrugSelection_Old
 			End Using
 		Next
 		'If Not Break doesn't accurately reflect target alcohol rate, find (target - already selected) additional alcohol alternate tests
-		If alcoholSelectionIds.Count < CurrentSelectionAlcohol Then
+		If AlcoholAlternateSelections.Count < TargetAlcoholAlternatesCount Then
 			For Each kv In contractIds
 				' The TOP value is worked out again for each contract from the running total, so
 				' the total never passes TargetAlcoholAlternatesCount. Once the cap is reached,
