@@ -1,3 +1,5 @@
+Imports Logic.Tests.DrugTestingTests
+
 ''' <summary>
 ''' DA5: the quarterly random drug and alcohol selection (DrugSelection_Old) on pools of drivers made here.
 ''' Profiles record under test types 3 and 4, the ids the selection's exclusions name.
@@ -6,16 +8,9 @@ Public Class DrugSelectionTests
     Private Shared Function NewProfile() As Integer
         ' The random drug and alcohol types are 3 and 4: make sure ids up to 4 are taken.
         While CInt(Scalar("SELECT ISNULL(MAX(ID), 0) FROM DrugAlcoholTestType")) < 4
-            DrugTestingTests.NewTestType("Drug Test: Random")
+            NewTestType("Drug Test: Random")
         End While
-        Return Insert("DrugRandomizerProfile", "DrugTestTypeID", 3, "AlcoholTestTypeID", 4, "NextOccurence", #1/1/2030#)
-    End Function
-
-    Private Shared Function NewDriver(contractId As Integer, lastName As String, Optional cdl As Boolean = True, Optional terminated As Boolean = False,
-                                      Optional preQual As Object = False, Optional hireDate As Date = #1/1/2020#) As Integer
-        Return Insert("Driver", "ContractID", contractId, "LastName", lastName, "FirstName", "Pat", "MiddleName", "Q",
-                      "SSN", "555-01-" & New Random().Next(1000, 9999), "CDL", cdl, "Terminated", terminated,
-                      "PreQual", If(preQual, DBNull.Value), "HireDate", hireDate, "Location", "Depot")
+        Return InsertWithId("DrugRandomizerProfile", "DrugTestTypeID", 3, "AlcoholTestTypeID", 4, "NextOccurence", #1/1/2030#)
     End Function
 
     Private Shared Function NewSelection(profileId As Integer, drugRate As Double, alcoholRate As Double, drugAlternates As Integer,
@@ -38,8 +33,8 @@ Public Class DrugSelectionTests
     Public Sub QuarterlyPoolIsBuiltAndSavedAsTestsAndReportRows()
         Connect()
         Dim profile = NewProfile()
-        Dim contractA = DrugTestingTests.NewContract(profile)
-        Dim contractB = DrugTestingTests.NewContract(profile)
+        Dim contractA = NewContract(profile)
+        Dim contractB = NewContract(profile)
         Dim drivers As New List(Of Integer)
         For i = 1 To 6 : drivers.Add(NewDriver(contractA, "Able" & i)) : Next
         For i = 1 To 4 : drivers.Add(NewDriver(contractB, "Baker" & i)) : Next
@@ -117,7 +112,7 @@ Public Class DrugSelectionTests
     Public Sub CountsAllowForThisYearsRunsCompletedTestsAndOverrides()
         Connect()
         Dim profile = NewProfile()
-        Dim contract = DrugTestingTests.NewContract(profile)
+        Dim contract = NewContract(profile)
         Dim drivers As New List(Of Integer)
         For i = 1 To 8 : drivers.Add(NewDriver(contract, "Cole" & i)) : Next
         For Each run In {(#1/10/2024#, "Quarterly", 16), (#10/1/2023#, "Quarterly", 100), (#2/1/2024#, "Monthly", 100)}
@@ -126,9 +121,10 @@ Public Class DrugSelectionTests
                    "AlcoholPoolSize", run.Item3, "AlcoholSelected", 1, "DrugAlternateSelected", 0, "AlcoholAlternateSelected", 0, "EnteredBy", "setup", "EnteredDate", Now)
         Next
         For Each done In {(drivers(0), 3, True), (drivers(1), 4, True), (drivers(2), 3, False)}
-            Insert("DrugAlcoholTest", "ContractID", contract, "TestDate", #3/1/2024#, "DriverID", done.Item1, "DriverName", "", "SSN", "", "TestTypeID", done.Item2,
-                   "TestPositive", False, "Billable", False, "Notes", "", "DueDate", #3/31/2024#, "Completed", done.Item3, "Laboratory", "", "AdministeredBy", "",
-                   "Status", "", "EnteredBy", "setup", "EnteredDate", Now, "EditedBy", "setup", "EditedDate", Now)
+            Dim blankResults = Enumerable.Range(1, 6).SelectMany(Function(i) New Object() {"Test" & i, "", "Result" & i, ""})
+            Insert("DrugAlcoholTest", New Object() {"ContractID", contract, "TestDate", #3/1/2024#, "DriverID", done.Item1, "DriverName", "", "SSN", "",
+                   "TestTypeID", done.Item2, "Notes", "", "DueDate", #3/31/2024#, "Completed", done.Item3, "Laboratory", "", "AdministeredBy", "", "Status", "",
+                   "EnteredBy", "setup", "EnteredDate", Now, "EditedBy", "setup", "EditedDate", Now}.Concat(blankResults).ToArray())
         Next
 
         ' Q2: (2/4) * rate * (8 + 16) / (1 run + 1) - 1 completed test + 0.49, rounded.
@@ -150,14 +146,14 @@ Public Class DrugSelectionTests
     Public Sub OnlyEligibleDriversOfActiveContractsArePooled()
         Connect()
         Dim profile = NewProfile()
-        Dim active = DrugTestingTests.NewContract(profile)
+        Dim active = NewContract(profile)
         Dim eligible = {NewDriver(active, "Dale1"), NewDriver(active, "Dale2", preQual:=Nothing),
                         NewDriver(active, "Dale3", preQual:=True, hireDate:=#1/15/2024#)}
         NewDriver(active, "Gone", terminated:=True)
         NewDriver(active, "NoCdl", cdl:=False)
         NewDriver(active, "Prequalified", preQual:=True, hireDate:=#1/14/2024#)
-        NewDriver(DrugTestingTests.NewContract(profile, status:="Inactive"), "Idle")
-        NewDriver(DrugTestingTests.NewContract(NewProfile()), "Elsewhere")
+        NewDriver(NewContract(profile, status:="Inactive"), "Idle")
+        NewDriver(NewContract(NewProfile()), "Elsewhere")
 
         Dim pool = NewSelection(profile, 0.5, 0.5, 0, 0, #1/15/2024 2:30:00 PM#)
         pool.DrugCountOverride = 10
@@ -170,7 +166,7 @@ Public Class DrugSelectionTests
     Public Sub AlcoholAlternatesAreToppedUpToTheirOwnTarget()
         Connect()
         Dim profile = NewProfile()
-        Dim contract = DrugTestingTests.NewContract(profile)
+        Dim contract = NewContract(profile)
         For i = 1 To 4 : NewDriver(contract, "Drew" & i) : Next
 
         Dim pool = NewSelection(profile, 0.5, 0.5, 0, 2, #1/15/2024#)

@@ -12,9 +12,38 @@ Public Class DrugTestingTests
                       "EnteredBy", "setup", "EnteredDate", Now, "EditedBy", "setup", "EditedDate", Now)
     End Function
 
+    ''' <summary>Name/value pairs that set the given columns and both contact blocks to "".</summary>
+    Private Shared Function Blanks(ParamArray names() As String) As Object()
+        Dim contacts = From p In {"PrimaryContact", "SecondaryContact"}, s In {"", "Phone1", "Phone2", "Fax", "Email", "Address", "City", "State", "Zip"} Select p & s
+        Return names.Concat(contacts).SelectMany(Function(n) New Object() {n, ""}).ToArray()
+    End Function
+
     Friend Shared Function NewContract(Optional profileId As Integer = 0, Optional status As String = "Active", Optional derEmail As String = "") As Integer
-        Dim customerId = Insert("Customer", "Name", "Fleet " & Tag())
-        Return Insert("ServiceContract", "CustomerID", customerId, "Status", status, "RandomDrugPoolProfileID", profileId, "DEREmail", derEmail)
+        Dim customerId = Insert("Customer", New Object() {"Name", "Fleet " & Tag(), "EnteredDate", Now, "EditedDate", Now}.Concat(
+            Blanks("Address1", "Address2", "City", "State", "Zip", "Phone1", "Phone2", "Fax", "Email", "Website", "Notes", "EnteredBy")).ToArray())
+        Return Insert("ServiceContract", New Object() {"CustomerID", customerId, "Status", status, "RandomDrugPoolProfileID", profileId, "DEREmail", derEmail,
+            "EnteredDate", Now, "EditedDate", Now}.Concat(Blanks("EnteredBy", "DERName", "DERPhone")).ToArray())
+    End Function
+
+    ''' <summary>Inserts into a table whose ID is not an identity, with the next free ID, and returns it.</summary>
+    Friend Shared Function InsertWithId(table As String, ParamArray nameValues() As Object) As Integer
+        Dim id = CInt(Scalar("SELECT ISNULL(MAX(ID), 0) + 1 FROM " & table))
+        Dim names = Enumerable.Range(0, nameValues.Length \ 2).Select(Function(i) CStr(nameValues(2 * i))).ToList()
+        Scalar("INSERT INTO " & table & " (ID, " & String.Join(", ", names) & ") VALUES (@ID, " & String.Join(", ", names.Select(Function(n) "@" & n)) & ")",
+               nameValues.Concat({"ID", id}).ToArray())
+        Return id
+    End Function
+
+    Friend Shared Function NewDriver(contractId As Integer, lastName As String, Optional firstName As String = "Pat", Optional ssn As String = Nothing,
+                                     Optional cdl As Boolean = True, Optional terminated As Boolean = False, Optional preQual As Object = False,
+                                     Optional hireDate As Date = #1/1/2020#) As Integer
+        Return Insert("Driver", "ContractID", contractId, "LastName", lastName, "FirstName", firstName, "MiddleName", "Q", "Suffix", "", "Email", "",
+                      "SSN", If(ssn, "555-01-" & New Random().Next(1000, 9999)), "CDL", cdl, "Terminated", terminated, "PreQual", If(preQual, DBNull.Value),
+                      "HireDate", hireDate, "Location", "Depot", "EnteredBy", "setup", "EnteredDate", Now, "EditedBy", "setup", "EditedDate", Now)
+    End Function
+
+    Private Shared Function NewVendor(drugFee As Object, Optional alcoholFee As Object = Nothing) As Integer
+        Return InsertWithId("Vendor", "Name", "Clinic " & Tag(), "DrugOverageFee", drugFee, "AlcoholOverageFee", If(alcoholFee, DBNull.Value))
     End Function
 
     Private Shared Function NewTest(contractId As Integer, typeId As Integer, Optional completed As Boolean = True) As DrugAlcoholTest
@@ -60,7 +89,7 @@ Public Class DrugTestingTests
         Assert.Equal(0, loaded.labId)
         Assert.Null(loaded.isDot)
 
-        Dim labId = Insert("Vendor", "DrugOverageFee", 0.0)
+        Dim labId = NewVendor(0.0)
         loaded.labId = labId
         loaded.isDot = True
         loaded.ccf = True
@@ -159,15 +188,15 @@ Public Class DrugTestingTests
     Public Sub BillingHelpersGiveFeeNoteBilledStatePreQualAndPrefix()
         Connect()
         Dim contractId = NewContract()
-        Dim clinic = Insert("Vendor", "DrugOverageFee", 25.0)
-        Dim lab = Insert("Vendor", "DrugOverageFee", 40.0)
+        Dim clinic = NewVendor(25.0)
+        Dim lab = NewVendor(40.0)
         Scalar("INSERT INTO VendorClient (ContractID, VendorID, Notes, OverageFee) VALUES (@c, @v, 'Clinic A', 15)", "c", contractId, "v", clinic)
         Scalar("INSERT INTO VendorClient (ContractID, VendorID, Notes, OverageFee) VALUES (@c, @v, 'Lab B', NULL)", "c", contractId, "v", lab)
         Dim ssn = "9" & New Random().Next(10000000, 99999999).ToString()
         Dim otherContract = NewContract()
-        Insert("Driver", "ContractID", otherContract, "LastName", "Doe", "FirstName", "Jane", "MiddleName", "", "SSN", ssn, "PreQual", True)
-        Insert("Driver", "ContractID", otherContract, "LastName", "Roe", "FirstName", "Rick", "MiddleName", "", "SSN", ssn & "0", "PreQual", True)
-        Insert("Driver", "ContractID", otherContract, "LastName", "Poe", "FirstName", "Pam", "MiddleName", "", "SSN", ssn & "1", "PreQual", False)
+        NewDriver(otherContract, "Doe", "Jane", ssn, preQual:=True)
+        NewDriver(otherContract, "Roe", "Rick", ssn & "0", preQual:=True)
+        NewDriver(otherContract, "Poe", "Pam", ssn & "1", preQual:=False)
 
         Dim test = NewTest(contractId, NewTestType("Drug Test: Random"), completed:=False)
         test.collectionFacilityID = clinic
@@ -183,7 +212,7 @@ Public Class DrugTestingTests
         found.Sort()
         Assert.Equal({"Driver found on contract " & otherContract & " for Doe, Jane", "Driver found on contract " & otherContract & " for Roe, Rick"}, found)
 
-        Insert("InvoiceItems", "ItemType", "3rd Party Collection Overage", "ItemID", test.id)
+        InsertWithId("InvoiceItems", "ItemType", "3rd Party Collection Overage", "ItemID", test.id)
         Dim billed As New DrugAlcoholTest(test.id)
         Assert.True(billed.hasBeenBilled)
         Assert.Equal(0.0, billed.defaultOverageFee)
@@ -194,9 +223,9 @@ Public Class DrugTestingTests
     Public Sub OverageFeeFollowsTheTestKindAndFallsBackToTheContractFee()
         Connect()
         Dim contractId = NewContract()
-        Dim clinic = Insert("Vendor", "DrugOverageFee", 25.0, "AlcoholOverageFee", 30.0)
-        Dim plainClinic = Insert("Vendor", "DrugOverageFee", DBNull.Value)
-        Dim mro = Insert("Vendor", "DrugOverageFee", 50.0)
+        Dim clinic = NewVendor(25.0, 30.0)
+        Dim plainClinic = NewVendor(DBNull.Value)
+        Dim mro = NewVendor(50.0)
         Scalar("INSERT INTO VendorClient (ContractID, VendorID, Notes, OverageFee) VALUES (@c, @v, 'Clinic A', 15)", "c", contractId, "v", clinic)
         Scalar("INSERT INTO VendorClient (ContractID, VendorID, Notes, OverageFee) VALUES (@c, @v, 'Clinic P', 12)", "c", contractId, "v", plainClinic)
         Scalar("INSERT INTO VendorClient (ContractID, VendorID, Notes, OverageFee) VALUES (@c, @v, 'MRO M', 99)", "c", contractId, "v", mro)
@@ -216,7 +245,7 @@ Public Class DrugTestingTests
         other.collectionFacilityID = clinic
         other.Create("alice")
         Assert.Equal(15.0, other.defaultOverageFee)
-        Insert("InvoiceItems", "ItemType", "Out of Network Collection Fee", "ItemID", other.id)
+        InsertWithId("InvoiceItems", "ItemType", "Out of Network Collection Fee", "ItemID", other.id)
         Assert.True(New DrugAlcoholTest(other.id).hasBeenBilled)
     End Sub
 
