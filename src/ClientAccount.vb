@@ -275,12 +275,10 @@ Public Class ClientAccount
     End Sub
 
     Public Sub Delete()
-        ' The id is captured before it is reset below.
-        Dim id As Integer = Me._id
+        ' The Shared Delete raises the Deletion event.
         ClientAccount.Delete(_id)
         ' Resetting to 0 makes a later Save insert a new row instead of updating a deleted one.
         Me._id = 0
-        DataEventing.RaiseDeletionEvent(id)
     End Sub
 
     Public Sub Save()
