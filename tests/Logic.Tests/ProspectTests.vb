@@ -47,7 +47,6 @@ Public Class ProspectTests
 
     <Fact>
     Public Sub PickListsGiveActiveProspectsOrAllOfThemByName()
-        Connect()
         Dim t = Tag()
         Dim beta = NewProspect("Beta Haul " & t, "Active") : beta.Create("amy")
         Dim alpha = NewProspect("Alpha Freight " & t, "Active - Hot") : alpha.Create("amy")
@@ -61,7 +60,6 @@ Public Class ProspectTests
 
     <Fact>
     Public Sub ProspectIsCreatedLoadedUpdatedAndDeletedWithItsChildRows()
-        Connect()
         Dim heard As New List(Of String)
         Dim onCreation As Prospect.DataEventing.CreationEventHandler = Sub(id, n, active) heard.Add("C" & id & n & active)
         Dim onUpdate As Prospect.DataEventing.UpdateEventHandler = Sub(id, n, active) heard.Add("U" & id & n & active)
@@ -115,7 +113,6 @@ Public Class ProspectTests
 
     <Fact>
     Public Sub ChildRowsAreRewrittenOnlyWhenAssignedAndAnEmptyAssignmentClearsThem()
-        Connect()
         Dim p = NewProspect("Child Rows " & Tag(), "Active")
         p.prices = New Dictionary(Of Integer, Double) From {{3, 12.5}}
         Dim commodities As New OrderedDictionary(Of Integer, String)
@@ -140,7 +137,6 @@ Public Class ProspectTests
 
     <Fact>
     Public Sub IsEqualToComparesFieldsAndCollectionsAndTakesTwoNaNAsEqual()
-        Connect()
         Dim p = NewProspect("Equal " & Tag(), "Active")
         p.trucks = 4 : p.trailers = 2 : p.drivers = 3
         p.trucksNonCDL = Double.NaN : p.driversNonCDL = Double.NaN
@@ -170,7 +166,6 @@ Public Class ProspectTests
 
     <Fact>
     Public Sub NaNNumbersAreStoredAsNullAndLoadBackAsNaN()
-        Connect()
         Dim p = NewProspect("No Counts " & Tag(), "Active")
         p.trucks = Double.NaN : p.trailers = Double.NaN : p.drivers = Double.NaN
         p.Create("amy")
@@ -286,7 +281,6 @@ Public Class ProspectTests
 
     <Fact>
     Public Sub ProspectActionIsCreatedListedUpdatedAndDeleted()
-        Connect()
         Dim heard As New List(Of String)
         Dim onCreation As ProspectAction.DataEventing.CreationEventHandler = Sub(id, n) heard.Add("C" & id & n)
         Dim onUpdate As ProspectAction.DataEventing.UpdateEventHandler = Sub(id, n) heard.Add("U" & id & n)
@@ -322,7 +316,6 @@ Public Class ProspectTests
 
     <Fact>
     Public Sub ProspectSourceIsCreatedListedUpdatedAndDeleted()
-        Connect()
         Dim heard As New List(Of String)
         Dim onCreation As ProspectSource.DataEventing.CreationEventHandler = Sub(id, n) heard.Add("C" & id & n)
         Dim onUpdate As ProspectSource.DataEventing.UpdateEventHandler = Sub(id, n) heard.Add("U" & id & n)
@@ -357,7 +350,6 @@ Public Class ProspectTests
 
     <Fact>
     Public Sub ActionsAndSourcesInUseByAProspectCannotBeDeleted()
-        Connect()
         Dim action As New ProspectAction With {.name = "Visit", .description = ""}
         action.Create("amy")
         Dim source As New ProspectSource With {.name = "Referral", .description = ""}
@@ -420,7 +412,6 @@ Public Class ProspectTests
 
     <Fact>
     Public Sub ProspectLoadIsCreatedLoadedUpdatedAndDeleted()
-        Connect()
         Dim load As New ProspectLoad With {.prospectId = 777002, .contractSpecialistId = 3, .contractLoad = 2.5, .contractOvernight = 1, .travelLoad = 0.5}
         load.Save("amy")
         Dim id = load.id
@@ -446,7 +437,6 @@ Public Class ProspectTests
 
     <Fact>
     Public Sub UnknownIdsThrowArgumentOutOfRangeNamingTheirParameter()
-        Connect()
         Dim prospect = Assert.Throws(Of ArgumentOutOfRangeException)(Function() New Prospect(-1))
         Assert.Equal("prospectId", prospect.ParamName)
         Assert.StartsWith("Cannot find specified prospect.", prospect.Message)
