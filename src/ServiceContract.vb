@@ -854,7 +854,7 @@ Public Class ServiceContract
         contractEndDate = Conversion.ToDate(dReader("ContractEndDate"))
         contractEndReason = Conversion.ToString(dReader("ContractEndReason"))
         qbClass = Conversion.ToString(dReader("QBClass"))
-        grossRevenue = Conversion.ToDouble(dReader("GrossRevenue"))
+        grossRevenue = Conversion.ToNullableDouble(dReader("GrossRevenue"))
         grossRevenueDate = Conversion.ToDate(dReader("GrossRevenueDate"))
         annualMileage = Conversion.ToDouble(dReader("AnnualMileage"))
         annualMileageDate = Conversion.ToDate(dReader("AnnualMileageDate"))
@@ -1387,9 +1387,9 @@ Public Class ServiceContract
         End If
 
         ' A checklist exists only after its property has been read, so an untouched checklist is
-        ' never saved. The new-client checklist gets no id here, while the new-contract checklist
-        ' is passed _id.
+        ' never saved. Both checklists are handed _id, the new id after a create.
         If _checklistNewClientSetup IsNot Nothing Then
+            _checklistNewClientSetup.ContractId = _id
             _checklistNewClientSetup.Save(connection, transaction)
         End If
 
@@ -1400,7 +1400,7 @@ Public Class ServiceContract
         End If
 
         ' This flag starts True, unlike the others, so every save clears ContractAgencyMap for the
-        ' contract and rewrites it from _assignedAgencyIds.
+        ' contract and rewrites it from assignedAgencyIds, which loads the stored list if untouched.
         If _assignedAgencyIds_Changed Then
             scom.CommandText = "DELETE From ContractAgencyMap WHERE contractId=@contractId"
             scom.ExecuteNonQuery()
@@ -1409,7 +1409,7 @@ Public Class ServiceContract
             ' Placeholder value only. It fixes the parameter's type before the loop sets each
             ' agency id.
             scom.Parameters.AddWithValue("agencyId", 0)
-            For Each agencyId As Integer In _assignedAgencyIds
+            For Each agencyId As Integer In assignedAgencyIds
                 scom.Parameters("agencyId").Value = agencyId
                 scom.ExecuteNonQuery()
             Next

@@ -95,7 +95,8 @@ Public Class ServiceContractNotifications
                 EmailDrugAlcohol1=@emailDrugAlcohol1, EmailRegistrationDoc1=@emailRegistrationDoc1, EmailSafetyScore1=@emailSafetyScore1, EmailContract1=@emailContract1,
                 DisableEmailNotifications=@disableEmailNotifications, emailTraining=@emailTraining, emailTrainingName=@emailTrainingName,
 				DisableEmailNotifications24Hour=@disableEmailNotifications24Hour, DisableEmailNotifications24HourTimeStamp=@disableEmailNotifications24HourTimeStamp,
-				emailLiveMvrEmail=@emailLiveMvrEmail, emailLiveMvrName=@emailLiveMvrName,emailNewDriverEmail=@emailNewDriverEmail, emailNewDriverName=@emailNewDriverName,emailSPHResponsesEmail=@emailSPHResponsesEmail,emailSPHResponsesName=@emailSPHResponsesName
+				emailLiveMvrEmail=@emailLiveMvrEmail, emailLiveMvrName=@emailLiveMvrName,emailNewDriverEmail=@emailNewDriverEmail, emailNewDriverName=@emailNewDriverName,emailSPHResponsesEmail=@emailSPHResponsesEmail,emailSPHResponsesName=@emailSPHResponsesName,
+				EnableDirectDriverNotificationEmails=@enableDirectDriverNotificationEmails
 				WHERE ID=@contractId;"
         cmd.CommandText = query
 
