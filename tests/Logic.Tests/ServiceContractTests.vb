@@ -1,0 +1,429 @@
+''' <summary>
+''' Rows and objects the service-contract tests put in the stand-in database. Every name carries a
+''' fresh tag, so a test finds its own rows among those of other tests.
+''' </summary>
+Friend Module ServiceContractSeed
+    ' The text columns that ServiceContract._Load and Customer._Load cast without a Conversion call.
+    Private ReadOnly ContractTexts As String() = ("BillTo Address1 Address2 City State Zip Phone1 Phone2 Fax Email " &
+        "PrimaryContact PrimaryContactPhone1 PrimaryContactPhone2 PrimaryContactFax PrimaryContactEmail PrimaryContactAddress " &
+        "PrimaryContactCity PrimaryContactState PrimaryContactZip SecondaryContact SecondaryContactPhone1 SecondaryContactPhone2 " &
+        "SecondaryContactFax SecondaryContactEmail SecondaryContactAddress SecondaryContactCity SecondaryContactState " &
+        "SecondaryContactZip DERName DERPhone DEREmail").Split(" "c)
+    Private ReadOnly CustomerTexts As String() = ("Address1 Address2 City State Zip Phone1 Phone2 Fax Email Website " &
+        "PrimaryContact PrimaryContactPhone1 PrimaryContactPhone2 PrimaryContactFax PrimaryContactEmail PrimaryContactAddress " &
+        "PrimaryContactCity PrimaryContactState PrimaryContactZip SecondaryContact SecondaryContactPhone1 SecondaryContactPhone2 " &
+        "SecondaryContactFax SecondaryContactEmail SecondaryContactAddress SecondaryContactCity SecondaryContactState " &
+        "SecondaryContactZip DOTNumber Notes").Split(" "c)
+
+    Function Tag() As String
+        Return Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    Private Function SeedRow(table As String, texts As String(), fixed As Object(), extra As Object()) As Integer
+        Dim values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        For Each c In texts : values(c) = "" : Next
+        For Each pairs In {fixed, extra}
+            For i = 0 To pairs.Length - 1 Step 2 : values(CStr(pairs(i))) = pairs(i + 1) : Next
+        Next
+        Return Insert(table, values.SelectMany(Function(p) New Object() {p.Key, p.Value}).ToArray())
+    End Function
+
+    Function SeedCustomer(name As String, ParamArray extra() As Object) As Integer
+        Return SeedRow("Customer", CustomerTexts, {"Name", name, "InActive", False, "IFTAApplicable", False, "HASMAT", False,
+            "PassengerCarrier", False, "EnteredBy", "seed", "EnteredDate", Now, "EditedBy", "seed", "EditedDate", Now}, extra)
+    End Function
+
+    ''' <summary>An active contract row with every column _Load needs; extra pairs override them.</summary>
+    Function SeedContract(customerId As Integer, ParamArray extra() As Object) As Integer
+        Return SeedRow("ServiceContract", ContractTexts, {"CustomerID", customerId, "ContractDate", #1/2/2024#, "BillPeriodID", 0,
+            "ContractManagerID", 0, "Status", "Active", "EnteredBy", "seed", "EnteredDate", Now, "EditedBy", "seed", "EditedDate", Now}, extra)
+    End Function
+
+    Function SeedEmployee(last As String, first As String, email As String) As Integer
+        Return Insert("Employee", "LastName", last, "FirstName", first, "Email", email)
+    End Function
+
+    ''' <summary>Inserts a row into a table without an identity column (link tables).</summary>
+    Sub Put(table As String, ParamArray nameValues() As Object)
+        Dim names = Enumerable.Range(0, nameValues.Length \ 2).Select(Function(i) CStr(nameValues(2 * i))).ToList()
+        Scalar("INSERT INTO " & table & " (" & String.Join(", ", names) & ") VALUES (" &
+            String.Join(", ", names.Select(Function(n) "@" & n)) & ")", nameValues)
+    End Sub
+
+    ''' <summary>The rows of a query, each as an array of its values.</summary>
+    Function Rows(sql As String, ParamArray nameValues() As Object) As List(Of Object())
+        Dim result As New List(Of Object())
+        Using cn As New SqlConnection(Database.ConnectionString)
+            cn.Open()
+            Dim cmd As New SqlCommand(sql, cn)
+            For i = 0 To nameValues.Length - 1 Step 2
+                cmd.Parameters.AddWithValue(CStr(nameValues(i)), nameValues(i + 1))
+            Next
+            Using r = cmd.ExecuteReader()
+                While r.Read()
+                    Dim values(r.FieldCount - 1) As Object
+                    r.GetValues(values)
+                    result.Add(values)
+                End While
+            End Using
+        End Using
+        Return result
+    End Function
+
+    ''' <summary>The first row of a query as its values joined by "|".</summary>
+    Function Row(sql As String, ParamArray nameValues() As Object) As String
+        Return String.Join("|", Rows(sql, nameValues).First())
+    End Function
+
+    Function Ids(sql As String, ParamArray nameValues() As Object) As List(Of Integer)
+        Return Rows(sql, nameValues).Select(Function(r) CInt(r(0))).ToList()
+    End Function
+
+    ''' <summary>
+    ''' Fills what a caller's form fills before saving: String properties still Nothing become "" and
+    ''' Date properties never set become NullDate.
+    ''' </summary>
+    Function Blank(Of T)(item As T) As T
+        For Each p In GetType(T).GetProperties()
+            If Not p.CanWrite OrElse p.GetIndexParameters().Length > 0 Then Continue For
+            If p.PropertyType Is GetType(String) AndAlso p.GetValue(item) Is Nothing Then p.SetValue(item, "")
+            If p.PropertyType Is GetType(Date) AndAlso CDate(p.GetValue(item)) = Date.MinValue Then p.SetValue(item, NullDate)
+        Next
+        Return item
+    End Function
+
+    Function NewContract(customerId As Integer) As ServiceContract
+        Return Blank(New ServiceContract With {.customerID = customerId})
+    End Function
+
+    Sub InTransaction(work As Action(Of SqlConnection, SqlTransaction), Optional commit As Boolean = True)
+        Using cn As New SqlConnection(Database.ConnectionString)
+            cn.Open()
+            Using tx = cn.BeginTransaction()
+                work(cn, tx)
+                If commit Then tx.Commit()
+            End Using
+        End Using
+    End Sub
+
+    Function Mails(subject As String, bodyLike As String) As List(Of Object())
+        Return Rows("SELECT EmailTo, EmailBody, EmailSent FROM AutomationServer_EmailsSent WHERE EmailSubject=@s AND EmailBody LIKE @b ORDER BY EmailTo",
+            "s", subject, "b", bodyLike)
+    End Function
+End Module
+
+Public Class ServiceContractTests
+    Public Sub New()
+        SignIn(1)
+    End Sub
+
+    ' SC1
+    <Fact>
+    Public Sub ListActiveShowsAdminsEveryContractAndOthersTheirOwn()
+        Dim t = Tag()
+        Dim userId = SeedEmployee("Pick", "Sam", "sam" & t & "@x.test")
+        Dim beta = SeedContract(SeedCustomer("Beta " & t), "ContractManagerID", userId)
+        Dim alpha = SeedContract(SeedCustomer("Alpha " & t))
+        Put("ServiceContractSpecialist", "ServiceContractID", alpha, "EmployeeID", userId)
+        Dim gamma = SeedContract(SeedCustomer("Gamma " & t))
+        Dim mine = {alpha, beta, gamma}
+        Dim admin = ServiceContract.ListActive().Where(Function(p) mine.Contains(p.Key)).ToList()
+        Assert.Equal({alpha, beta, gamma}, admin.Select(Function(p) p.Key))
+        Assert.Equal("Alpha " & t & " - " & alpha, admin(0).Value)
+
+        SignIn(userId, "Staff")
+        Assert.Equal({alpha, beta}, ServiceContract.ListActive().Keys(mine))
+        Assert.Equal({alpha, beta}, ServiceContract.ListActiveNotDPQ().Keys(mine))
+        SignIn(SeedEmployee("Else", "Ed", "ed" & t & "@x.test"), "Staff")
+        Assert.Empty(ServiceContract.ListActive().Keys(mine))
+    End Sub
+
+    <Fact>
+    Public Sub ListsFilterByStatusAgencyAndOwnedCustomers()
+        Dim t = Tag()
+        Dim manager = SeedEmployee("List", "Lou", "lou" & t & "@x.test")
+        Dim agency = SeedContract(SeedCustomer("Ann " & t), "IsEmploymentAgency", True)
+        Dim plain = SeedContract(SeedCustomer("Bob " & t))
+        Dim ended = SeedContract(SeedCustomer("Cal " & t), "Status", "Inactive", "ContractManagerID", manager)
+        Dim owned = SeedContract(SeedCustomer("Dee " & t, "OwnerContractId", agency), "IsEmploymentAgency", True, "ContractManagerID", manager)
+        Dim mine = {agency, plain, ended, owned}
+        Assert.Equal({agency, plain}, ServiceContract.ListActive().Keys(mine))
+        Assert.Equal({agency, plain, ended}, ServiceContract.ListAll().Keys(mine))
+        Assert.Equal({agency}, ServiceContract.ListActiveAgencies().Keys(mine))
+        SignIn(manager, "Staff")
+        Assert.Equal({ended}, ServiceContract.ListAll().Keys(mine))
+    End Sub
+
+    ' SC2
+    <Fact>
+    Public Sub EmailLookupsReadOneContract()
+        Dim id = SeedContract(SeedCustomer("Eve " & Tag()), "DEREmail", "der@x.test", "PrimaryContactEmail", "pc@x.test",
+            "ApplicationSubmissionEmail", DBNull.Value)
+        Assert.Equal("der@x.test", ServiceContract.GetDEREmailForId(id))
+        Assert.Equal("pc@x.test", ServiceContract.GetPrimaryContactEmailForId(id))
+        Assert.Equal("", ServiceContract.GetApplicationSubmissionEmailForId(id))
+        Assert.Null(ServiceContract.GetDEREmailForId(-id))
+    End Sub
+
+    ' SC3
+    <Fact>
+    Public Sub LoadReadsTheRowTheCustomerNoticeAndTheLazyLists()
+        Dim t = Tag()
+        Dim id = SeedContract(SeedCustomer("Acme " & t, "Notification", "Call first", "NotificationActive", True), "BillTo", "Acme AP")
+        For Each reviewed In {DBNull.Value, CObj(False), CObj(True)}
+            Insert("DocumentsNew", "ContractID", id, "DocReviewed", reviewed)
+        Next
+        Put("ServiceContractSpecialist", "ServiceContractID", id, "EmployeeID", 9)
+        Put("ServiceContractSpecialist", "ServiceContractID", id, "EmployeeID", 5)
+        Put("ContractServiceMap", "ServiceContractID", id, "ServiceItemID", 2, "EditedBy", "amy", "EditedDate", #1/2/2024#, "Checked", True)
+        Put("ServiceContractCommoditiesHauled", "ServiceContractID", id, "CommodityHauledId", 3, "CommodityHauledText", "Steel")
+        Put("ContractAgencyMap", "contractId", id, "agencyId", 10)
+        Put("ContractProfileMap", "contractId", id, "profileId", 4)
+
+        Dim sc As New ServiceContract(id)
+        Assert.Equal({CObj(id), "Acme AP", "Acme " & t, "Call first", True, 2L},
+                     {CObj(sc.id), sc.billTo, sc.customer.name, sc.ClientNotification, sc.ClientNotificationActive, sc.DocsToBeSorted})
+        Assert.Equal({5, 9}, sc.specialistIds.OrderBy(Function(i) i))
+        Dim item = Assert.Single(sc.serviceItems)
+        Assert.Equal({CObj(2), "amy", #1/2/2024#, True}, {CObj(item.id), item.EditedBy, CDate(item.EditedDate), item.Checked})
+        Assert.Equal("Steel", Assert.Single(sc.commoditiesHauled.Where(Function(p) p.Key = 3)).Value)
+        Assert.Equal({10}, sc.assignedAgencyIds)
+        Assert.Equal({4}, sc.randomDrugPoolProfileIds)
+    End Sub
+
+    <Fact>
+    Public Sub LoadingAnUnknownIdThrows()
+        Dim ex = Assert.Throws(Of ArgumentOutOfRangeException)(Function() New ServiceContract(-1))
+        Assert.Equal("contractId", ex.ParamName)
+    End Sub
+
+    <Fact>
+    Public Sub MissingGrossRevenueLoadsAsNoValueAndSavesAgain()
+        Dim id = SeedContract(SeedCustomer("Rev " & Tag()), "GrossRevenue", DBNull.Value)
+        Dim sc As New ServiceContract(id)
+        Assert.False(sc.grossRevenue.HasValue)
+        sc.Save("tester")
+        Assert.IsType(Of DBNull)(Scalar("SELECT GrossRevenue FROM ServiceContract WHERE ID=@id", "id", id))
+        sc.grossRevenue = 1234.5
+        sc.Save("tester")
+        Assert.Equal(1234.5, New ServiceContract(id).grossRevenue.Value)
+    End Sub
+
+    ' SC4
+    <Fact>
+    Public Sub SaveCreatesTheContractItsListsAndTheNewContractEmails()
+        Dim t = Tag()
+        Dim name = "Acme " & t
+        Dim manager = SeedEmployee("Doe", "Jane", "jane" & t & "@x.test")
+        Dim sc = NewContract(SeedCustomer(name))
+        sc.contractManagerID = manager
+        sc.specialistIds = New List(Of Integer) From {5, 9}
+        sc.randomDrugPoolProfileIds = New List(Of Integer) From {4}
+        sc.Save("tester")
+
+        Assert.True(sc.id > 0)
+        Assert.Equal($"tester|tester|{manager}", Row("SELECT EnteredBy, EditedBy, ContractManagerID FROM ServiceContract WHERE ID=@id", "id", sc.id))
+        Assert.Equal({5, 9}, Ids("SELECT EmployeeID FROM ServiceContractSpecialist WHERE ServiceContractID=@id ORDER BY EmployeeID", "id", sc.id))
+        Assert.Equal({4}, Ids("SELECT profileId FROM ContractProfileMap WHERE contractId=@id", "id", sc.id))
+        Dim queued = Mails("New Contract Entry", "Client: " & name & vbCrLf & "Contract ID: " & sc.id & vbCrLf)
+        Assert.Equal({"jane" & t & "@x.test", Global.Logic.My.MySettings.Default.emailNewContract}.OrderBy(Function(s) s),
+                     queued.Select(Function(m) CStr(m(0))).OrderBy(Function(s) s))
+        Assert.All(queued, Sub(m) Assert.False(CBool(m(2))))
+    End Sub
+
+    <Fact>
+    Public Sub FailedCreateRollsBackAndLeavesTheObjectUnsaved()
+        Dim name = "Nix " & Tag()
+        Dim customer = SeedCustomer(name)
+        Dim sc = NewContract(customer)
+        ' A service item without EditedBy fails at the server after the contract row was inserted.
+        sc.serviceItems = New List(Of ServiceContract.ServiceItemData) From {
+            New ServiceContract.ServiceItemData With {.id = 2, .EditedDate = CStr(#1/2/2024#)}}
+        Assert.ThrowsAny(Of SqlException)(Sub() sc.Save("tester"))
+        Assert.Equal(0, sc.id)
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM ServiceContract WHERE CustomerID=@c", "c", customer)))
+        Assert.Empty(Mails("New Contract Entry", "Client: " & name & "%"))
+
+        sc.serviceItems(0) = New ServiceContract.ServiceItemData With {.id = 2, .EditedBy = "amy", .EditedDate = CStr(#1/2/2024#)}
+        sc.Save("tester")
+        Assert.Equal({sc.id}, Ids("SELECT ID FROM ServiceContract WHERE CustomerID=@c", "c", customer))
+    End Sub
+
+    <Fact>
+    Public Sub ChecklistsReadBeforeCreateAreStoredUnderTheNewContract()
+        Dim sc = NewContract(SeedCustomer("Chk " & Tag()))
+        sc.checklistNewClientSetup.isSharefileAccountCreated = True
+        sc.checklistNewContractSetup.UpdateItem(7, True, "done")
+        sc.Save("tester")
+        Dim loaded As New ServiceContract(sc.id)
+        Assert.True(loaded.checklistNewClientSetup.isSharefileAccountCreated)
+        Assert.Equal("done", loaded.checklistNewContractSetup.GetItem(7).comments)
+    End Sub
+
+    <Fact>
+    Public Sub SaveInTheCallersTransactionCommitsOrRollsBackWithIt()
+        Dim customer = SeedCustomer("Txn " & Tag())
+        Dim sc = NewContract(customer)
+        InTransaction(Sub(cn, tx) sc.Save("tester", cn, tx))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM ServiceContract WHERE CustomerID=@c", "c", customer)))
+        sc.billTo = "Changed"
+        InTransaction(Sub(cn, tx) sc.Save("tester", cn, tx), commit:=False)
+        Assert.Equal("", Scalar("SELECT BillTo FROM ServiceContract WHERE ID=@id", "id", sc.id))
+    End Sub
+
+    ' SC5
+    <Fact>
+    Public Sub SaveUpdatesTheRowAndQueuesOneChangeNotice()
+        Dim t = Tag()
+        Dim jane = SeedEmployee("Doe", "Jane", "jane" & t & "@x.test")
+        Dim rick = SeedEmployee("Roe", "Rick", "rick" & t & "@x.test")
+        Dim pam = SeedEmployee("Poe", "Pam", "pam" & t & "@x.test")
+        Dim monthly = Insert("ServiceContractBillPeriod", "Name", "Monthly " & t)
+        Dim annual = Insert("ServiceContractBillPeriod", "Name", "Annual " & t)
+        Dim name = "Acme " & t
+        Dim id = SeedContract(SeedCustomer(name), "ContractManagerID", jane, "BillPeriodID", monthly)
+        Put("ContractLoad", "ContractId", id, "ContractSpecialistId", pam)
+
+        Dim sc As New ServiceContract(id)
+        sc.contractManagerID = rick
+        sc.billPeriodID = annual
+        sc.status = "Inactive"
+        sc.Save("tester")
+
+        Assert.Equal($"{rick}|{annual}|Inactive|tester|seed",
+                     Row("SELECT ContractManagerID, BillPeriodID, Status, EditedBy, EnteredBy FROM ServiceContract WHERE ID=@id", "id", id))
+        Dim mail = Assert.Single(Mails("Notification of Changes to Service Contract", "%contract " & name & " - " & id & ":%"))
+        Dim sentTo = CStr(mail(0)).Split(";"c)
+        Assert.Subset(sentTo.ToHashSet(), {"jane", "rick", "pam"}.Select(Function(n) n & t & "@x.test").ToHashSet())
+        Assert.Contains($" Contract Manager changed from 'Doe, Jane - {jane}' to 'Roe, Rick - {rick}'", CStr(mail(1)))
+        Assert.Contains($" Bill Period changed from 'Monthly {t}' to 'Annual {t}'", CStr(mail(1)))
+        Assert.Contains(" Status changed from 'Active' to 'Inactive'", CStr(mail(1)))
+
+        sc.Save("tester")
+        Assert.Single(Mails("Notification of Changes to Service Contract", "%contract " & name & " - " & id & ":%"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateRewritesAssignedListsAndKeepsTheStoredAgencies()
+        Dim id = SeedContract(SeedCustomer("Lin " & Tag()))
+        Put("ContractAgencyMap", "contractId", id, "agencyId", 10)
+        Put("ContractAgencyMap", "contractId", id, "agencyId", 11)
+        Put("ServiceContractSpecialist", "ServiceContractID", id, "EmployeeID", 5)
+        Put("ContractProfileMap", "contractId", id, "profileId", 4)
+        Dim sc As New ServiceContract(id)
+        sc.randomDrugPoolProfileIds = New List(Of Integer)
+        sc.Save("tester")
+        Assert.Equal({10, 11}, Ids("SELECT agencyId FROM ContractAgencyMap WHERE contractId=@id ORDER BY agencyId", "id", id))
+        Assert.Equal({5}, Ids("SELECT EmployeeID FROM ServiceContractSpecialist WHERE ServiceContractID=@id", "id", id))
+        Assert.Empty(Ids("SELECT profileId FROM ContractProfileMap WHERE contractId=@id", "id", id))
+    End Sub
+
+    ' SC6
+    <Fact>
+    Public Sub DeleteRemovesTheContractAndWhatHangsOffIt()
+        Dim t = Tag()
+        Dim other = SeedContract(SeedCustomer("Keep " & t))
+        Dim id = SeedContract(SeedCustomer("Gone " & t))
+        Insert("Driver", "ContractID", other)
+        Insert("Driver", "ContractID", id)
+        Insert("Vehicle", "ContractID", id)
+        Dim contact = Insert("CustomerContact", "ContractID", id)
+        Insert("CustomerContactTask", "ContactID", contact)
+        Dim invoice = Insert("Invoice", "ContractID", id)
+        Insert("InvoiceItems", "InvoiceID", invoice)
+        Insert("InvoiceItems", "InvoiceID", invoice)
+        Put("ServiceContractSpecialist", "ServiceContractID", id, "EmployeeID", 5)
+        Put("ContractServiceMap", "ServiceContractID", id, "ServiceItemID", 2, "EditedBy", "amy", "EditedDate", #1/2/2024#, "Checked", True)
+        Put("ContractAgencyMap", "contractId", id, "agencyId", 10)
+
+        Dim sc As New ServiceContract(id)
+        sc.Delete()
+        Assert.Equal(0, sc.id)
+        For Each query In {"ServiceContract WHERE ID=@id", "Driver WHERE ContractID=@id", "Vehicle WHERE ContractID=@id",
+                "CustomerContact WHERE ContractID=@id", "CustomerContactTask WHERE ContactID=@contact", "Invoice WHERE ContractID=@id",
+                "InvoiceItems WHERE InvoiceID=@invoice", "ServiceContractSpecialist WHERE ServiceContractID=@id",
+                "ContractServiceMap WHERE ServiceContractID=@id", "ContractAgencyMap WHERE contractId=@id"}
+            Assert.Equal(query & ": 0", query & ": " & CInt(Scalar("SELECT COUNT(*) FROM " & query, "id", id, "contact", contact, "invoice", invoice)))
+        Next
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM Driver WHERE ContractID=@id", "id", other)))
+    End Sub
+
+    ' SC7
+    <Fact>
+    Public Sub CountsActiveDriversTrucksAndTrailers()
+        Dim id = SeedContract(SeedCustomer("Cnt " & Tag()))
+        For Each terminated In {CObj(False), CObj(False), CObj(True), DBNull.Value}
+            Insert("Driver", "ContractID", id, "Terminated", terminated)
+        Next
+        Dim tractor = Insert("VehicleType", "Name", "Tractor", "Trailer", False, "TankTrailer", False)
+        Dim trailer = Insert("VehicleType", "Name", "Trailer", "Trailer", True, "TankTrailer", False)
+        Dim tank = Insert("VehicleType", "Name", "Tank", "Trailer", False, "TankTrailer", True)
+        For Each type In {tractor, trailer, tank}
+            Insert("Vehicle", "ContractID", id, "TypeID", type, "NotInService", False)
+        Next
+        Insert("Vehicle", "ContractID", id, "TypeID", trailer, "NotInService", True)
+        Dim sc As New ServiceContract(id)
+        Assert.Equal({2, 3, 2}, {sc.CountActiveDrivers(), sc.CountActiveVehicles_Trucks(), sc.CountActiveVehicles_Trailers()})
+    End Sub
+
+    ' SC8
+    <Fact>
+    Public Sub ListDependentContractsGivesThoseBilledToThisOne()
+        Dim t = Tag()
+        Dim payer = SeedContract(SeedCustomer("Pay " & t))
+        Dim zed = SeedContract(SeedCustomer("Zed " & t), "BillToContractID", payer)
+        Dim ann = SeedContract(SeedCustomer("Ann " & t), "BillToContractID", payer)
+        Dim list = New ServiceContract(payer).ListDependentContracts()
+        Assert.Equal({$"{ann} Ann {t}", $"{zed} Zed {t}"}, list.Select(Function(s) s.id & " " & s.name))
+        Assert.Empty(New ServiceContract().ListDependentContracts())
+    End Sub
+
+    ' SC9
+    <Fact>
+    Public Sub BillPeriodAndStatusListsAreSortedByName()
+        Dim t = Tag()
+        Dim monthly = Insert("ServiceContractBillPeriod", "Name", "Monthly " & t)
+        Dim annual = Insert("ServiceContractBillPeriod", "Name", "Annual " & t)
+        Dim paused = Insert("ServiceContractStatus", "Name", "Paused " & t)
+        Dim open = Insert("ServiceContractStatus", "Name", "Open " & t)
+        Assert.Equal({annual, monthly}, ServiceContractBillPeriod.List().Keys({monthly, annual}))
+        Assert.Equal("Annual " & t, ServiceContractBillPeriod.List()(annual))
+        Assert.Equal({open, paused}, ServiceContractStatus.List().Keys({paused, open}))
+    End Sub
+
+    ' SC10
+    <Fact>
+    Public Sub EventsFollowCreateUpdateAndDelete()
+        Dim t = Tag()
+        Dim name = "Evt " & t
+        Dim sc = NewContract(SeedCustomer(name))
+        sc.contractManagerID = SeedEmployee("Vent", "Val", "val" & t & "@x.test")
+        Dim heard As New List(Of String)
+        Dim onCreate As ServiceContract.DataEventing.CreationEventHandler = Sub(i, n, a) heard.Add($"create {i} {n} {a}")
+        Dim onUpdate As ServiceContract.DataEventing.UpdateEventHandler = Sub(i, n, a) heard.Add($"update {i} {n} {a}")
+        Dim onDelete As ServiceContract.DataEventing.DeletionEventHandler = Sub(i) heard.Add($"delete {i}")
+        AddHandler ServiceContract.DataEventing.Creation, onCreate
+        AddHandler ServiceContract.DataEventing.Update, onUpdate
+        AddHandler ServiceContract.DataEventing.Deletion, onDelete
+        Try
+            sc.Save("tester")
+            Dim id = sc.id
+            sc.status = "Inactive"
+            sc.Save("tester")
+            sc.Delete()
+            Assert.Equal({$"create {id} {name} - {id} True", $"update {id} {name} - {id} False", $"delete {id}"}, heard)
+        Finally
+            RemoveHandler ServiceContract.DataEventing.Creation, onCreate
+            RemoveHandler ServiceContract.DataEventing.Update, onUpdate
+            RemoveHandler ServiceContract.DataEventing.Deletion, onDelete
+        End Try
+    End Sub
+End Class
+
+Friend Module PickListKeys
+    ''' <summary>The keys of a pick-list that are among the given ids, in the list's order.</summary>
+    <Runtime.CompilerServices.Extension>
+    Function Keys(list As OrderedDictionary(Of Integer, String), mine As IEnumerable(Of Integer)) As List(Of Integer)
+        Return list.Select(Function(p) p.Key).Where(Function(k) mine.Contains(k)).ToList()
+    End Function
+End Module
