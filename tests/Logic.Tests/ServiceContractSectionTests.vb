@@ -3,15 +3,13 @@
 ''' connection and transaction.
 ''' </summary>
 Public Class ServiceContractSectionTests
-    Public Sub New()
-        SignIn(1)
-    End Sub
+    Inherits ServiceContractTestBase
 
     ' SC11
     <Fact>
     Public Sub BillingSaverWritesTheBillingColumns()
         Dim t = Tag()
-        Dim annual = Insert("ServiceContractBillPeriod", "Name", "Annual " & t)
+        Dim annual = Seed("ServiceContractBillPeriod", "Name", "Annual " & t)
         Dim id = SeedContract(SeedCustomer("Bil " & t), "SoldByID", 7)
         Dim billing = Blank(New ServiceContractBIllingInformation With {
             .ContractId = id, .billTo = "Acme AP", .billPeriodID = annual, .contractDate = #1/2/2024#, .soldByID = 0})
@@ -132,7 +130,7 @@ Public Class ServiceContractSectionTests
         InTransaction(Sub(cn, tx) specialists._Save(id, "tester", cn, tx))
         Assert.Equal({ann, bob}, New ServiceContract(id).specialistIds.OrderBy(Function(i) i))
         SignIn(bob, "Staff")
-        Assert.Equal({id}, ServiceContract.ListActive().Keys({id}))
+        Assert.Equal({id}, ServiceContract.ListActive().KeysAmong({id}))
     End Sub
 
     <Fact>

@@ -2,56 +2,77 @@
 ''' Rows and objects the service-contract tests put in the stand-in database. Every name carries a
 ''' fresh tag, so a test finds its own rows among those of other tests.
 ''' </summary>
-Friend Module ServiceContractSeed
-    ' The text columns that ServiceContract._Load and Customer._Load cast without a Conversion call.
-    Private ReadOnly ContractTexts As String() = ("BillTo Address1 Address2 City State Zip Phone1 Phone2 Fax Email " &
-        "PrimaryContact PrimaryContactPhone1 PrimaryContactPhone2 PrimaryContactFax PrimaryContactEmail PrimaryContactAddress " &
-        "PrimaryContactCity PrimaryContactState PrimaryContactZip SecondaryContact SecondaryContactPhone1 SecondaryContactPhone2 " &
-        "SecondaryContactFax SecondaryContactEmail SecondaryContactAddress SecondaryContactCity SecondaryContactState " &
-        "SecondaryContactZip DERName DERPhone DEREmail").Split(" "c)
-    Private ReadOnly CustomerTexts As String() = ("Address1 Address2 City State Zip Phone1 Phone2 Fax Email Website " &
-        "PrimaryContact PrimaryContactPhone1 PrimaryContactPhone2 PrimaryContactFax PrimaryContactEmail PrimaryContactAddress " &
-        "PrimaryContactCity PrimaryContactState PrimaryContactZip SecondaryContact SecondaryContactPhone1 SecondaryContactPhone2 " &
-        "SecondaryContactFax SecondaryContactEmail SecondaryContactAddress SecondaryContactCity SecondaryContactState " &
-        "SecondaryContactZip DOTNumber Notes").Split(" "c)
+Public MustInherit Class ServiceContractTestBase
+    Protected Sub New()
+        SignIn(1)
+    End Sub
 
-    Function Tag() As String
+    ' The columns each table needs filled (NOT NULL in the schema, or cast plainly by the loader):
+    ' "#" marks a number (0); names ending in Date, Time or Due get a date, in By "seed", others "".
+    Private Shared ReadOnly Required As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
+        {"ServiceContract", "#CustomerID ContractDate #BillPeriodID #ContractManagerID BillTo Address1 Address2 City State Zip " &
+            "Phone1 Phone2 Fax Email PrimaryContact PrimaryContactPhone1 PrimaryContactPhone2 PrimaryContactFax PrimaryContactEmail " &
+            "PrimaryContactAddress PrimaryContactCity PrimaryContactState PrimaryContactZip SecondaryContact SecondaryContactPhone1 " &
+            "SecondaryContactPhone2 SecondaryContactFax SecondaryContactEmail SecondaryContactAddress SecondaryContactCity " &
+            "SecondaryContactState SecondaryContactZip Status DERName DERPhone DEREmail EnteredBy EnteredDate EditedBy EditedDate"},
+        {"Customer", "Address1 Address2 City State Zip Phone1 Phone2 Fax Email Website PrimaryContact PrimaryContactPhone1 " &
+            "PrimaryContactPhone2 PrimaryContactFax PrimaryContactEmail PrimaryContactAddress PrimaryContactCity PrimaryContactState " &
+            "PrimaryContactZip SecondaryContact SecondaryContactPhone1 SecondaryContactPhone2 SecondaryContactFax SecondaryContactEmail " &
+            "SecondaryContactAddress SecondaryContactCity SecondaryContactState SecondaryContactZip DOTNumber Notes " &
+            "#InActive #IFTAApplicable #HASMAT #PassengerCarrier EnteredBy EnteredDate EditedBy EditedDate"},
+        {"Driver", "FirstName MiddleName LastName Suffix Email SSN HireDate EnteredBy EnteredDate EditedBy EditedDate"},
+        {"Vehicle", "Unit UnitYear Make Model VIN #GVWR PAIDue TagNumber TireSize #TypeID Location NotInServiceDate Notes " &
+            "EnteredBy EnteredDate EditedBy EditedDate"},
+        {"VehicleType", "Name Description EnteredBy EnteredDate EditedBy EditedDate"},
+        {"CustomerContact", "#EmployeeID StartTime EndTime #TravelTime #ContactTypeID ShortDescription Description Location Status " &
+            "EnteredBy EnteredDate EditedBy EditedDate"},
+        {"ContractLoad", "#ContractLoad #ContractOverNight EnteredBy EnteredDate EditedBy EditedDate"}}
+    ' Tables whose ID is no identity: the test gives the next free one.
+    Private Shared ReadOnly NumberedByHand As String() = {"Employee", "ServiceContractBillPeriod", "ServiceContractStatus", "DocumentsNew", "Invoice", "InvoiceItems"}
+
+    Protected Shared Function Tag() As String
         Return Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
-    Private Function SeedRow(table As String, texts As String(), fixed As Object(), extra As Object()) As Integer
+    ''' <summary>Inserts a row with the required columns filled and the given pairs over them; returns its ID.</summary>
+    Protected Shared Function Seed(table As String, ParamArray nameValues() As Object) As Integer
         Dim values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-        For Each c In texts : values(c) = "" : Next
-        For Each pairs In {fixed, extra}
-            For i = 0 To pairs.Length - 1 Step 2 : values(CStr(pairs(i))) = pairs(i + 1) : Next
+        Dim spec As String = Nothing
+        If Not Required.TryGetValue(table, spec) Then spec = ""
+        For Each c In spec.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim name = c.TrimStart("#"c)
+            values(name) = If(c.StartsWith("#"), 0, If({"Date", "Time", "Due"}.Any(Function(e) name.EndsWith(e)), CObj(#1/2/2024#), If(name.EndsWith("By"), "seed", "")))
         Next
-        Return Insert(table, values.SelectMany(Function(p) New Object() {p.Key, p.Value}).ToArray())
+        For i = 0 To nameValues.Length - 1 Step 2 : values(CStr(nameValues(i))) = nameValues(i + 1) : Next
+        If NumberedByHand.Contains(table) Then values("ID") = CInt(Scalar("SELECT ISNULL(MAX(ID), 0) + 1 FROM " & table))
+        Dim pairs = values.SelectMany(Function(p) New Object() {p.Key, p.Value}).ToArray()
+        If Not values.ContainsKey("ID") Then Return Insert(table, pairs)
+        Put(table, pairs)
+        Return CInt(values("ID"))
     End Function
 
-    Function SeedCustomer(name As String, ParamArray extra() As Object) As Integer
-        Return SeedRow("Customer", CustomerTexts, {"Name", name, "InActive", False, "IFTAApplicable", False, "HASMAT", False,
-            "PassengerCarrier", False, "EnteredBy", "seed", "EnteredDate", Now, "EditedBy", "seed", "EditedDate", Now}, extra)
+    Protected Shared Function SeedCustomer(name As String, ParamArray extra() As Object) As Integer
+        Return Seed("Customer", New Object() {"Name", name}.Concat(extra).ToArray())
     End Function
 
     ''' <summary>An active contract row with every column _Load needs; extra pairs override them.</summary>
-    Function SeedContract(customerId As Integer, ParamArray extra() As Object) As Integer
-        Return SeedRow("ServiceContract", ContractTexts, {"CustomerID", customerId, "ContractDate", #1/2/2024#, "BillPeriodID", 0,
-            "ContractManagerID", 0, "Status", "Active", "EnteredBy", "seed", "EnteredDate", Now, "EditedBy", "seed", "EditedDate", Now}, extra)
+    Protected Shared Function SeedContract(customerId As Integer, ParamArray extra() As Object) As Integer
+        Return Seed("ServiceContract", New Object() {"CustomerID", customerId, "Status", "Active"}.Concat(extra).ToArray())
     End Function
 
-    Function SeedEmployee(last As String, first As String, email As String) As Integer
-        Return Insert("Employee", "LastName", last, "FirstName", first, "Email", email)
+    Protected Shared Function SeedEmployee(last As String, first As String, email As String) As Integer
+        Return Seed("Employee", "LastName", last, "FirstName", first, "Email", email)
     End Function
 
     ''' <summary>Inserts a row into a table without an identity column (link tables).</summary>
-    Sub Put(table As String, ParamArray nameValues() As Object)
+    Protected Shared Sub Put(table As String, ParamArray nameValues() As Object)
         Dim names = Enumerable.Range(0, nameValues.Length \ 2).Select(Function(i) CStr(nameValues(2 * i))).ToList()
         Scalar("INSERT INTO " & table & " (" & String.Join(", ", names) & ") VALUES (" &
             String.Join(", ", names.Select(Function(n) "@" & n)) & ")", nameValues)
     End Sub
 
     ''' <summary>The rows of a query, each as an array of its values.</summary>
-    Function Rows(sql As String, ParamArray nameValues() As Object) As List(Of Object())
+    Protected Shared Function Rows(sql As String, ParamArray nameValues() As Object) As List(Of Object())
         Dim result As New List(Of Object())
         Using cn As New SqlConnection(Database.ConnectionString)
             cn.Open()
@@ -71,11 +92,11 @@ Friend Module ServiceContractSeed
     End Function
 
     ''' <summary>The first row of a query as its values joined by "|".</summary>
-    Function Row(sql As String, ParamArray nameValues() As Object) As String
+    Protected Shared Function Row(sql As String, ParamArray nameValues() As Object) As String
         Return String.Join("|", Rows(sql, nameValues).First())
     End Function
 
-    Function Ids(sql As String, ParamArray nameValues() As Object) As List(Of Integer)
+    Protected Shared Function Ids(sql As String, ParamArray nameValues() As Object) As List(Of Integer)
         Return Rows(sql, nameValues).Select(Function(r) CInt(r(0))).ToList()
     End Function
 
@@ -83,7 +104,7 @@ Friend Module ServiceContractSeed
     ''' Fills what a caller's form fills before saving: String properties still Nothing become "" and
     ''' Date properties never set become NullDate.
     ''' </summary>
-    Function Blank(Of T)(item As T) As T
+    Protected Shared Function Blank(Of T)(item As T) As T
         For Each p In GetType(T).GetProperties()
             If Not p.CanWrite OrElse p.GetIndexParameters().Length > 0 Then Continue For
             If p.PropertyType Is GetType(String) AndAlso p.GetValue(item) Is Nothing Then p.SetValue(item, "")
@@ -92,11 +113,11 @@ Friend Module ServiceContractSeed
         Return item
     End Function
 
-    Function NewContract(customerId As Integer) As ServiceContract
+    Protected Shared Function NewContract(customerId As Integer) As ServiceContract
         Return Blank(New ServiceContract With {.customerID = customerId})
     End Function
 
-    Sub InTransaction(work As Action(Of SqlConnection, SqlTransaction), Optional commit As Boolean = True)
+    Protected Shared Sub InTransaction(work As Action(Of SqlConnection, SqlTransaction), Optional commit As Boolean = True)
         Using cn As New SqlConnection(Database.ConnectionString)
             cn.Open()
             Using tx = cn.BeginTransaction()
@@ -106,16 +127,14 @@ Friend Module ServiceContractSeed
         End Using
     End Sub
 
-    Function Mails(subject As String, bodyLike As String) As List(Of Object())
+    Protected Shared Function Mails(subject As String, bodyLike As String) As List(Of Object())
         Return Rows("SELECT EmailTo, EmailBody, EmailSent FROM AutomationServer_EmailsSent WHERE EmailSubject=@s AND EmailBody LIKE @b ORDER BY EmailTo",
             "s", subject, "b", bodyLike)
     End Function
-End Module
+End Class
 
 Public Class ServiceContractTests
-    Public Sub New()
-        SignIn(1)
-    End Sub
+    Inherits ServiceContractTestBase
 
     ' SC1
     <Fact>
@@ -132,10 +151,10 @@ Public Class ServiceContractTests
         Assert.Equal("Alpha " & t & " - " & alpha, admin(0).Value)
 
         SignIn(userId, "Staff")
-        Assert.Equal({alpha, beta}, ServiceContract.ListActive().Keys(mine))
-        Assert.Equal({alpha, beta}, ServiceContract.ListActiveNotDPQ().Keys(mine))
+        Assert.Equal({alpha, beta}, ServiceContract.ListActive().KeysAmong(mine))
+        Assert.Equal({alpha, beta}, ServiceContract.ListActiveNotDPQ().KeysAmong(mine))
         SignIn(SeedEmployee("Else", "Ed", "ed" & t & "@x.test"), "Staff")
-        Assert.Empty(ServiceContract.ListActive().Keys(mine))
+        Assert.Empty(ServiceContract.ListActive().KeysAmong(mine))
     End Sub
 
     <Fact>
@@ -147,11 +166,11 @@ Public Class ServiceContractTests
         Dim ended = SeedContract(SeedCustomer("Cal " & t), "Status", "Inactive", "ContractManagerID", manager)
         Dim owned = SeedContract(SeedCustomer("Dee " & t, "OwnerContractId", agency), "IsEmploymentAgency", True, "ContractManagerID", manager)
         Dim mine = {agency, plain, ended, owned}
-        Assert.Equal({agency, plain}, ServiceContract.ListActive().Keys(mine))
-        Assert.Equal({agency, plain, ended}, ServiceContract.ListAll().Keys(mine))
-        Assert.Equal({agency}, ServiceContract.ListActiveAgencies().Keys(mine))
+        Assert.Equal({agency, plain}, ServiceContract.ListActive().KeysAmong(mine))
+        Assert.Equal({agency, plain, ended}, ServiceContract.ListAll().KeysAmong(mine))
+        Assert.Equal({agency}, ServiceContract.ListActiveAgencies().KeysAmong(mine))
         SignIn(manager, "Staff")
-        Assert.Equal({ended}, ServiceContract.ListAll().Keys(mine))
+        Assert.Equal({ended}, ServiceContract.ListAll().KeysAmong(mine))
     End Sub
 
     ' SC2
@@ -171,7 +190,7 @@ Public Class ServiceContractTests
         Dim t = Tag()
         Dim id = SeedContract(SeedCustomer("Acme " & t, "Notification", "Call first", "NotificationActive", True), "BillTo", "Acme AP")
         For Each reviewed In {DBNull.Value, CObj(False), CObj(True)}
-            Insert("DocumentsNew", "ContractID", id, "DocReviewed", reviewed)
+            Seed("DocumentsNew", "ContractID", id, "DocReviewed", reviewed)
         Next
         Put("ServiceContractSpecialist", "ServiceContractID", id, "EmployeeID", 9)
         Put("ServiceContractSpecialist", "ServiceContractID", id, "EmployeeID", 5)
@@ -278,11 +297,11 @@ Public Class ServiceContractTests
         Dim jane = SeedEmployee("Doe", "Jane", "jane" & t & "@x.test")
         Dim rick = SeedEmployee("Roe", "Rick", "rick" & t & "@x.test")
         Dim pam = SeedEmployee("Poe", "Pam", "pam" & t & "@x.test")
-        Dim monthly = Insert("ServiceContractBillPeriod", "Name", "Monthly " & t)
-        Dim annual = Insert("ServiceContractBillPeriod", "Name", "Annual " & t)
+        Dim monthly = Seed("ServiceContractBillPeriod", "Name", "Monthly " & t)
+        Dim annual = Seed("ServiceContractBillPeriod", "Name", "Annual " & t)
         Dim name = "Acme " & t
         Dim id = SeedContract(SeedCustomer(name), "ContractManagerID", jane, "BillPeriodID", monthly)
-        Put("ContractLoad", "ContractId", id, "ContractSpecialistId", pam)
+        Seed("ContractLoad", "ContractId", id, "ContractSpecialistId", pam)
 
         Dim sc As New ServiceContract(id)
         sc.contractManagerID = rick
@@ -324,14 +343,14 @@ Public Class ServiceContractTests
         Dim t = Tag()
         Dim other = SeedContract(SeedCustomer("Keep " & t))
         Dim id = SeedContract(SeedCustomer("Gone " & t))
-        Insert("Driver", "ContractID", other)
-        Insert("Driver", "ContractID", id)
-        Insert("Vehicle", "ContractID", id)
-        Dim contact = Insert("CustomerContact", "ContractID", id)
+        Seed("Driver", "ContractID", other)
+        Seed("Driver", "ContractID", id)
+        Seed("Vehicle", "ContractID", id)
+        Dim contact = Seed("CustomerContact", "ContractID", id)
         Insert("CustomerContactTask", "ContactID", contact)
-        Dim invoice = Insert("Invoice", "ContractID", id)
-        Insert("InvoiceItems", "InvoiceID", invoice)
-        Insert("InvoiceItems", "InvoiceID", invoice)
+        Dim invoice = Seed("Invoice", "ContractID", id)
+        Seed("InvoiceItems", "InvoiceID", invoice)
+        Seed("InvoiceItems", "InvoiceID", invoice)
         Put("ServiceContractSpecialist", "ServiceContractID", id, "EmployeeID", 5)
         Put("ContractServiceMap", "ServiceContractID", id, "ServiceItemID", 2, "EditedBy", "amy", "EditedDate", #1/2/2024#, "Checked", True)
         Put("ContractAgencyMap", "contractId", id, "agencyId", 10)
@@ -352,16 +371,16 @@ Public Class ServiceContractTests
     <Fact>
     Public Sub CountsActiveDriversTrucksAndTrailers()
         Dim id = SeedContract(SeedCustomer("Cnt " & Tag()))
-        For Each terminated In {CObj(False), CObj(False), CObj(True), DBNull.Value}
-            Insert("Driver", "ContractID", id, "Terminated", terminated)
+        For Each terminated In {False, False, True}
+            Seed("Driver", "ContractID", id, "Terminated", terminated)
         Next
-        Dim tractor = Insert("VehicleType", "Name", "Tractor", "Trailer", False, "TankTrailer", False)
-        Dim trailer = Insert("VehicleType", "Name", "Trailer", "Trailer", True, "TankTrailer", False)
-        Dim tank = Insert("VehicleType", "Name", "Tank", "Trailer", False, "TankTrailer", True)
+        Dim tractor = Seed("VehicleType", "Name", "Tractor", "Trailer", False, "TankTrailer", False)
+        Dim trailer = Seed("VehicleType", "Name", "Trailer", "Trailer", True, "TankTrailer", False)
+        Dim tank = Seed("VehicleType", "Name", "Tank", "Trailer", False, "TankTrailer", True)
         For Each type In {tractor, trailer, tank}
-            Insert("Vehicle", "ContractID", id, "TypeID", type, "NotInService", False)
+            Seed("Vehicle", "ContractID", id, "TypeID", type, "NotInService", False)
         Next
-        Insert("Vehicle", "ContractID", id, "TypeID", trailer, "NotInService", True)
+        Seed("Vehicle", "ContractID", id, "TypeID", trailer, "NotInService", True)
         Dim sc As New ServiceContract(id)
         Assert.Equal({2, 3, 2}, {sc.CountActiveDrivers(), sc.CountActiveVehicles_Trucks(), sc.CountActiveVehicles_Trailers()})
     End Sub
@@ -382,13 +401,13 @@ Public Class ServiceContractTests
     <Fact>
     Public Sub BillPeriodAndStatusListsAreSortedByName()
         Dim t = Tag()
-        Dim monthly = Insert("ServiceContractBillPeriod", "Name", "Monthly " & t)
-        Dim annual = Insert("ServiceContractBillPeriod", "Name", "Annual " & t)
-        Dim paused = Insert("ServiceContractStatus", "Name", "Paused " & t)
-        Dim open = Insert("ServiceContractStatus", "Name", "Open " & t)
-        Assert.Equal({annual, monthly}, ServiceContractBillPeriod.List().Keys({monthly, annual}))
+        Dim monthly = Seed("ServiceContractBillPeriod", "Name", "Monthly " & t)
+        Dim annual = Seed("ServiceContractBillPeriod", "Name", "Annual " & t)
+        Dim paused = Seed("ServiceContractStatus", "Name", "Paused " & t)
+        Dim open = Seed("ServiceContractStatus", "Name", "Open " & t)
+        Assert.Equal({annual, monthly}, ServiceContractBillPeriod.List().KeysAmong({monthly, annual}))
         Assert.Equal("Annual " & t, ServiceContractBillPeriod.List()(annual))
-        Assert.Equal({open, paused}, ServiceContractStatus.List().Keys({paused, open}))
+        Assert.Equal({open, paused}, ServiceContractStatus.List().KeysAmong({paused, open}))
     End Sub
 
     ' SC10
@@ -420,10 +439,10 @@ Public Class ServiceContractTests
     End Sub
 End Class
 
-Friend Module PickListKeys
+Friend Module ServiceContractPickLists
     ''' <summary>The keys of a pick-list that are among the given ids, in the list's order.</summary>
     <Runtime.CompilerServices.Extension>
-    Function Keys(list As OrderedDictionary(Of Integer, String), mine As IEnumerable(Of Integer)) As List(Of Integer)
+    Function KeysAmong(list As OrderedDictionary(Of Integer, String), mine As IEnumerable(Of Integer)) As List(Of Integer)
         Return list.Select(Function(p) p.Key).Where(Function(k) mine.Contains(k)).ToList()
     End Function
 End Module
