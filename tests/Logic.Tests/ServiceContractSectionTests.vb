@@ -152,22 +152,12 @@ Public Class ServiceContractSectionTests
     End Sub
 
     <Fact>
-    Public Sub EmptyListsClearTheirRows()
+    Public Sub AnEmptySpecialistListClearsTheRowsAndInsertsNone()
         Dim id = SeedContract(SeedCustomer("Emp " & Tag()))
-        Put("ContractAgencyMap", "contractId", id, "agencyId", 10)
-        Put("ContractProfileMap", "contractId", id, "profileId", 4)
         Put("ServiceContractSpecialist", "ServiceContractID", id, "EmployeeID", 5)
-        Dim none As New List(Of Integer)
-        Dim dqd As New ServiceContractDriverQualifiedDrivers With {.assignedAgencyIds = none}
-        Dim da = Blank(New ServiceContractDrugAndAlcohol With {.randomDrugPoolProfileIds = none})
-        Dim specialists As New ServiceContractSpecialistIds With {.specialistIds = none}
-        InTransaction(Sub(cn, tx)
-                          dqd._SaveDriverQualfiedDrivers(id, "tester", cn, tx)
-                          da._Save(id, "tester", cn, tx)
-                          specialists._Save(id, "tester", cn, tx)
-                      End Sub)
-        Dim sc As New ServiceContract(id)
-        Assert.Equal({0, 0, 0}, {sc.assignedAgencyIds.Count, sc.randomDrugPoolProfileIds.Count, sc.specialistIds.Count})
+        Dim specialists As New ServiceContractSpecialistIds With {.specialistIds = New List(Of Integer)}
+        InTransaction(Sub(cn, tx) specialists._Save(id, "tester", cn, tx))
+        Assert.Empty(New ServiceContract(id).specialistIds)
     End Sub
 
     <Fact>

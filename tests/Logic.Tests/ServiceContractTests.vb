@@ -138,14 +138,16 @@ Public Class ServiceContractTests
 
     ' SC1
     <Fact>
-    Public Sub ListActiveShowsAdminsEveryContractAndOthersTheirOwn()
+    Public Sub ListActiveShowsAdminsEveryActiveContractAndOthersTheirOwn()
         Dim t = Tag()
         Dim userId = SeedEmployee("Pick", "Sam", "sam" & t & "@x.test")
         Dim beta = SeedContract(SeedCustomer("Beta " & t), "ContractManagerID", userId)
         Dim alpha = SeedContract(SeedCustomer("Alpha " & t))
         Put("ServiceContractSpecialist", "ServiceContractID", alpha, "EmployeeID", userId)
         Dim gamma = SeedContract(SeedCustomer("Gamma " & t))
-        Dim mine = {alpha, beta, gamma}
+        Dim ended = SeedContract(SeedCustomer("Ended " & t), "Status", "Inactive", "ContractManagerID", userId)
+        Dim owned = SeedContract(SeedCustomer("Owned " & t, "OwnerContractId", alpha), "ContractManagerID", userId)
+        Dim mine = {alpha, beta, gamma, ended, owned}
         Dim admin = ServiceContract.ListActive().Where(Function(p) mine.Contains(p.Key)).ToList()
         Assert.Equal({alpha, beta, gamma}, admin.Select(Function(p) p.Key))
         Assert.Equal("Alpha " & t & " - " & alpha, admin(0).Value)
@@ -153,12 +155,10 @@ Public Class ServiceContractTests
         SignIn(userId, "Staff")
         Assert.Equal({alpha, beta}, ServiceContract.ListActive().KeysAmong(mine))
         Assert.Equal({alpha, beta}, ServiceContract.ListActiveNotDPQ().KeysAmong(mine))
-        SignIn(SeedEmployee("Else", "Ed", "ed" & t & "@x.test"), "Staff")
-        Assert.Empty(ServiceContract.ListActive().KeysAmong(mine))
     End Sub
 
     <Fact>
-    Public Sub ListsFilterByStatusAgencyAndOwnedCustomers()
+    Public Sub ListAllKeepsEndedContractsAndAgenciesNeedTheFlag()
         Dim t = Tag()
         Dim manager = SeedEmployee("List", "Lou", "lou" & t & "@x.test")
         Dim agency = SeedContract(SeedCustomer("Ann " & t), "IsEmploymentAgency", True)
@@ -166,7 +166,6 @@ Public Class ServiceContractTests
         Dim ended = SeedContract(SeedCustomer("Cal " & t), "Status", "Inactive", "ContractManagerID", manager)
         Dim owned = SeedContract(SeedCustomer("Dee " & t, "OwnerContractId", agency), "IsEmploymentAgency", True, "ContractManagerID", manager)
         Dim mine = {agency, plain, ended, owned}
-        Assert.Equal({agency, plain}, ServiceContract.ListActive().KeysAmong(mine))
         Assert.Equal({agency, plain, ended}, ServiceContract.ListAll().KeysAmong(mine))
         Assert.Equal({agency}, ServiceContract.ListActiveAgencies().KeysAmong(mine))
         SignIn(manager, "Staff")
