@@ -7,7 +7,6 @@ Public Class DriverAccountTests
     ''' "#APPLICANTNAME# for #CUSTOMERNAME#"), then puts the Company columns back.
     ''' </summary>
     Private Shared Sub WithSubmittedMail(action As Action)
-        Connect()
         Dim fromId = CInt(Scalar("INSERT INTO CompanyEmails (id, Address) SELECT ISNULL(MAX(id), 0) + 1, 'apps@example.com' FROM CompanyEmails;
             SELECT MAX(id) FROM CompanyEmails"))
         Dim saved = {Scalar("SELECT emailWebAppSubmittedFromId FROM Company"), Scalar("SELECT emailWebAppSubmittedSubject FROM Company"),
@@ -26,7 +25,6 @@ Public Class DriverAccountTests
 
     <Fact>
     Public Sub CreateAndSaveWriteTheAccount()
-        Connect()
         Dim a = NewAccount("Ann", "Lee")
         Assert.True(a.id > 0)
         Assert.Equal(1, Count("SELECT COUNT(*) FROM web_DriverAccount WHERE id=@id AND email=@e AND nameLast='Lee' AND dateCreated IS NOT NULL AND dateLastLogin IS NULL AND passwordHash IS NULL", "id", a.id, "e", a.email))
@@ -38,7 +36,6 @@ Public Class DriverAccountTests
 
     <Fact>
     Public Sub LoadByIdOrEmail()
-        Connect()
         Dim a = NewAccount("Ann", "Lee")
         a.nameSuffix = "Jr"
         a.Update()
@@ -52,7 +49,6 @@ Public Class DriverAccountTests
 
     <Fact>
     Public Sub LogInStampsTheAccountAndLogsTheLogin()
-        Connect()
         Dim a = NewAccount("Ann", "Lee")
         a.ChangePassword("S3cret!")
 
@@ -64,7 +60,6 @@ Public Class DriverAccountTests
 
     <Fact>
     Public Sub ChangePasswordStoresSaltAndHashAndDropsDriverResets()
-        Connect()
         Dim a = NewAccount("Ann", "Lee")
         For Each type In {"DriverAccount", "ClientAccount"}
             Scalar("INSERT INTO web_PasswordReset (dateCreated, accountType, accountId, code) VALUES (GETDATE(), @t, @id, @c)", "t", type, "id", a.id, "c", Unique(type))
@@ -81,7 +76,6 @@ Public Class DriverAccountTests
 
     <Fact>
     Public Sub AccountRefusesAKnownEmailAWrongPasswordAndUnknownAccounts()
-        Connect()
         Dim a = NewAccount("Ann", "Lee")
         a.ChangePassword("S3cret!")
         Dim twin As New DriverAccount With {.nameFirst = "Jo", .nameMiddle = "", .nameLast = "Doe", .nameSuffix = "", .email = a.email, .phone = ""}
@@ -99,7 +93,6 @@ Public Class DriverAccountTests
 
     <Fact>
     Public Sub LoadApplicationWithClientAndLicence()
-        Connect()
         Dim appId = NewApplication(NewAccount("Ann", "Lee").id, NewContract("Acme"), "submitted")
         Scalar("INSERT INTO web_DriverApplicationLicenses (appId, Endorsements) VALUES (@id, 'CDL-A')", "id", appId)
 
@@ -115,7 +108,6 @@ Public Class DriverAccountTests
 
     <Fact>
     Public Sub LatestApplicationForAnAccountAndContract()
-        Connect()
         Dim accountId = NewAccount("Ann", "Lee").id, contractId = NewContract("Acme")
         NewApplication(accountId, contractId, "submitted", #1/1/2020#)
         Dim february = NewApplication(accountId, contractId, "incomplete", #2/1/2020#)
@@ -129,7 +121,6 @@ Public Class DriverAccountTests
 
     <Fact>
     Public Sub ApplicationIdsAndContractsMustExist()
-        Connect()
         Dim accountId = NewAccount("Ann", "Lee").id
         Dim inactive = NewContract("Acme")
         Scalar("UPDATE ServiceContract SET Status='Inactive' WHERE ID=@id", "id", inactive)
@@ -144,7 +135,6 @@ Public Class DriverAccountTests
 
     <Fact>
     Public Sub StartApplicationLinksItToTheOneItReplaces()
-        Connect()
         Dim accountId = NewAccount("Ann", "Lee").id, contractId = NewContract("Acme")
         Dim first As New DriverApplicationSummary(accountId, contractId)
         first.Create("x")
@@ -160,7 +150,6 @@ Public Class DriverAccountTests
 
     <Fact>
     Public Sub UpdateApplicationSavesPageAndStatusAndLogsTheChange()
-        Connect()
         Dim appId = NewApplication(NewAccount("Ann", "Lee").id, NewContract("Acme"), "submitted")
         Dim s As New DriverApplicationSummary(appId)
         s.status = "in review"
@@ -246,7 +235,6 @@ Public Class DriverAccountTests
 
     <Fact>
     Public Sub RejectAndDeleteOnlyChangeTheStatus()
-        Connect()
         Dim accountId = NewAccount("Ann", "Lee").id, contractId = NewContract("Acme")
         Dim rejected = NewApplication(accountId, contractId, "submitted"), deleted = NewApplication(accountId, contractId, "submitted")
         Dim s As New DriverApplicationSummary(rejected)
@@ -259,7 +247,6 @@ Public Class DriverAccountTests
 
     <Fact>
     Public Sub TransferLoadsSavesItsPageAndCompletes()
-        Connect()
         Dim ids = MovedDriver()
         Dim appId = ids(1)
         Dim xferId = CInt(Scalar("SELECT id FROM web_DriverMoveApplication WHERE appId=@id", "id", appId))

@@ -52,7 +52,6 @@ Public MustInherit Class DriverTestData
 
     ''' <summary>Runs action with CompanySettings' cached e-mail templates set, then puts them back.</summary>
     Protected Shared Sub WithTemplates(action As Action, Optional dpqSend As Boolean = False)
-        Connect()
         Dim cs = CompanySettings.LoadCached
         Dim saved = {cs.emailNewDriverSubject, cs.emailNewDriverBody, cs.emailReassignDriverBody, cs.dpqCompleteEmailBody}
         Dim savedSend = cs.dpqCompleteSendEmail
@@ -117,7 +116,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub CreateSavesTheDriverWithIssuesMailAndEvent()
-        Connect()
         Dim contractId = NewContract("Acme")
         Dim d = NewDriver(contractId, "Ann", "B", "Lee")
         Dim got As Object() = Nothing
@@ -140,7 +138,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub LoadReadsTheRowAndItsProfiles()
-        Connect()
         Dim d = NewDriver(NewContract("Acme"), "Ann", "B", "Lee")
         d.profileIds = New List(Of Integer) From {3, 5}
         WithTemplates(Sub() d.Create("tester", 1))
@@ -155,7 +152,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub UpdateStampsLogsAndKeepsIssuesUnique()
-        Connect()
         Dim created = NewDriver(NewContract("Acme"), "Ann", "B", "Lee")
         WithTemplates(Sub() created.Create("tester", 1))
         Dim d As New Driver(created.id)
@@ -182,7 +178,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub DeleteRemovesOnlyTheDriverRow()
-        Connect()
         Dim d = DriverWithRecords(NewContract("Acme"))
         Dim deleted = 0
         Dim h As Driver.DataEventing.DeletionEventHandler = Sub(i) deleted = i
@@ -200,7 +195,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub ListForContractIsSortedByFullName()
-        Connect()
         Dim contractId = NewContract("Acme")
         Dim lee = NewDriver(contractId, "Ann", "B", "Lee"), doe = NewDriver(contractId, "Jo", "", "Doe")
         WithTemplates(Sub()
@@ -217,7 +211,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub MoveRepointsDriverNotesTrainingAndStartsATransfer()
-        Connect()
         Dim ids = MovedDriver()
         Dim driverId = ids(0), appId = ids(1), c1 = ids(2), c2 = ids(3)
 
@@ -236,7 +229,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub MoveStartsATransferOnlyWithAWebApplicationAndSendEmail()
-        Connect()
         Dim noApp = MovedDriver(withApp:=False)
         Assert.Equal(noApp(3), CInt(Scalar("SELECT ContractID FROM Driver WHERE ID=@id", "id", noApp(0))))
         Assert.Equal(0, Count("SELECT COUNT(*) FROM web_DriverMoveApplication WHERE driverId=@id", "id", noApp(0)))
@@ -249,7 +241,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub CopyToContractCopiesDriverNotesAndTraining()
-        Connect()
         Dim d = DriverWithRecords(NewContract("Acme"))
         Dim target = NewContract("Gamma")
         Dim newId = 0
@@ -264,7 +255,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub IsDuplicateForContractMatchesNamesOnTheSameContract()
-        Connect()
         Dim contractId = NewContract("Acme")
         Dim a = NewDriver(contractId, "Ann", "B", "Lee"), b = NewDriver(contractId, "Ann", "", "Lee")
         WithTemplates(Sub()
@@ -279,7 +269,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub DuplicateCheckMatchesDlButNotEmptyDlOrBlankSsn()
-        Connect()
         Dim contractId = NewContract("Acme")
         Dim drivers = {NewDriver(contractId, "Ann", "", "Lee"), NewDriver(contractId, "Jo", "", "Doe"),
                        NewDriver(contractId, "Max", "", "Roe"), NewDriver(contractId, "Sue", "", "Poe")}
@@ -305,7 +294,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub DerivedInformationComesFromTestsAndTheClient()
-        Connect()
         Dim contractId = NewContract("Tank Co", tanker:=True)
         Dim d = NewDriver(contractId, "Ann", "B", "Lee")
         d.ssn = Unique("")
@@ -326,7 +314,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub IssuesFollowLicenceExperienceAndTankerClient()
-        Connect()
         Dim contractId = NewContract("Tank Co", tanker:=True)
         Dim cdl = NewDriver(contractId, "Ann", "B", "Lee")
         cdl.cdl = True : cdl.cdlExperience = 0.5 : cdl.cdlSuspended = True
@@ -356,7 +343,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub PrequalificationBillsOnceAndStampsSteps()
-        Connect()
         InsertFilled("ContactTaskType", "Description QBItemName", "Name", "DPQ", "DriverPreQual", True, "BillableAmount", 0)
         Dim d = NewDriver(NewContract("Acme"), "Ann", "B", "Lee")
         d.preQual = True : d.dpqMVRCompleted = True
@@ -381,7 +367,6 @@ Public Class DriverTests
 
     <Fact>
     Public Sub CompletionMailGoesOnceWhenPrequalificationCompletes()
-        Connect()
         Dim address = Unique("apps") & "@example.com"
         Dim d = NewDriver(NewContract("Acme", submissionEmail:=address), "Ann", "B", "Lee")
         Dim mails = "SELECT COUNT(*) FROM AutomationServer_EmailsSent WHERE EmailTo=@to AND EmailBody='Lee, Ann B  done'"
