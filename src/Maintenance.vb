@@ -237,6 +237,8 @@ Public Class Issue
         _enteredDate = dReader("EnteredDate")
         _editedBy = dReader("EditedBy")
         _editedDate = dReader("EditedDate")
+        AUTO_Item = Conversion.ToString(dReader("AUTO_Item"))
+        AUTO_Date = Conversion.ToDate(dReader("AUTO_Date"))
     End Sub
 End Class
 

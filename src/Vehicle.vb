@@ -268,9 +268,10 @@ Public Class Vehicle
     End Sub
 
     Public Sub Update(modifiedBy As String)
-        ' The old copy must be read before _Save overwrites the row. This constructor throws if
-        ' the row was deleted meanwhile.
+        ' The old copy, with its schedule links, must be read before _Save overwrites them. This
+        ' constructor throws if the row was deleted meanwhile.
         Dim old As New Vehicle(_id)
+        old.selectedMaintenanceScheduleIds = New List(Of Integer)(old.selectedMaintenanceScheduleIds)
         _Save(modifiedBy)
         _LogChangesFrom(old, modifiedBy)
         _AddIssues()
@@ -365,9 +366,9 @@ Public Class Vehicle
         makeID = Conversion.ToInteger(dReader("MakeID"))
         tireSizeID = Conversion.ToInteger(dReader("TireSizeID"))
         docLeaseAgreement = Conversion.ToBoolean(dReader("DocLeaseAgreement"))
-        tireSize1 = Conversion.ToInteger(dReader("TireSize1"))
-        tireSize2 = Conversion.ToInteger(dReader("TireSize2"))
-        tireSize3 = Conversion.ToInteger(dReader("TireSize3"))
+        tireSize1 = Conversion.ToString(dReader("TireSize1"))
+        tireSize2 = Conversion.ToString(dReader("TireSize2"))
+        tireSize3 = Conversion.ToString(dReader("TireSize3"))
         tireSizeMM = Conversion.ToBoolean(dReader("TireSizeMM"))
         otherDateEnabled = Conversion.ToBoolean(dReader("OtherDateEnabled"))
         otherDateDesc = Conversion.ToString(dReader("OtherDateDesc"))
@@ -676,7 +677,7 @@ Public Class Vehicle
     End Sub
 
     ''' <summary>
-    ''' Replaces the vehicle's links with _selectedMaintenanceScheduleIds inside the caller's
+    ''' Replaces the vehicle's links with selectedMaintenanceScheduleIds inside the caller's
     ''' transaction. Every stored link is deleted first, then one row is inserted per list entry, so
     ''' an entry listed twice is inserted twice.
     ''' </summary>
@@ -692,7 +693,7 @@ Public Class Vehicle
 
         cmd.CommandText = "INSERT INTO VehicleMaintenanceSchedules (vehicleId, scheduleId) 
             VALUES (@vehicleId, @scheduleId)"
-        For Each schedule In _selectedMaintenanceScheduleIds
+        For Each schedule In selectedMaintenanceScheduleIds
             cmd.Parameters("scheduleId").Value = schedule
             cmd.ExecuteNonQuery()
         Next

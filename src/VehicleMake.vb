@@ -90,7 +90,7 @@ Public Class VehicleMake
             If dReader.Read() Then
                 _Load(dReader)
             Else
-                Throw New ArgumentOutOfRangeException("typeId", "Cannot find specified vehicle make.")
+                Throw New ArgumentOutOfRangeException("makeId", "Cannot find specified vehicle make.")
             End If
         End Using
     End Sub
