@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issues, automatic issues and safety scores (DA12-DA14), on contract numbers of their own (9101x).
+''' Issues, automatic issues and safety scores (DA12-DA14), on contract numbers of their own (91xxx).
 ''' </summary>
 Public Class IssueTests
     <Fact>
@@ -28,17 +28,15 @@ Public Class IssueTests
     <Fact>
     Public Sub IssuePickListsOrderCategoriesAndPrioritiesByIdAndStatusesByName()
         Connect()
-        Dim vehicle = Insert("IssueCategory", "Name", "Vehicle DA12")
-        Dim driver = Insert("IssueCategory", "Name", "Driver DA12")
-        Dim urgent = Insert("IssuePriority", "Name", "Urgent DA12")
-        Dim low = Insert("IssuePriority", "Name", "Low DA12")
-        Dim open = Insert("IssueStatus", "Name", "Open DA12")
-        Dim closed = Insert("IssueStatus", "Name", "Closed DA12")
+        ' Each list gets its rows in the reverse of the order it must give them back.
+        Dim categories = AddPickListRows("IssueCategory", "Driver DA12", "Vehicle DA12")
+        Dim priorities = AddPickListRows("IssuePriority", "Low DA12", "Urgent DA12")
+        Dim statuses = AddPickListRows("IssueStatus", "Closed DA12", "Open DA12")
 
-        Assert.Equal({vehicle, driver}, Mine(IssueCategory.List(), "DA12"))
-        Assert.Equal({urgent, low}, Mine(IssuePriority.List(), "DA12"))
-        Assert.Equal({closed, open}, Mine(IssueStatus.List(), "DA12"))
-        Assert.Equal("Driver DA12", IssueCategory.List()(driver))
+        Assert.Equal(categories, Mine(IssueCategory.List(), "DA12"))
+        Assert.Equal(priorities, Mine(IssuePriority.List(), "DA12"))
+        Assert.Equal({statuses(1), statuses(0)}, Mine(IssueStatus.List(), "DA12"))
+        Assert.Equal("Driver DA12", IssueCategory.List()(categories(1)))
     End Sub
 
     <Fact>
@@ -144,7 +142,8 @@ Public Class IssueTests
                             End Sub)
                     End Sub)
                 Assert.Equal(6.0, CDbl(Scalar("SELECT Score10 FROM SafetyScore WHERE ID=@id", "id", flagged.id)))
-                Assert.Equal({0.0, 0.0}, {New SafetyScore(flagged.id).score9, New SafetyScore(flagged.id).score10})
+                Dim withoutFlag As New SafetyScore(flagged.id)
+                Assert.Equal({0.0, 0.0}, {withoutFlag.score9, withoutFlag.score10})
             End Sub)
     End Sub
 
@@ -156,6 +155,17 @@ Public Class IssueTests
     Private Shared Function NewAutoIssue(title As String, itemId As Integer) As AutoIssue
         Return New AutoIssue(title) With {.contractID = 91013, .category = "Vehicle", .itemId = itemId, .itemDesc = "unit " & itemId,
             .dueDate = Today.AddDays(60), .description = "need " & title}
+    End Function
+
+    ''' <summary>
+    ''' Adds two rows to a pick-list table (its ids are not generated): the first name gets the higher id
+    ''' and is inserted first. Returns the ids, lower first.
+    ''' </summary>
+    Private Shared Function AddPickListRows(table As String, higher As String, lower As String) As Integer()
+        Dim id = CInt(Scalar("SELECT ISNULL(MAX(ID), 0) FROM " & table)) + 1
+        Scalar("INSERT INTO " & table & " (ID, Name) VALUES (@id, @name)", "id", id + 1, "name", higher)
+        Scalar("INSERT INTO " & table & " (ID, Name) VALUES (@id, @name)", "id", id, "name", lower)
+        Return {id, id + 1}
     End Function
 
     Private Shared Function ScoreIssues(scoreId As Integer) As Integer

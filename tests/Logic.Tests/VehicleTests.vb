@@ -1,5 +1,5 @@
 ''' <summary>
-''' Vehicles and their catalogues (DA6-DA11): each test works on contract numbers of its own (9100x),
+''' Vehicles and their catalogues (DA6-DA11): each test works on contract numbers of its own (91xxx),
 ''' so other tests' rows never count.
 ''' </summary>
 Public Class VehicleTests
