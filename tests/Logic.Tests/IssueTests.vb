@@ -4,7 +4,6 @@
 Public Class IssueTests
     <Fact>
     Public Sub IssueIsCreatedClosedAndDeleted()
-        Connect()
         Dim flat = NewIssue("Flat tire", "High")
         flat.Create("alice")
         Dim lamp = NewIssue("Brake lamp out", "Low")
@@ -27,7 +26,6 @@ Public Class IssueTests
 
     <Fact>
     Public Sub IssuePickListsOrderCategoriesAndPrioritiesByIdAndStatusesByName()
-        Connect()
         ' Each list gets its rows in the reverse of the order it must give them back.
         Dim categories = AddPickListRows("IssueCategory", "Driver DA12", "Vehicle DA12")
         Dim priorities = AddPickListRows("IssuePriority", "Low DA12", "Urgent DA12")
@@ -41,7 +39,6 @@ Public Class IssueTests
 
     <Fact>
     Public Sub AutoIssueIsRaisedOnceWhileOpen()
-        Connect()
         Dim first = NewAutoIssue("Document:PAI", 7)
         first.CreateUnique()
         Dim repeat = NewAutoIssue("Document:PAI", 7)
@@ -61,7 +58,6 @@ Public Class IssueTests
 
     <Fact>
     Public Sub EditedOrNonResolvableAutoIssueStillSuppressesADuplicate()
-        Connect()
         Dim lease = NewAutoIssue("Document:Lease Agreement", 9)
         lease.CreateUnique()
         Dim edited As New Issue(lease.id)
@@ -78,7 +74,6 @@ Public Class IssueTests
 
     <Fact>
     Public Sub SafetyScoreAboveItsLimitRaisesOneIssue()
-        Connect()
         Dim general As New Customer With {.hasmat = False, .passengerCarrier = False}
         WithScoreLimits(Limits(65, 80, 60),
             Sub()
@@ -105,7 +100,6 @@ Public Class IssueTests
 
     <Fact>
     Public Sub SafetyScoreLimitFollowsTheCarrierKindAndReachingItCounts()
-        Connect()
         WithScoreLimits(Limits(65, 80, 60),
             Sub()
                 Dim passenger = ScoreFor(70, New Customer With {.passengerCarrier = True})
@@ -122,7 +116,6 @@ Public Class IssueTests
 
     <Fact>
     Public Sub SafetyScoresNineAndTenAreStoredOnlyWithTheCompanyFlag()
-        Connect()
         Dim customer As New Customer
         WithScoreLimits(Limits(100, 100, 100),
             Sub()

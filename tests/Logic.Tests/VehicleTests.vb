@@ -18,15 +18,15 @@ Public Class VehicleTests
 
         Assert.Equal(before + 2, Vehicle.CountAll())
         Assert.Equal(1, Count("SELECT COUNT(*) FROM VehicleMaintenanceSchedules WHERE vehicleId=@v AND scheduleId=@s", "v", truck.id, "s", schedule.id))
-        Assert.Equal(4, Count("SELECT COUNT(*) FROM Issues WHERE Category='Vehicle' AND ItemID=@id AND ItemDesc='12 | 004352 | 2003 Ford'", "id", truck.id))
-        Assert.Equal(3, IssueCount(trailer.id))
+        Assert.Equal(4, Count("SELECT COUNT(*) FROM Issues WHERE Category='Vehicle' AND ContractID=91006 AND ItemID=@id AND ItemDesc='12 | 004352 | 2003 Ford'", "id", truck.id))
+        Assert.Equal(3, IssueCount(trailer))
 
         Dim loaded As New Vehicle(truck.id)
         Assert.Equal({"11R22.5", "22.5", ""}, {loaded.tireSize1, loaded.tireSize2, loaded.tireSize3})
         Assert.Equal({schedule.id}, loaded.selectedMaintenanceScheduleIds)
         loaded.docPAI = True
         loaded.Update("bob")
-        Assert.Equal(4, IssueCount(truck.id))
+        Assert.Equal(4, IssueCount(truck))
         Assert.Equal(1, Count("SELECT COUNT(*) FROM EditLog WHERE Item='Vehicle' AND ItemID=@id AND EditBy='bob' AND FieldName='PAI' AND OldValue='False' AND NewValue='True'", "id", truck.id))
         Assert.True(New Vehicle(truck.id).docPAI)
 
@@ -79,15 +79,14 @@ Public Class VehicleTests
         leased.ownedLeased = "Leased" : leased.docLeaseAgreement = True : leased.docCabCard = True : leased.docPreventativeMaintSchedule = True
         leased.Create("alice")
 
-        Assert.Equal(0, IssueCount(suspended.id))
-        Assert.Equal(0, IssueCount(parked.id))
-        Assert.Equal("Document:PAI", CStr(Scalar("SELECT AUTO_Item FROM Issues WHERE Category='Vehicle' AND ItemID=@id", "id", leased.id)))
-        Assert.Equal(1, IssueCount(leased.id))
+        Assert.Equal(0, IssueCount(suspended))
+        Assert.Equal(0, IssueCount(parked))
+        Assert.Equal("Document:PAI", CStr(Scalar("SELECT AUTO_Item FROM Issues WHERE Category='Vehicle' AND ContractID=91206 AND ItemID=@id", "id", leased.id)))
+        Assert.Equal(1, IssueCount(leased))
     End Sub
 
     <Fact>
     Public Sub TireSizesAreCreatedListedRenamedAndDeletedWithTheirEvents()
-        Connect()
         Dim events As New List(Of String)
         Dim onCreate As VehicleTireSize.DataEventing.CreationEventHandler = Sub(id, name) events.Add("created " & name)
         Dim onUpdate As VehicleTireSize.DataEventing.UpdateEventHandler = Sub(id, name) events.Add("updated " & name)
@@ -121,7 +120,6 @@ Public Class VehicleTests
 
     <Fact>
     Public Sub VehicleTypesListActiveOnlyWithTheCompanyFlag()
-        Connect()
         Dim tractor As New VehicleType With {.name = "DA8 Tractor", .description = "", .tractor = True}
         tractor.Create("alice")
         Dim oldTrailer As New VehicleType With {.name = "DA8 Old Trailer", .description = "", .trailer = True, .active = False}
@@ -193,7 +191,6 @@ Public Class VehicleTests
 
     <Fact>
     Public Sub UnknownCatalogueAndScheduleIdsAreRefusedNamingTheirParameter()
-        Connect()
         Assert.Equal("sizeId", Assert.Throws(Of ArgumentOutOfRangeException)(Function() New VehicleTireSize(999999)).ParamName)
         Assert.Equal("typeId", Assert.Throws(Of ArgumentOutOfRangeException)(Function() New VehicleType(999999)).ParamName)
         Dim makeError = Assert.Throws(Of ArgumentOutOfRangeException)(Function() New VehicleMake(999999))
@@ -263,8 +260,8 @@ Friend Module VehicleTestHelpers
         Return CInt(Scalar(sql, nameValues))
     End Function
 
-    Function IssueCount(vehicleId As Integer) As Integer
-        Return Count("SELECT COUNT(*) FROM Issues WHERE Category='Vehicle' AND ItemID=@id", "id", vehicleId)
+    Function IssueCount(v As Vehicle) As Integer
+        Return Count("SELECT COUNT(*) FROM Issues WHERE Category='Vehicle' AND ContractID=@c AND ItemID=@id", "c", v.contractID, "id", v.id)
     End Function
 
     Function LinkCount(vehicleId As Integer) As Integer
