@@ -44,7 +44,7 @@ Public Class ClientTests
     <Fact>
     Public Sub ClientPickListsLeaveOutInactiveClientsAndFilterByOwnerContract()
         Connect()
-        Dim owner = NewContract(0)
+        Dim owner = NewContract(NewClient("PR8 Owner").id)
         Dim beta = NewClient("PR8 Beta", ownerContractId:=owner)
         Dim alpha = NewClient("PR8 Alpha")
         Dim gone = NewClient("PR8 Gamma", inActive:=True)
@@ -313,7 +313,7 @@ Public Class ClientTests
 
     ''' <summary>A contract with a mileage service item mapped to it, and a contact type billing mileage at the given amount.</summary>
     Private Shared Function MileageSetup(mileage As Object, itemChecked As Boolean, amount As Double, ByRef contactTypeId As Integer) As Integer
-        Dim contract = NewContract(0, "ProjectedMileage", mileage)
+        Dim contract = NewContract(NewClient("PR16 Mileage Co").id, "ProjectedMileage", mileage)
         Dim item = Insert("ContractServiceItems", "Name", "PR16 Mileage", "Description", "", "BillableMileageItem", True, "EnteredBy", "t", "EnteredDate", Now, "EditedBy", "t", "EditedDate", Now)
         Scalar("INSERT INTO ContractServiceMap (ServiceContractID, ServiceItemID, Checked) VALUES (@c, @i, @k)", "c", contract, "i", item, "k", itemChecked)
         Dim type As New CustomerContactType With {.name = "PR16 Visit", .description = "", .mileageTaskTypeId = NewTaskType("PR16 Km", amount).id}
