@@ -2,8 +2,9 @@
 # Sourced by test.sh and example.sh: starts and stops the SQL Server stand-in (stubs/SqlServer, built
 # in Release) on a free port of 127.0.0.1 with a fresh database from src/Schema.sql.
 start_standin() {
-  STANDIN_LOG=$(mktemp)
-  dotnet stubs/SqlServer/bin/Release/net10.0/SqlServerStandIn.dll 0 src/Schema.sql >"$STANDIN_LOG" 2>&1 &
+  STANDIN_DIR=$(mktemp -d)
+  STANDIN_LOG="$STANDIN_DIR/standin.log"
+  dotnet stubs/SqlServer/bin/Release/net10.0/SqlServerStandIn.dll 0 src/Schema.sql "$STANDIN_DIR/logic.db" >"$STANDIN_LOG" 2>&1 &
   STANDIN_PID=$!
   local port=""
   for _ in $(seq 1 100); do
@@ -20,4 +21,5 @@ start_standin() {
 stop_standin() {
   kill "$STANDIN_PID" 2>/dev/null
   wait "$STANDIN_PID" 2>/dev/null
+  rm -rf "$STANDIN_DIR"
 }
