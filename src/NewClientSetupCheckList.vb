@@ -342,6 +342,8 @@ Public Class NewClientSetupCheckList
         idCommand.CommandText = "select ID from NewContractChecklist where contractid=@contractid"
         idCommand.Parameters.AddWithValue("ContractId", ContractId)
         Dim id = idCommand.ExecuteScalar
+        ' The contract's row, when it has one, is the row to update.
+        If id IsNot Nothing Then _id = CInt(id)
 
         ' The column list and the VALUES list must stay in the same order. The trailing SELECT
         ' returns the new row's identity, which ExecuteScalar then reads.
@@ -359,9 +361,8 @@ Public Class NewClientSetupCheckList
             WHERE ID = @checklistId"
 
 
-        ' The choice between update and insert rests only on _id. A loaded or already inserted
-        ' checklist has _id > 0. A checklist that found no row, or came from the parameterless
-        ' constructor, inserts.
+        ' A loaded or already inserted checklist, or one whose contract has a row, has _id > 0 and
+        ' updates. Only a contract without a row inserts.
         If _id > 0 Then
             Dim command As New SqlCommand(update, connection, transaction)
             _AddParams(command.Parameters)

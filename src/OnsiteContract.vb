@@ -51,7 +51,7 @@ Public Class OnsiteContract
             If dReader.Read() Then
                 _Load(dReader)
             Else
-                Throw New ArgumentOutOfRangeException("typeId", "Cannot find specified report.")
+                Throw New ArgumentOutOfRangeException("reportId", "Cannot find specified report.")
             End If
         End Using
     End Sub

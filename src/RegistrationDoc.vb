@@ -92,7 +92,7 @@ Public Class RegistrationDoc
                 _Load(dReader)
 
             Else
-                Throw New ArgumentOutOfRangeException("inspectionId", "Cannot find specified roadside inspection.")
+                Throw New ArgumentOutOfRangeException("inspectionId", "Cannot find specified registration document.")
 
             End If
         End Using
