@@ -1,4 +1,6 @@
 Public Class ChecklistTests
+    Inherits SettingsRows
+
     Private Shared Function RowCount(contractId As Integer) As Integer
         Return CInt(Scalar("SELECT COUNT(*) FROM NewContractChecklist WHERE ContractId=@c", "c", contractId))
     End Function

@@ -1,4 +1,6 @@
 Public Class ContractLookupTests
+    Inherits SettingsRows
+
     ''' <summary>The e-mails queued after the given mark, as "To|Body" lines.</summary>
     Private Shared Function MailsAfter(mark As Integer) As List(Of String)
         Dim mails As New List(Of String)

@@ -1,4 +1,6 @@
 Public Class SettingsListTests
+    Inherits SettingsRows
+
     Private Shared Function NewClientAccount(username As String) As ClientAccount
         Return New ClientAccount(Insert("web_ClientAccount", "dateCreated", Now, "username", username, "nameFirst", "", "nameMiddle", "",
                                         "nameLast", "", "nameSuffix", "", "email", ""))
@@ -113,13 +115,18 @@ Public Class SettingsListTests
     <Fact>
     Public Sub StateListIsSortedAndReadOnce()
         Dim add As Action(Of String) = Sub(code) Scalar("INSERT INTO [State] ([State]) VALUES (@code)", "code", code)
-        add("TX")
-        add("AL")
-        Dim states = State.List()
-        Assert.True(Array.IndexOf(states, "AL") >= 0 AndAlso Array.IndexOf(states, "AL") < Array.IndexOf(states, "TX"))
-        add("CA")
-        Assert.Same(states, State.List())
-        Assert.DoesNotContain("CA", State.List())
+        add("ZT")
+        add("ZA")
+        Try
+            Dim states = State.List()
+            Assert.True(Array.IndexOf(states, "ZA") >= 0 AndAlso Array.IndexOf(states, "ZA") < Array.IndexOf(states, "ZT"))
+            add("ZC")
+            Assert.Same(states, State.List())
+            Assert.DoesNotContain("ZC", State.List())
+        Finally
+            ' Other tests read every State row (task prices per state): take these out again.
+            Scalar("DELETE FROM [State] WHERE [State] IN ('ZT', 'ZA', 'ZC')")
+        End Try
     End Sub
 
     <Fact>
