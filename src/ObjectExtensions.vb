@@ -80,14 +80,14 @@ Public Module ObjectExtensions
     End Function
 
     ''' <summary>
-    ''' Values such as numbers, strings and dates are compared directly, and sequences such as
-    ''' OrderedDictionary element by element. For other objects every public property of this
+    ''' Values such as numbers, strings and dates are compared directly with Equals (so two NaN
+    ''' count as equal), and sequences such as OrderedDictionary element by element. For other objects every public property of this
     ''' object's type is compared. Date properties are compared after Clip, so any two
     ''' out-of-range dates count as equal.
     ''' </summary>
     <Extension()>
     Public Function IsEqualTo(this As Object, other As Object) As Boolean
-        If TypeOf this Is IComparable Then Return this = other
+        If TypeOf this Is IComparable Then Return this.Equals(other)
         If TypeOf this Is IEnumerable Then Return IsEqualTo(CType(this, IEnumerable).Cast(Of Object).ToList, CType(other, IEnumerable).Cast(Of Object).ToList)
 
         For Each prop In this.GetType.GetProperties
