@@ -102,6 +102,7 @@ Public Class ConversionTests
     Public Sub ObjectsAreComparedByValue()
         ' Numbers, strings and dates compare directly.
         Assert.Equal({True, False, True, False, False}, {Same(1, 1), Same(1, 2), Same("TX", "TX"), Same("TX", "VA"), Same(#3/5/2024#, #3/6/2024#)})
+        Assert.True(Same(Double.NaN, Double.NaN)) ' two unset values
         ' Lists element by element, in order; dictionaries by keys and values.
         Dim a As New List(Of Integer) From {1, 2}
         Assert.Equal({True, False, False}, {a.IsEqualTo(New List(Of Integer) From {1, 2}), a.IsEqualTo(New List(Of Integer) From {3, 4}),

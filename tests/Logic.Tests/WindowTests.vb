@@ -168,7 +168,6 @@ Public Class WindowTests
 
     <Fact>
     Public Sub FailingWorkStopsItsPool()
-        TestDatabase.Connect() ' the error is logged to the stand-in, or to no server when none runs
         Dim window = DetachedProcesses.Instance
         Dim windowClosed = Closed(window)
         Dim gate As New ManualResetEvent(False), aborted As New ManualResetEvent(False), started As New ManualResetEvent(False)
