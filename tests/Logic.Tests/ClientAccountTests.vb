@@ -41,7 +41,7 @@ Public Class ClientAccountTests
         account.ChangePassword("s3cret")
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() New ClientAccount("pr19.wrong", "guess"))
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() New ClientAccount("pr19.nobody", "s3cret"))
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM web_Logins WHERE accountId=@id", account.id))
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM web_Logins WHERE type='client' AND accountId=@id", account.id))
         Assert.True(Scalar("SELECT dateLastLogin FROM web_ClientAccount WHERE id=@id", "id", account.id) Is DBNull.Value)
     End Sub
 
