@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>
 ''' An e-mail queued for the automation server, a separate program that reads
 ''' AutomationServer_EmailsSent and sends each row whose EmailSent is 0.

@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>
 ''' A random drug pool profile: the test types that a quarterly selection records its drug and
 ''' alcohol tests under.

@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>
 ''' Writes EditLog rows for one item: the item's class name and id, who edited it, the field and
 ''' the old and new values as text. Each call writes its row at once, on a connection of its own.

@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 Public Class Employee
     ''' <summary>
     ''' The e-mail address of an Employee row, "" when the row has none or does not exist.

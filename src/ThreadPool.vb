@@ -1,5 +1,3 @@
-Imports System.Threading
-
 ''' <summary>
 ''' Runs work on background threads and reports when it starts and stops being busy: onBusy when
 ''' the first piece of work starts, onNotBusy when the last one ends (also after Abort), onError

@@ -1,10 +1,6 @@
 ' Stand-in for SQL Server, used only to run the library's tests and example here.
 ' The T-SQL engine: parses each batch with ScriptDom, runs its control flow itself and each statement on SQLite.
 
-Imports System.IO
-Imports System.Text.RegularExpressions
-Imports Microsoft.Data.Sqlite
-Imports Microsoft.SqlServer.TransactSql.ScriptDom
 Imports SqlServerStandIn.EngineFunctions
 
 Public Class Engine

@@ -1,9 +1,6 @@
 ' Stand-in for SQL Server, used only to run the library's tests and example here.
 ' The T-SQL functions SQLite lacks (registered on each SQLite connection), and the value conversions of the engine.
 
-Imports System.Globalization
-Imports System.Text.RegularExpressions
-Imports Microsoft.Data.Sqlite
 
 Friend NotInheritable Class EngineFunctions
 

@@ -1,7 +1,6 @@
 ' Stand-in for SQL Server, used only to run the library's tests and example here.
 ' Turns one T-SQL statement (a ScriptDom tree) into SQLite SQL text, binding variables and parameters as SQLite parameters.
 
-Imports Microsoft.SqlServer.TransactSql.ScriptDom
 Imports SqlServerStandIn.EngineFunctions
 
 ''' <summary>A column of a table the schema created, with its declared SQL Server type.</summary>

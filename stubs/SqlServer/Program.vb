@@ -1,9 +1,5 @@
 ' Stand-in for SQL Server, used only to run the library's tests and example here.
 ' Entry point: SqlServerStandIn <port> <schema.sql> [databaseFile]
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Threading
 
 Module Program
     Function Main(args As String()) As Integer

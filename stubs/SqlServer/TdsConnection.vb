@@ -1,7 +1,5 @@
 ' Stand-in for SQL Server, used only to run the library's tests and example here.
 ' One client connection on its own thread: reads TDS requests and answers them through its own engine Session.
-Imports System.IO
-Imports System.Net.Sockets
 
 Public Class TdsConnection
     Private Const ReplyPacket As Byte = 4

@@ -1,6 +1,5 @@
 ' Stand-in for SQL Server, used only to run the library's tests and example here.
 ' Reads the fields of one TDS request message, including the typed parameters of an RPC request.
-Imports System.Numerics
 
 Public Class TdsReader
     Private ReadOnly _data As Byte()

@@ -1,7 +1,5 @@
 ' Stand-in for SQL Server, used only to run the library's tests and example here.
 ' Builds the tokens of one TDS reply message and sends it split into packets.
-Imports System.IO
-Imports System.Numerics
 
 Public Class TdsWriter
     Public Const DoneFinal As Integer = &H0

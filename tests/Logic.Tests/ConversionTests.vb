@@ -1,6 +1,3 @@
-Imports System.Security.Cryptography
-Imports System.Text
-
 ''' <summary>Password and hash helpers, value conversion helpers and the extension modules.</summary>
 Public Class ConversionTests
     Private Const Alphabet As String = "ABCDEFGHIJKLMNPQRSTUVWXYZabcdefghjkmnpqrstuvwxyz23456789@#$=+?"

@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>Prospects (catalog G3 J1-J7): pick-lists, the record, conversion, actions, sources, contacts, load.</summary>
 Public Class ProspectTests
     Private Shared Function Tag() As String

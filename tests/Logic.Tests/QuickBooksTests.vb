@@ -1,5 +1,3 @@
-Imports nsoftware.InQB
-
 ''' <summary>
 ''' QuickBooks invoices, credit memos and customers through the library's classes; the InQB stand-in
 ''' (stubs/InQB) keeps the company file in memory, and the tests read it back with the component itself.

@@ -1,6 +1,3 @@
-Imports System.Drawing
-Imports System.Threading
-
 ''' <summary>
 ''' Icon and bitmap resizing, and the detached-processes window (run under xvfb-run). The window tests
 ''' wait on events and conditions only; a pool's work waits on a gate the test opens.
