@@ -81,9 +81,9 @@ Public Module ObjectExtensions
 
     ''' <summary>
     ''' Values such as numbers, strings and dates are compared directly with Equals (so two NaN
-    ''' count as equal), and sequences such as OrderedDictionary element by element. For other objects every public property of this
-    ''' object's type is compared. Date properties are compared after Clip, so any two
-    ''' out-of-range dates count as equal.
+    ''' count as equal), and sequences such as OrderedDictionary element by element. For other
+    ''' objects every public property of this object's type is compared. Date properties are
+    ''' compared after Clip, so any two out-of-range dates count as equal.
     ''' </summary>
     <Extension()>
     Public Function IsEqualTo(this As Object, other As Object) As Boolean

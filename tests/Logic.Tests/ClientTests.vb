@@ -37,10 +37,6 @@ Public Class ClientTests
         Return type
     End Function
 
-    Private Shared Function Count(sql As String, ParamArray nameValues() As Object) As Integer
-        Return CInt(Scalar(sql, nameValues))
-    End Function
-
     <Fact>
     Public Sub ClientPickListsLeaveOutInactiveClientsAndFilterByOwnerContract()
         Connect()
@@ -145,19 +141,9 @@ Public Class ClientTests
     End Sub
 
     Private Shared Function Notices(client As Customer) As List(Of String)
-        Dim result As New List(Of String)
-        Using cn As New SqlConnection(Database.ConnectionString)
-            cn.Open()
-            Dim cmd As New SqlCommand("SELECT EmailTo + '|' + EmailBody FROM AutomationServer_EmailsSent
-                WHERE EmailSubject='Notification of Changes to Client' AND EmailBody LIKE @pattern", cn)
-            cmd.Parameters.AddWithValue("pattern", "%the client " & client.name & " - " & client.id & ":%")
-            Using reader = cmd.ExecuteReader()
-                While reader.Read()
-                    result.Add(CStr(reader(0)))
-                End While
-            End Using
-        End Using
-        Return result
+        Return Rows("SELECT EmailTo + '|' + EmailBody FROM AutomationServer_EmailsSent
+                WHERE EmailSubject='Notification of Changes to Client' AND EmailBody LIKE @pattern",
+                "pattern", "%the client " & client.name & " - " & client.id & ":%").Select(Function(r) CStr(r(0))).ToList()
     End Function
 
     <Fact>

@@ -3,19 +3,9 @@ Public Class ContractLookupTests
 
     ''' <summary>The e-mails queued after the given mark, as "To|Body" lines.</summary>
     Private Shared Function MailsAfter(mark As Integer) As List(Of String)
-        Dim mails As New List(Of String)
-        Using cn As New SqlConnection(Database.ConnectionString)
-            cn.Open()
-            Dim cmd As New SqlCommand("SELECT EmailTo, EmailSubject, EmailBody FROM AutomationServer_EmailsSent WHERE ID>@mark ORDER BY ID", cn)
-            cmd.Parameters.AddWithValue("mark", mark)
-            Using dr = cmd.ExecuteReader()
-                While dr.Read()
-                    Assert.Equal("Notification of Changes to Service Contract", dr(1))
-                    mails.Add(dr(0) & "|" & dr(2))
-                End While
-            End Using
-        End Using
-        Return mails
+        Dim mails = Rows("SELECT EmailTo, EmailSubject, EmailBody FROM AutomationServer_EmailsSent WHERE ID>@mark ORDER BY ID", "mark", mark)
+        Assert.All(mails, Sub(m) Assert.Equal("Notification of Changes to Service Contract", m(1)))
+        Return mails.Select(Function(m) CStr(m(0) & "|" & m(2))).ToList()
     End Function
 
     Private Shared Function MailMark() As Integer

@@ -1,9 +1,5 @@
 ''' <summary>Rows the driver tests build on: customers, contracts, drivers, web accounts and applications.</summary>
 Public MustInherit Class DriverTestData
-    Protected Shared Function Count(sql As String, ParamArray nameValues() As Object) As Integer
-        Return CInt(Scalar(sql, nameValues))
-    End Function
-
     Protected Shared Function Unique(name As String) As String
         Return name & Guid.NewGuid.ToString("N").Substring(0, 8)
     End Function
@@ -100,18 +96,8 @@ Public Class DriverTests
 
     ''' <summary>The AUTO_Item of each open driver issue of the driver, sorted.</summary>
     Private Shared Function Issues(driverId As Integer) As String()
-        Dim list As New List(Of String)
-        Using cn As New SqlConnection(Database.ConnectionString)
-            cn.Open()
-            Dim cmd As New SqlCommand("SELECT AUTO_Item FROM Issues WHERE Category='Driver' AND ItemID=@id AND Status='Open'", cn)
-            cmd.Parameters.AddWithValue("id", driverId)
-            Using r = cmd.ExecuteReader
-                Do While r.Read
-                    list.Add(CStr(r(0)))
-                Loop
-            End Using
-        End Using
-        Return list.OrderBy(Function(i) i, StringComparer.Ordinal).ToArray
+        Return Rows("SELECT AUTO_Item FROM Issues WHERE Category='Driver' AND ItemID=@id AND Status='Open'", "id", driverId).
+            Select(Function(r) CStr(r(0))).OrderBy(Function(i) i, StringComparer.Ordinal).ToArray
     End Function
 
     <Fact>

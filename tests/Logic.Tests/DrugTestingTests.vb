@@ -52,18 +52,8 @@ Public Class DrugTestingTests
     End Function
 
     Private Shared Function AutoItems(testId As Integer) As List(Of String)
-        Dim items As New List(Of String)
-        Using cn As New SqlConnection(Database.ConnectionString)
-            cn.Open()
-            Dim cmd As New SqlCommand("SELECT AUTO_Item FROM Issues WHERE Category='Drug & Alcohol Test' AND ItemID=@id ORDER BY AUTO_Item", cn)
-            cmd.Parameters.AddWithValue("id", testId)
-            Using dr = cmd.ExecuteReader()
-                While dr.Read()
-                    items.Add(dr.GetString(0))
-                End While
-            End Using
-        End Using
-        Return items
+        Return Rows("SELECT AUTO_Item FROM Issues WHERE Category='Drug & Alcohol Test' AND ItemID=@id ORDER BY AUTO_Item", "id", testId).
+            Select(Function(r) CStr(r(0))).ToList()
     End Function
 
     ' DA1

@@ -32,15 +32,8 @@ Public Class ProspectTests
 
     ''' <summary>To and body of the "New Client Notification" rows queued for one contract.</summary>
     Private Shared Function Notifications(contractId As Integer) As List(Of String())
-        Dim rows As New List(Of String())
-        Using cn As New SqlConnection(Database.ConnectionString)
-            cn.Open()
-            Dim reader = New SqlCommand("SELECT EmailTo, EmailBody FROM AutomationServer_EmailsSent WHERE EmailSubject='New Client Notification' AND EmailSent=0 ORDER BY ID", cn).ExecuteReader()
-            While reader.Read()
-                If CStr(reader(1)).Contains("Contract ID: " & contractId & vbCrLf) Then rows.Add({CStr(reader(0)), CStr(reader(1))})
-            End While
-        End Using
-        Return rows
+        Return Rows("SELECT EmailTo, EmailBody FROM AutomationServer_EmailsSent WHERE EmailSubject='New Client Notification' AND EmailSent=0 ORDER BY ID").
+            Where(Function(r) CStr(r(1)).Contains("Contract ID: " & contractId & vbCrLf)).Select(Function(r) New String() {CStr(r(0)), CStr(r(1))}).ToList()
     End Function
 
     <Fact>

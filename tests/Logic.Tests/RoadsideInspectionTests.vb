@@ -7,18 +7,8 @@ Public Class RoadsideInspectionTests
     End Function
 
     Private Shared Function OpenIssues(inspectionId As Integer) As String
-        Dim items As New List(Of String)
-        Using cn As New SqlConnection(Database.ConnectionString)
-            cn.Open()
-            Dim cmd As New SqlCommand("SELECT AUTO_Item FROM Issues WHERE Category='Roadside Inspection' AND ItemID=@id AND Status='Open' ORDER BY AUTO_Item", cn)
-            cmd.Parameters.AddWithValue("id", inspectionId)
-            Using reader = cmd.ExecuteReader()
-                While reader.Read()
-                    items.Add(CStr(reader(0)))
-                End While
-            End Using
-        End Using
-        Return String.Join("|", items)
+        Return String.Join("|", Rows("SELECT AUTO_Item FROM Issues WHERE Category='Roadside Inspection' AND ItemID=@id AND Status='Open' ORDER BY AUTO_Item",
+                                     "id", inspectionId).Select(Function(r) r(0)))
     End Function
 
     <Fact>

@@ -71,26 +71,6 @@ Public MustInherit Class ServiceContractTestBase
             String.Join(", ", names.Select(Function(n) "@" & n)) & ")", nameValues)
     End Sub
 
-    ''' <summary>The rows of a query, each as an array of its values.</summary>
-    Protected Shared Function Rows(sql As String, ParamArray nameValues() As Object) As List(Of Object())
-        Dim result As New List(Of Object())
-        Using cn As New SqlConnection(Database.ConnectionString)
-            cn.Open()
-            Dim cmd As New SqlCommand(sql, cn)
-            For i = 0 To nameValues.Length - 1 Step 2
-                cmd.Parameters.AddWithValue(CStr(nameValues(i)), nameValues(i + 1))
-            Next
-            Using r = cmd.ExecuteReader()
-                While r.Read()
-                    Dim values(r.FieldCount - 1) As Object
-                    r.GetValues(values)
-                    result.Add(values)
-                End While
-            End Using
-        End Using
-        Return result
-    End Function
-
     ''' <summary>The first row of a query as its values joined by "|".</summary>
     Protected Shared Function Row(sql As String, ParamArray nameValues() As Object) As String
         Return String.Join("|", Rows(sql, nameValues).First())

@@ -26,12 +26,37 @@ Public Module TestDatabase
         Connect()
         Using cn As New SqlConnection(Database.ConnectionString)
             cn.Open()
-            Dim cmd As New SqlCommand(sql, cn)
-            For i = 0 To nameValues.Length - 1 Step 2
-                cmd.Parameters.AddWithValue(CStr(nameValues(i)), nameValues(i + 1))
-            Next
-            Return cmd.ExecuteScalar()
+            Return Command(sql, cn, nameValues).ExecuteScalar()
         End Using
+    End Function
+
+    Public Function Count(sql As String, ParamArray nameValues() As Object) As Integer
+        Return CInt(Scalar(sql, nameValues))
+    End Function
+
+    ''' <summary>The rows of a query, each as an array of its values.</summary>
+    Public Function Rows(sql As String, ParamArray nameValues() As Object) As List(Of Object())
+        Dim result As New List(Of Object())
+        Connect()
+        Using cn As New SqlConnection(Database.ConnectionString)
+            cn.Open()
+            Using r = Command(sql, cn, nameValues).ExecuteReader()
+                While r.Read()
+                    Dim values(r.FieldCount - 1) As Object
+                    r.GetValues(values)
+                    result.Add(values)
+                End While
+            End Using
+        End Using
+        Return result
+    End Function
+
+    Private Function Command(sql As String, cn As SqlConnection, nameValues() As Object) As SqlCommand
+        Dim cmd As New SqlCommand(sql, cn)
+        For i = 0 To nameValues.Length - 1 Step 2
+            cmd.Parameters.AddWithValue(CStr(nameValues(i)), nameValues(i + 1))
+        Next
+        Return cmd
     End Function
 
     ''' <summary>Inserts a row and returns its new id: Insert("Employee", "FirstName", "Ann", ...).</summary>

@@ -256,10 +256,6 @@ Friend Module VehicleTestHelpers
         Return New Vehicle With {.contractID = contractId, .unit = unit, .vin = vin, .unitYear = "2003", .make = "Ford"}
     End Function
 
-    Function Count(sql As String, ParamArray nameValues() As Object) As Integer
-        Return CInt(Scalar(sql, nameValues))
-    End Function
-
     Function IssueCount(v As Vehicle) As Integer
         Return Count("SELECT COUNT(*) FROM Issues WHERE Category='Vehicle' AND ContractID=@c AND ItemID=@id", "c", v.contractID, "id", v.id)
     End Function
