@@ -390,6 +390,7 @@ Public Class Customer
         mcNumber = other.mcNumber AndAlso
         notificationActive = other.notificationActive AndAlso
         notification = other.notification AndAlso
+        ownerContractId = other.ownerContractId AndAlso
             (_prices Is Nothing OrElse _prices.IsEqualTo(other.prices))
     End Function
 
@@ -512,7 +513,8 @@ Public Class Customer
         End Using
 
         ' Recipients from contracts are added only when a change was found. The HashSet drops an
-        ' address that appears more than once, for example a manager on several contracts.
+        ' address that appears more than once, for example a manager on several contracts; a
+        ' manager or specialist with no address is left out.
         If hasChanges Then
             'get emails of the people who would care about this client
             'ServiceContract.ContractManager
@@ -523,7 +525,7 @@ Public Class Customer
             ' its parameter collection. Only the command text changes between queries.
             Using dreader = cmd.ExecuteReader()
                 Do While dreader.Read()
-                    recipients.Add(dreader(0))
+                    If Not IsDBNull(dreader(0)) Then recipients.Add(dreader(0))
                 Loop
             End Using
             'ContractLoad.ContractSpecialist
@@ -532,7 +534,7 @@ Public Class Customer
             WHERE cl.ContractId IN (SELECT ID From ServiceContract WHERE CustomerID=@customerId)"
             Using dreader = cmd.ExecuteReader()
                 Do While dreader.Read()
-                    recipients.Add(dreader(0))
+                    If Not IsDBNull(dreader(0)) Then recipients.Add(dreader(0))
                 Loop
             End Using
 

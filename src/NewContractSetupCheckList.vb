@@ -56,8 +56,8 @@ Public Class NewContractSetupCheckList
 
 			_pendingUpdates.Add(titleId, entry)
 		Else
-			' Unchecking leaves any pending update in place. Deletions run before updates, so a
-			' title both completed and unchecked before saving ends up stored.
+			' Unchecking drops any pending update, so the last choice before saving is the one stored.
+			_pendingUpdates.Remove(titleId)
 			If Not _pendingDeletions.Contains(titleId) Then
 				_pendingDeletions.Add(titleId)
 			End If

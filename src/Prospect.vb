@@ -473,8 +473,8 @@ Public Class Prospect
     ''' <summary>
     ''' Compares every field, including the audit values and the three collections. Reading those
     ''' collections loads them from the database for both objects if they are not loaded yet. Two
-    ''' NaN values of trucksNonCDL, driversNonCDL, bmsFee, hourlyRate or paidAmountAtSigning count
-    ''' as equal, which = alone would reject because NaN never equals itself.
+    ''' NaN values of trucks, trucksNonCDL, trailers, drivers, driversNonCDL, bmsFee, hourlyRate or
+    ''' paidAmountAtSigning count as equal, which = alone would reject because NaN never equals itself.
     ''' other must not be Nothing.
     ''' </summary>
     Public Function IsEqualTo(other As Prospect) As Boolean
@@ -535,10 +535,10 @@ Public Class Prospect
                 tanker = other.tanker AndAlso
                 logsRequired = other.logsRequired AndAlso
                 timeSheetsRequired = other.timeSheetsRequired AndAlso
-                trucks = other.trucks AndAlso
+                (trucks = other.trucks OrElse (Double.IsNaN(trucks) AndAlso Double.IsNaN(other.trucks))) AndAlso
                 (trucksNonCDL = other.trucksNonCDL OrElse (Double.IsNaN(trucksNonCDL) AndAlso Double.IsNaN(other.trucksNonCDL))) AndAlso
-                trailers = other.trailers AndAlso
-                drivers = other.drivers AndAlso
+                (trailers = other.trailers OrElse (Double.IsNaN(trailers) AndAlso Double.IsNaN(other.trailers))) AndAlso
+                (drivers = other.drivers OrElse (Double.IsNaN(drivers) AndAlso Double.IsNaN(other.drivers))) AndAlso
                 (driversNonCDL = other.driversNonCDL OrElse (Double.IsNaN(driversNonCDL) AndAlso Double.IsNaN(other.driversNonCDL))) AndAlso
                 status = other.status AndAlso
                 nextActionID = other.nextActionID AndAlso

@@ -1190,12 +1190,12 @@ Public Class ServiceContract
         scom.Parameters.AddWithValue("contractManagerId", contractManagerID)
         Using dreader As SqlDataReader = scom.ExecuteReader
             ' Compares the manager stored in the row with the one in memory. Both the old and new
-            ' manager's addresses join the recipients. The HashSet keeps a single entry when an
-            ' address is already present.
+            ' manager's addresses join the recipients; a manager with no address (none, or ID 0) is
+            ' left out. The HashSet keeps a single entry when an address is already present.
             If dreader.Read AndAlso dreader("oldId") <> contractManagerID Then
                 isChanged = True
-                sendTo.Add(dreader("oldEmail"))
-                sendTo.Add(dreader("newEmail"))
+                If Not IsDBNull(dreader("oldEmail")) Then sendTo.Add(dreader("oldEmail"))
+                If Not IsDBNull(dreader("newEmail")) Then sendTo.Add(dreader("newEmail"))
                 notificationText.AppendFormat(" Contract Manager changed from '{0} - {1}' to '{2} - {3}'",
                     dreader("oldName"), dreader("oldId"), dreader("newName"), contractManagerID)
                 notificationText.AppendLine()
@@ -1238,8 +1238,10 @@ Public Class ServiceContract
             scom.CommandText = "SELECT emp.Email 
                 FROM ServiceContract sc LEFT JOIN Employee emp ON emp.ID=sc.ContractManagerID
                 WHERE sc.ID=@contractId"
-            ' The status change email also goes to this manager, on top of the fixed recipients.
-            sendTo.Add(scom.ExecuteScalar)
+            ' The status change email also goes to this manager, on top of the fixed recipients,
+            ' unless the contract has none with an address.
+            Dim managerEmail = scom.ExecuteScalar
+            If Not IsDBNull(managerEmail) Then sendTo.Add(managerEmail)
 
             'add the contract specialists to the notification email list
             scom.CommandText = "SELECT emp.Email
@@ -1247,7 +1249,7 @@ Public Class ServiceContract
                 WHERE cl.ContractId=@contractId"
             Using dreader As SqlDataReader = scom.ExecuteReader
                 While dreader.Read
-                    sendTo.Add(dreader(0))
+                    If Not IsDBNull(dreader(0)) Then sendTo.Add(dreader(0))
                 End While
             End Using
         End If

@@ -177,9 +177,9 @@ Public Class ServiceContractClientInfo
                 If reader("oldId") <> contractManagerID Then
                     sendEmail = True
                     ' The HashSet keeps each address once, so a manager already on the fixed
-                    ' staff list is not doubled.
-                    toEmails.Add(reader("oldEmail"))
-                    toEmails.Add(reader("newEmail"))
+                    ' staff list is not doubled. A manager with no address (none, or ID 0) is left out.
+                    If Not IsDBNull(reader("oldEmail")) Then toEmails.Add(reader("oldEmail"))
+                    If Not IsDBNull(reader("newEmail")) Then toEmails.Add(reader("newEmail"))
                     changes.AppendFormat(" Contract Manager changed from '{0} - {1}' to '{2} - {3}'", reader("oldName"), reader("oldId"), reader("newName"), contractManagerID)
                     changes.AppendLine()
                 End If
@@ -207,8 +207,9 @@ Public Class ServiceContractClientInfo
 		              WHERE sc.ID=@contractId"
             ' This reads the manager still stored on the contract, which is the old one when
             ' the manager changes in the same save. The new manager's address is added in the
-            ' manager check above.
-            toEmails.Add(command.ExecuteScalar)
+            ' manager check above. A contract with no manager address adds none.
+            Dim managerEmail = command.ExecuteScalar
+            If Not IsDBNull(managerEmail) Then toEmails.Add(managerEmail)
 
             '//get cl contract specialists
             command.CommandText = "SELECT emp.Email
@@ -217,7 +218,7 @@ Public Class ServiceContractClientInfo
             ' Adds one address per ContractLoad row. Repeats collapse in the HashSet.
             Using reader As SqlClient.SqlDataReader = command.ExecuteReader
                 While reader.Read()
-                    toEmails.Add(reader.Item(0))
+                    If Not IsDBNull(reader.Item(0)) Then toEmails.Add(reader.Item(0))
                 End While
             End Using
         End If
@@ -341,7 +342,7 @@ Public Class ServiceContractClientInfo
             ' NaN means no projection and is stored as NULL. Any other value, including 0, is
             ' written as is.
             .AddWithValue("projectedMileage", If(Double.IsNaN(ProjectedMileage), DBNull.Value, ProjectedMileage))
-            .AddWithSafeValue("ContractManagerID", contractManagerID)
+            .AddWithValue("ContractManagerID", contractManagerID)
             .AddWithValue("modifiedBy", modifiedBy)
             .AddWithValue("ReviewPortalDocs", ReviewPortalDocs)
         End With

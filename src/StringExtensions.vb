@@ -23,7 +23,7 @@ Public Module StringExtensions
 
     <Extension()>
     Public Function ToBytes(this As String) As Byte()
-        Dim bytes(this.Length * Marshal.SizeOf(GetType(Char)) - 1) As Byte
+        Dim bytes(this.Length * Text.UnicodeEncoding.CharSize - 1) As Byte
         Buffer.BlockCopy(this.ToCharArray(), 0, bytes, 0, bytes.Length)
         Return bytes
     End Function

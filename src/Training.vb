@@ -132,17 +132,18 @@ Public Class Training
 
     Private Sub _AddParams(params As SqlClient.SqlParameterCollection, modifiedBy As String)
         ' Both Create and Update use this, so the parameters for both statements are always added.
-        ' notes must not be Nothing.
+        ' driverName and specificTopic are left Nothing when the setting that reads them is off, and
+        ' are then sent as NULL. notes must not be Nothing.
         With params
             .AddWithValue("modifiedBy", modifiedBy)
             .AddWithValue("trainingId", _id)
             .AddWithValue("contractId", contractID)
             .AddWithValue("driverId", driverID)
-            .AddWithValue("driverName", driverName)
+            .AddWithSafeValue("driverName", driverName)
             .AddWithValue("topicId", topicID)
             .AddWithValue("trainingDate", trainingDate)
             .AddWithValue("notes", notes)
-            .AddWithValue("specificTopic", specificTopic)
+            .AddWithSafeValue("specificTopic", specificTopic)
             .AddWithValue("expires", expires)
             ' A date is stored only when its flag is set and is written as NULL otherwise.
             If expires Then .AddWithValue("expireDate", expireDate) Else .AddWithValue("expireDate", DBNull.Value)

@@ -69,7 +69,8 @@ Public Class TdsConnection
                 If first Then Return Nothing
                 Throw New IOException("connection closed inside a message")
             End If
-            If first Then
+            If first OrElse header(0) = 6 Then ' an attention inside an unfinished request drops that request
+                message.SetLength(0)
                 type = header(0)
                 status = header(1)
                 first = False

@@ -68,10 +68,13 @@ Public Class ChecklistTests
         Assert.Equal("tester610301", loaded.GetItem(4).completedBy)
 
         loaded.UpdateItem(4, False, "")
+        loaded.UpdateItem(5, True, "ticked by mistake")
+        loaded.UpdateItem(5, False, "")
         loaded.SaveChanges(contractId)
         Dim reloaded As New NewContractSetupCheckList(contractId)
         Assert.True(reloaded.HasItem(3))
         Assert.False(reloaded.HasItem(4))
+        Assert.False(reloaded.HasItem(5))
     End Sub
 
     <Fact>

@@ -128,7 +128,7 @@ Public Class ClientTests
     End Sub
 
     <Fact>
-    Public Sub ClientsCompareEqualUntilAPriceDiffers()
+    Public Sub ClientsCompareEqualUntilAPriceOrTheOwnerContractDiffers()
         Connect()
         Dim client = Blank(New Customer With {.name = "PR9 Twin"})
         client.prices = New Dictionary(Of Integer, Double) From {{3, 15}}
@@ -136,6 +136,8 @@ Public Class ClientTests
         Dim first As New Customer(client.id), second As New Customer(client.id)
         Assert.Equal(15.0, first.prices(3))
         Assert.True(first.IsEqualTo(second))
+        Dim otherOwner As New Customer(client.id) With {.ownerContractId = 77}
+        Assert.False(first.IsEqualTo(otherOwner))
         second.prices = New Dictionary(Of Integer, Double) From {{3, 16}}
         Assert.False(first.IsEqualTo(second))
     End Sub
@@ -155,6 +157,9 @@ Public Class ClientTests
         Dim contract = NewContract(client.id, "ContractManagerID", 93001)
         Insert("ContractLoad", "ContractID", contract, "ContractSpecialistID", 93002, "ContractLoad", 1.0, "ContractOverNight", 0.0,
                "EnteredBy", "t", "EnteredDate", Now, "EditedBy", "t", "EditedDate", Now)
+        ' A second contract with no manager, and a specialist with no Employee row: no address, left out.
+        Insert("ContractLoad", "ContractID", NewContract(client.id, "ContractManagerID", 0), "ContractSpecialistID", 93999, "ContractLoad", 1.0,
+               "ContractOverNight", 0.0, "EnteredBy", "t", "EnteredDate", Now, "EditedBy", "t", "EditedDate", Now)
 
         client.clientTypeID = NewClientType("PR10 Hourly")
         client.Update("bob")

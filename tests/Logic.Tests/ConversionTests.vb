@@ -81,9 +81,10 @@ Public Class ConversionTests
     End Sub
 
     <Fact>
-    Public Sub StringsAreMaskedAndRotated()
+    Public Sub StringsAreMaskedRotatedAndTurnedIntoBytes()
         Assert.Equal({"***-**-6789", "***-**-  12"}, {"123456789".MaskSocial(), "12".MaskSocial()})
         Assert.Equal({"bcda", "dabc", "abcd", "x"}, {"abcd".Rotate(1), "abcd".Rotate(-1), "abcd".Rotate(8), "x".Rotate(3)})
+        Assert.Equal(New Byte() {65, 0, 66, 0}, "AB".ToBytes())
     End Sub
 
     Private Class Stamp

@@ -296,6 +296,9 @@ Public Class DriverTests
         Assert.Equal("Lee, Ann B ", d.name)
         d.ssn = Unique("")
         Assert.Equal("", d.billableDrugTest)
+        WithTemplates(Sub() d.Create("tester", 1))
+        Assert.True(New Driver(d.id).tanker)
+        Assert.False(New Driver(DriverWithRecords(NewContract("Dry Van Co")).id).tanker)
     End Sub
 
     <Fact>

@@ -129,7 +129,7 @@ Public Class ProspectTests
     <Fact>
     Public Sub IsEqualToComparesFieldsAndCollectionsAndTakesTwoNaNAsEqual()
         Dim p = NewProspect("Equal " & Tag(), "Active")
-        p.trucks = 4 : p.trailers = 2 : p.drivers = 3
+        p.trucks = Double.NaN : p.trailers = Double.NaN : p.drivers = Double.NaN
         p.trucksNonCDL = Double.NaN : p.driversNonCDL = Double.NaN
         p.bmsFee = Double.NaN : p.hourlyRate = Double.NaN : p.paidAmountAtSigning = Double.NaN
         p.prices = New Dictionary(Of Integer, Double) From {{3, 12.5}}

@@ -45,6 +45,26 @@ Public Class ServiceContractSectionTests
     End Sub
 
     <Fact>
+    Public Sub ClientInfoSaverKeepsAContractWithoutAManagerAndLeavesMissingAddressesOut()
+        Dim t = Tag()
+        Dim rick = SeedEmployee("Roe", "Rick", "rick" & t & "@x.test")
+        Dim name = "Bare " & t
+        Dim customer = SeedCustomer(name)
+        Dim id = SeedContract(customer)
+        Seed("ContractLoad", "ContractId", id, "ContractSpecialistId", 999999)
+        Dim info = Blank(New ServiceContractClientInfo With {.ContractId = id, .customerID = customer, .status = "Inactive"})
+        info.Update("tester")
+        Assert.Equal(0, New ServiceContract(id).contractManagerID)
+        info.contractManagerID = rick
+        info.Update("tester")
+        Assert.Equal(rick, New ServiceContract(id).contractManagerID)
+        ' The five fixed recipients for the status change, and Rick too for the manager change.
+        Dim sentTo = Mails("Notification of Changes to Service Contract", "%contract " & name & " - " & id & ":%").Select(Function(m) CStr(m(0)).Split(";"c))
+        Assert.Equal({5, 6}, sentTo.Select(Function(r) r.Length).OrderBy(Function(n) n))
+        Assert.Contains("rick" & t & "@x.test", sentTo.SelectMany(Function(r) r))
+    End Sub
+
+    <Fact>
     Public Sub ClientInfoSavesCommoditiesOnlyOnceAssigned()
         Dim id = SeedContract(SeedCustomer("Com " & Tag()))
         Put("ServiceContractCommoditiesHauled", "ServiceContractID", id, "CommodityHauledId", 1, "CommodityHauledText", "Old")

@@ -248,6 +248,17 @@ Public Class ServiceContractTests
     End Sub
 
     <Fact>
+    Public Sub CreateWithAnUnsetDateFailsBeforeTheServerAndTheNextCallWorks()
+        Dim customer = SeedCustomer("Min " & Tag())
+        Dim sc = NewContract(customer)
+        sc.annualMileageDate = Date.MinValue
+        Assert.ThrowsAny(Of SqlTypes.SqlTypeException)(Sub() sc.Save("tester"))
+        sc.annualMileageDate = NullDate
+        sc.Save("tester")
+        Assert.Equal({sc.id}, Ids("SELECT ID FROM ServiceContract WHERE CustomerID=@c", "c", customer))
+    End Sub
+
+    <Fact>
     Public Sub ChecklistsReadBeforeCreateAreStoredUnderTheNewContract()
         Dim sc = NewContract(SeedCustomer("Chk " & Tag()))
         sc.checklistNewClientSetup.isSharefileAccountCreated = True
@@ -299,6 +310,15 @@ Public Class ServiceContractTests
 
         sc.Save("tester")
         Assert.Single(Mails("Notification of Changes to Service Contract", "%contract " & name & " - " & id & ":%"))
+
+        ' A contract with no manager, and a specialist with no Employee row, gets a manager and a new status.
+        Dim bare = SeedContract(SeedCustomer("Bare " & t))
+        Seed("ContractLoad", "ContractId", bare, "ContractSpecialistId", 999999)
+        Dim managed As New ServiceContract(bare) With {.contractManagerID = jane, .status = "Inactive"}
+        managed.Save("tester")
+        Assert.Equal($"{jane}|Inactive", Row("SELECT ContractManagerID, Status FROM ServiceContract WHERE ID=@id", "id", bare))
+        Dim bareMail = Assert.Single(Mails("Notification of Changes to Service Contract", "%contract Bare " & t & " - " & bare & ":%"))
+        Assert.Equal(6, CStr(bareMail(0)).Split(";"c).Length) ' the five fixed recipients and Jane
     End Sub
 
     <Fact>

@@ -24,8 +24,6 @@ Public Class TrainingTests
         Assert.Equal("tester", loaded.enteredBy)
         Assert.Null(loaded.driverName)
 
-        loaded.driverName = ""
-        loaded.specificTopic = ""
         loaded.notes = "Refresher"
         loaded.expires = True
         loaded.expireDate = #2/20/2023#
