@@ -1022,7 +1022,7 @@ Public Class Driver
         Using dReader As SqlDataReader = dCmd.ExecuteReader
             If dReader.Read Then
                 _Load(dReader)
-                tanker = Conversion.ToBoolean(dReader("tanker"))
+                tanker = Conversion.ToBoolean(dReader.Item("tanker"))
             Else
                 Throw New ArgumentOutOfRangeException("driverId", "Cannot find specified driver.")
             End If
