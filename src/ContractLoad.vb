@@ -160,7 +160,7 @@ Public Class ContractLoad
         cmd.CommandText = "SELECT cust.Name
             FROM ServiceContract sc LEFT JOIN Customer cust ON cust.ID=sc.CustomerID
             WHERE sc.ID=@contractId"
-        Dim custName As String = cmd.ExecuteScalar
+        Dim custName As String = Conversion.ToString(cmd.ExecuteScalar)
         'email notification settings
         Dim changesFound As Boolean = False
         ' A set, so a specialist whose address is already listed, or an old and new specialist

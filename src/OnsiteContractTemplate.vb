@@ -50,7 +50,7 @@ Public Class OnsiteContractTemplate
                 .AddWithValue("templateId", ID)
                 .AddWithValue("userId", UserID)
                 .AddWithValue("data", ReportData)
-                .AddWithValue("outlook", OutlookLocation)
+                .AddWithSafeValue("outlook", OutlookLocation)
             End With
             ' An insert needs the new identity so that later saves update this row.
             If ID = 0 Then

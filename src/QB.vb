@@ -125,14 +125,14 @@ Public Class QBCustomer
         Using cust As New nsoftware.InQB.Customer()
             cust.CustomerName = Me.CustomerName
             ' Addr1 holds the customer name, so Street1 and Street2 move down to Addr2 and
-            ' Addr3.
+            ' Addr3. The address is XML, so each value is escaped (an "&" becomes "&amp;").
             cust.BillingAddress =
-                "<Addr1>" & Me.CustomerName & "</Addr1>" &
-                "<Addr2>" & Me.Street1 & "</Addr2>" &
-                "<Addr3>" & Me.Street2 & "</Addr3>" &
-                "<City>" & Me.City & "</City>" &
-                "<State>" & Me.State & "</State>" &
-                "<PostalCode>" & Me.Zip & "</PostalCode>"
+                "<Addr1>" & System.Security.SecurityElement.Escape(Me.CustomerName) & "</Addr1>" &
+                "<Addr2>" & System.Security.SecurityElement.Escape(Me.Street1) & "</Addr2>" &
+                "<Addr3>" & System.Security.SecurityElement.Escape(Me.Street2) & "</Addr3>" &
+                "<City>" & System.Security.SecurityElement.Escape(Me.City) & "</City>" &
+                "<State>" & System.Security.SecurityElement.Escape(Me.State) & "</State>" &
+                "<PostalCode>" & System.Security.SecurityElement.Escape(Me.Zip) & "</PostalCode>"
             cust.Phone = Me.Phone1
             cust.AltPhone = Me.Phone2
             cust.Fax = Me.Fax

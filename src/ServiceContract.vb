@@ -461,11 +461,11 @@ Public Class ServiceContract
             If User.current.userType = "Admin" Then
                 cmd.CommandText = "SELECT sc.ID, c.Name + ' - ' + CONVERT(VARCHAR(MAX), sc.ID) name
                     FROM ServiceContract sc LEFT JOIN Customer c ON sc.CustomerID=c.ID
-                    WHERE sc.Status='Active' AND ISNULL(c.OwnerContractId,0)=0 ORDER BY name"
+                    WHERE sc.Status='Active' AND ISNULL(c.OwnerContractId,0)=0 AND ISNULL(sc.UsesDPQ,0)=0 ORDER BY name"
             Else
                 cmd.CommandText = "SELECT sc.ID, c.Name + ' - ' + CONVERT(VARCHAR(MAX), sc.ID) name
                     FROM ServiceContract sc LEFT JOIN Customer c ON sc.CustomerID=c.ID
-                    WHERE sc.Status='Active' AND ISNULL(c.OwnerContractId,0)=0 AND (
+                    WHERE sc.Status='Active' AND ISNULL(c.OwnerContractId,0)=0 AND ISNULL(sc.UsesDPQ,0)=0 AND (
                         sc.ID IN (SELECT DISTINCT ServiceContractID FROM ServiceContractSpecialist WHERE EmployeeID=@userId)
                         OR sc.ContractManagerID=@userId)
                     ORDER BY name"

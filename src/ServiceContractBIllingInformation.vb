@@ -91,6 +91,9 @@ Public Class ServiceContractBIllingInformation
     Public Property contractEndDate As Date = #9/9/9998#
     Public Property contractEndReason As String = ""
     Public Property contractEndReasonID As Integer
+    Public Property phone3Type As String = ""
+    Public Property ProjectedMileage As Double
+    Public Property SafetyRating As String
 
     ''' <summary>
     ''' Writes every billing field in one statement. EditedDate comes from the database server's
@@ -182,6 +185,7 @@ Public Class ServiceContractBIllingInformation
     ''' </summary>
     Private Sub _FillParamsNewContractSetup(params As SqlClient.SqlParameterCollection, modifiedBy As String)
         With params
+            .AddWithSafeValue("contractId", Me.ContractId)
             .AddWithSafeValue("billTo", Me.billTo)
             .AddWithSafeValue("address1", Me.address1)
             .AddWithSafeValue("address2", Me.address2)
@@ -191,6 +195,7 @@ Public Class ServiceContractBIllingInformation
             .AddWithSafeValue("phone1", Me.phone1)
             .AddWithSafeValue("phone2", Me.phone2)
             .AddWithSafeValue("fax", Me.fax)
+            .AddWithSafeValue("phone3Type", Me.phone3Type)
             .AddWithSafeValue("email", Me.email)
             .AddWithSafeValue("Contact", Me.Contact)
             .AddWithSafeValue("contractDate", Me.contractDate)
@@ -209,6 +214,8 @@ Public Class ServiceContractBIllingInformation
             .AddWithSafeValue("contractEndDate", Me.contractEndDate)
             .AddWithSafeValue("contractEndReason", Me.contractEndReason)
             .AddWithSafeValue("contractEndReasonID", Me.contractEndReasonID)
+            .AddWithSafeValue("projectedMileage", Me.ProjectedMileage)
+            .AddWithSafeValue("SafetyRating", Me.SafetyRating)
             .AddWithSafeValue("modifiedBy", modifiedBy)
         End With
     End Sub

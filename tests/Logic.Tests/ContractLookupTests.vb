@@ -247,11 +247,12 @@ Public Class ContractLookupTests
 
         template.UserID = 610901
         template.ReportData = "Mine [HOS]"
+        template.OutlookLocation = Nothing ' as when no stored template was found
         template.Save()
         Assert.True(template.ID > 0)
         Dim loaded As New OnsiteContractTemplate()
         Assert.Equal(template.ID, loaded.ID)
-        Assert.Equal("Mine [HOS]", loaded.ReportData)
+        Assert.Equal({"Mine [HOS]", ""}, {loaded.ReportData, loaded.OutlookLocation})
 
         loaded.ReportData = "Mine again"
         loaded.Save()

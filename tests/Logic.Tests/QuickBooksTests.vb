@@ -79,5 +79,10 @@ Public Class QuickBooksTests
                      "<City>Roanoke</City><State>VA</State><PostalCode>24011</PostalCode>", stored.BillingAddress)
         Assert.Equal({"540-555-0101", "540-555-0102", "540-555-0103", "Dana Fox", "dana@example.com"},
                      {stored.Phone, stored.AltPhone, stored.Fax, stored.ContactName, stored.Email})
+
+        Call New QBCustomer With {.CustomerName = "Fox & Sons", .Street1 = "1 Elm St <rear>"}.Create()
+        stored.GetByName("Fox & Sons")
+        Dim address = Xml.Linq.XElement.Parse("<a>" & stored.BillingAddress & "</a>")
+        Assert.Equal({"Fox & Sons", "1 Elm St <rear>"}, {address.Element("Addr1").Value, address.Element("Addr2").Value})
     End Sub
 End Class

@@ -16,6 +16,12 @@ Public Class ServiceContractSectionTests
         InTransaction(Sub(cn, tx) billing.Update("tester", cn, tx))
         Assert.Equal($"Acme AP|{annual}|0|tester", Row("SELECT BillTo, BillPeriodID, SoldByID, EditedBy FROM ServiceContract WHERE ID=@id", "id", id))
         Assert.Equal(#1/2/2024#, CDate(Scalar("SELECT ContractDate FROM ServiceContract WHERE ID=@id", "id", id)))
+
+        ' The new-contract setup update writes the same columns and three more.
+        billing.phone3Type = "Cell" : billing.ProjectedMileage = 1200 : billing.SafetyRating = "Satisfactory"
+        Dim setup = GetType(ServiceContractBIllingInformation).GetMethod("_UpdateServiceContractNewContractSetup", BindingFlags.NonPublic Or BindingFlags.Instance)
+        InTransaction(Sub(cn, tx) setup.Invoke(billing, {"setup", cn, tx}))
+        Assert.Equal("Acme AP|Cell|1200|Satisfactory|setup", Row("SELECT BillTo, Phone3Type, ProjectedMileage, SafetyRating, EditedBy FROM ServiceContract WHERE ID=@id", "id", id))
     End Sub
 
     <Fact>

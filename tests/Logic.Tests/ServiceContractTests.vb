@@ -131,10 +131,13 @@ Public Class ServiceContractTests
         Dim admin = ServiceContract.ListActive().Where(Function(p) mine.Contains(p.Key)).ToList()
         Assert.Equal({alpha, beta, gamma}, admin.Select(Function(p) p.Key))
         Assert.Equal("Alpha " & t & " - " & alpha, admin(0).Value)
+        Dim dpq = SeedContract(SeedCustomer("Dpq " & t), "ContractManagerID", userId, "UsesDPQ", True)
+        Dim withDpq = mine.Append(dpq)
+        Assert.Equal({alpha, beta, gamma}, ServiceContract.ListActiveNotDPQ().KeysAmong(withDpq))
 
         SignIn(userId, "Staff")
-        Assert.Equal({alpha, beta}, ServiceContract.ListActive().KeysAmong(mine))
-        Assert.Equal({alpha, beta}, ServiceContract.ListActiveNotDPQ().KeysAmong(mine))
+        Assert.Equal({alpha, beta, dpq}, ServiceContract.ListActive().KeysAmong(withDpq))
+        Assert.Equal({alpha, beta}, ServiceContract.ListActiveNotDPQ().KeysAmong(withDpq))
     End Sub
 
     <Fact>
