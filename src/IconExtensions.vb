@@ -6,11 +6,11 @@ Public Module IconExtensions
 
     <Extension()>
     Public Function Resized(this As Icon, w As Integer, h As Integer) As Icon
-        Dim bm As Bitmap = this.ToBitmap
-        Dim resBm As Bitmap = Resized(bm, w, h)
-        ' The returned Icon wraps the handle from GetHicon without owning it, so disposing the
-        ' Icon does not free that handle.
-        Return Icon.FromHandle(resBm.GetHicon)
+        Using bm As Bitmap = this.ToBitmap, resBm As Bitmap = Resized(bm, w, h)
+            ' The returned Icon wraps the handle from GetHicon without owning it, so disposing the
+            ' Icon does not free that handle.
+            Return Icon.FromHandle(resBm.GetHicon)
+        End Using
     End Function
 
     <Extension()>

@@ -60,7 +60,7 @@ Public Class RegistrationDoc
     Public Property contractID As Integer
     Public Property typeId As Integer
     Public Property expDate As Date
-    Public Property notes As String
+    Public Property notes As String = ""
 
 
     Public Sub New()

@@ -70,7 +70,7 @@ Public Class RegistrationDocType
     End Property
 
     Public Property name As String
-    Public Property description As String
+    Public Property description As String = ""
 
 
     ''' <summary>

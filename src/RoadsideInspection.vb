@@ -11,14 +11,14 @@ Public Class RoadsideInspection
     Public Property driverID As Integer
     Public Property driverName As String
     Public Property vehicle1ID As Integer
-    Public Property vehicle1Desc As String
+    Public Property vehicle1Desc As String = ""
     Public Property vehicle2ID As Integer
-    Public Property vehicle2Desc As String
+    Public Property vehicle2Desc As String = ""
     Public Property vehicle3ID As Integer
-    Public Property vehicle3Desc As String
+    Public Property vehicle3Desc As String = ""
     Public Property haveCopy As Boolean
     Public Property inspectionDesc As String = ""
-    Public Property levelOfInspection As String
+    Public Property levelOfInspection As String = ""
     Public Property jurisdiction As String = ""
     Public Property noViolations As Boolean
     Public Property evidenceOfRepair As Boolean

@@ -184,7 +184,7 @@ Public Class SafetyScore
     End Property
 
 
-    Private _notes As String
+    Private _notes As String = ""
     ''' <summary>Additional notes.</summary>
     Public Property notes As String
         Get

@@ -8,7 +8,7 @@ Public Class VehicleTireSize
     Public ReadOnly Property editedBy As String
 
     Public Property name As String
-    Public Property description As String
+    Public Property description As String = ""
 
     Public Shared Function List() As OrderedDictionary(Of Integer, String)
         'Return a collection of all vehicle tire types, for filling lookups.
@@ -214,7 +214,7 @@ Public Class VehicleType
     Public ReadOnly Property editedBy As String
 
     Public Property name As String
-    Public Property description As String
+    Public Property description As String = ""
     Public Property tractor As Boolean
     Public Property trailer As Boolean
     Public Property tankTruck As Boolean

@@ -84,6 +84,9 @@ Public Class IssueTests
 
                 Assert.Equal("(AUTO ISSUE) Safety Score - Unsafe Driving (70) above Threshold (65).", CStr(Scalar("SELECT Description FROM Issues WHERE Category='Safety Score' AND ItemID=@id AND AUTO_Item='Safety Score: Unsafe Driving' AND EnteredBy='AUTO SERVER' AND ItemDesc=@desc", "id", q1.id, "desc", Today.ToString("M/d/yyyy") & " - Safety Score: Unsafe Driving")))
                 Assert.Equal(0, ScoreIssues(q2.id))
+                Dim bare As New SafetyScore With {.contractId = 91014, .score1 = 10}
+                bare.Create("alice", general)
+                Assert.Equal("", New SafetyScore(bare.id).notes)
 
                 Dim loaded As New SafetyScore(q1.id)
                 Assert.Equal(New Object() {70.0, 0.0, "Q1", "alice", Today}, New Object() {loaded.score1, loaded.score2, loaded.notes, loaded.enteredBy, loaded.scoreDate})

@@ -37,6 +37,12 @@ Public Class RoadsideInspectionTests
         Dim missing = Assert.Throws(Of ArgumentOutOfRangeException)(Function() New RoadsideInspection(inspection.id))
         Assert.Equal("inspectionId", missing.ParamName)
         Assert.Equal("No Copy of Roadside Inspection|No Evidence of Corrective Action", OpenIssues(inspection.id))
+
+        ' A driver-only inspection: no vehicle descriptions and no level set.
+        Dim bare As New RoadsideInspection() With {.contractID = 26001, .driverID = 4201, .driverName = "Lee, Ann", .haveCopy = True}
+        bare.Save("tester")
+        Dim reread As New RoadsideInspection(bare.id)
+        Assert.Equal({"", "", "", ""}, {reread.vehicle1Desc, reread.vehicle2Desc, reread.vehicle3Desc, reread.levelOfInspection})
     End Sub
 
     <Fact>

@@ -74,6 +74,9 @@ Public Class SettingsListTests
         Dim missing = Assert.Throws(Of ArgumentOutOfRangeException)(Function() New RegistrationDoc(irp.id))
         Assert.StartsWith("Cannot find specified registration document.", missing.Message)
         Assert.Equal(3, New RegistrationDoc(ifta.id).typeId)
+        Dim bare As New RegistrationDoc() With {.contractID = contractId, .typeId = 3, .expDate = #1/31/2026#}
+        bare.Create("amy")
+        Assert.Equal("", New RegistrationDoc(bare.id).notes)
     End Sub
 
     <Fact>
@@ -110,6 +113,9 @@ Public Class SettingsListTests
             RemoveHandler RegistrationDocType.DataEventing.Update, onUpdate
             RemoveHandler RegistrationDocType.DataEventing.Deletion, onDelete
         End Try
+        Dim bare As New RegistrationDocType() With {.name = "Doc UCR"}
+        bare.Create("amy")
+        Assert.Equal("", New RegistrationDocType(bare.id).description)
     End Sub
 
     <Fact>

@@ -116,6 +116,10 @@ Public Class VehicleTests
             RemoveHandler VehicleTireSize.DataEventing.Update, onUpdate
             RemoveHandler VehicleTireSize.DataEventing.Deletion, onDelete
         End Try
+        ' A size saved without a description reads back with an empty one.
+        Dim bare As New VehicleTireSize With {.name = "22.5 DA7 bare"}
+        bare.Create("alice")
+        Assert.Equal("", New VehicleTireSize(bare.id).description)
     End Sub
 
     <Fact>
@@ -137,6 +141,9 @@ Public Class VehicleTests
         Assert.Equal(all, Mine(VehicleType.ListActive(), "DA8"))
         tanker.Delete()
         Assert.Equal({oldTrailer.id, tractor.id}, Mine(VehicleType.ListAll(), "DA8"))
+        Dim bare As New VehicleType With {.name = "DA8 Bobtail", .bobtail = True}
+        bare.Create("alice")
+        Assert.Equal("", New VehicleType(bare.id).description)
     End Sub
 
     <Fact>
