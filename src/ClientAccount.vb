@@ -4,9 +4,9 @@ Public Class ClientAccount
     Public ReadOnly Property dateLastLogin As Date?
     Public Property username As String
     Public Property nameFirst As String
-    Public Property nameMiddle As String
+    Public Property nameMiddle As String = ""
     Public Property nameLast As String
-    Public Property nameSuffix As String
+    Public Property nameSuffix As String = ""
     Public Property email As String
     Public Property primaryContractId As Integer
     Public Property CAMSLoginID As Long
@@ -314,7 +314,7 @@ Public Class ClientAccount
                 editLogger = Nothing
 
                 Dim cmdUpdate As New SqlClient.SqlCommand("UPDATE web_ClientAccount
-                    SET nameFirst=@nameFirst, nameMiddle=@nameMiddle, nameLast=@nameLast, nameSuffix=@nameSuffix, email=@email, primaryContractId=@primaryContractId,CamsLoginID=@CamsLoginID
+                    SET username=@username, nameFirst=@nameFirst, nameMiddle=@nameMiddle, nameLast=@nameLast, nameSuffix=@nameSuffix, email=@email, primaryContractId=@primaryContractId,CamsLoginID=@CamsLoginID
                     WHERE id=@userId", connection, transaction)
                 _FillSaveParameters(cmdUpdate)
                 cmdUpdate.ExecuteNonQuery()
@@ -409,7 +409,7 @@ Public Class ClientAccount
             connection.Open()
             Dim cmd As New SqlClient.SqlCommand(qry, connection)
             cmd.Parameters.AddWithValue("username", username)
-            Return cmd.ExecuteScalar()
+            Return TryCast(cmd.ExecuteScalar(), Byte())
         End Using
     End Function
 
@@ -451,6 +451,9 @@ Public Class ClientAccount
     ''' was never assigned, the getter loads the stored ids and rewrites them unchanged.
     ''' </summary>
     Private Sub _SavePerms(ByVal connection As SqlClient.SqlConnection, ByVal transaction As SqlClient.SqlTransaction)
+        ' Read before the DELETE: the getter may load on a connection of its own, which would
+        ' wait on the rows this transaction deletes.
+        Dim ids = PermissionIds
         Dim cmdPerms As New SqlClient.SqlCommand("", connection, transaction)
         cmdPerms.Parameters.AddWithValue("accountId", id)
         cmdPerms.CommandText = "DELETE FROM web_ClientPermsMap WHERE clientId=@accountId"
@@ -458,7 +461,7 @@ Public Class ClientAccount
 
         cmdPerms.CommandText = "INSERT INTO web_ClientPermsMap (clientId, permId) VALUES (@accountId, @permId)"
         cmdPerms.Parameters.Add("permId", SqlDbType.BigInt)
-        For Each permId In PermissionIds
+        For Each permId In ids
             cmdPerms.Parameters("permId").Value = permId
             cmdPerms.ExecuteNonQuery()
         Next

@@ -340,10 +340,10 @@ Public Class ContactTaskType
 		_name = CStr(dReader("Name"))
 		_description = CStr(dReader("Description"))
 		_billableAmount = CDbl(dReader("BillableAmount"))
-		_qbItemName = CStr(dReader("QBItemName"))
+		_qbItemName = Conversion.ToString(dReader("QBItemName"))
 		_enteredBy = CStr(dReader("EnteredBy"))
 		_enteredDate = CDate(dReader("EnteredDate"))
-		_editedBy = CStr(dReader("EditedBy"))
+		_editedBy = Conversion.ToString(dReader("EditedBy"))
 		_editedDate = CDate(dReader("EditedDate"))
 
 		' Without isOBDAVIO the column is not read and driverPreQual keeps its default of
@@ -359,8 +359,13 @@ Public Class ContactTaskType
 	Private Sub _LoadStatePrices()
 
 		If Not _statePrices Is Nothing Then Return
-		_statePrices = New Dictionary(Of String, Double)
-		If Not CompanySettings.LoadCached.isOBDAVIO Then Return
+		' Filled here and kept only once every row is read, so a failed read leaves no partial
+		' dictionary for Create/Update to write over the stored prices.
+		Dim prices As New Dictionary(Of String, Double)
+		If Not CompanySettings.LoadCached.isOBDAVIO Then
+			_statePrices = prices
+			Return
+		End If
 
 		Dim query = <![CDATA[
             SELECT s.[State], p.Price
@@ -380,10 +385,11 @@ Public Class ContactTaskType
 			While dreader.Read
 				' The LEFT JOIN yields one entry per row in State, so states without a price
 				' row still get a key.
-				_statePrices.Add(CType(dreader(0), String), Conversion.ToDouble(dreader(1)))
+				prices.Add(CType(dreader(0), String), Conversion.ToDouble(dreader(1)))
 			End While
 
 		End Using
+		_statePrices = prices
 
 	End Sub
 

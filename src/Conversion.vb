@@ -24,7 +24,7 @@ Public Module Conversion
         ' stay before TryParse.
         If Not String.IsNullOrEmpty(ToString(src)) Then
             Try
-                Double.TryParse(src, result)
+                If Not Double.TryParse(src, result) Then result = Double.NaN
             Catch ex As Exception
             End Try
         End If

@@ -695,7 +695,9 @@ Public Class Customer
     Private Sub _LoadPrices()
         If _prices IsNot Nothing Then Return
 
-        _prices = New Dictionary(Of Integer, Double)
+        ' Filled here and kept only once every row is read, so a failed read leaves no partial
+        ' cache for the next save to write over the stored prices.
+        Dim loaded As New Dictionary(Of Integer, Double)
         Dim cmdTxt As String = "SELECT TaskID,Price FROM CustomerPricing WHERE CustomerID=@customerId"
         Using connect As New SqlClient.SqlConnection(Database.ConnectionString)
             connect.Open()
@@ -703,9 +705,10 @@ Public Class Customer
             cmd.Parameters.AddWithValue("customerId", _id)
             Dim dreader = cmd.ExecuteReader()
             Do While dreader.Read()
-                _prices.Add(dreader(0), dreader(1))
+                loaded.Add(dreader(0), dreader(1))
             Loop
         End Using
+        _prices = loaded
     End Sub
     ''' <summary>
     ''' A null _prices means prices were never read or set, so stored rows are left untouched.

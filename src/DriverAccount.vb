@@ -10,9 +10,9 @@ Public Class DriverAccount
     Public ReadOnly Property dateLastLogin As Date? = Nothing
 
     Public Property nameFirst As String
-    Public Property nameMiddle As String
+    Public Property nameMiddle As String = ""
     Public Property nameLast As String
-    Public Property nameSuffix As String
+    Public Property nameSuffix As String = ""
     Public ReadOnly Property nameFull As String
         Get
             ' With the sample values "Doe", "Jane", "Q" and "Jr" this gives "Doe, Jane Q, Jr". A
@@ -80,7 +80,7 @@ Public Class DriverAccount
     Public Sub New(email As String, password As String)
         ' Get the salt stored for this email
         Dim salt As Byte() = _GetUserSalt(email)
-        ' ExecuteScalar returns Nothing when no row matches the e-mail.
+        ' Nothing when no row matches the e-mail, or when its salt is NULL (no password set yet).
         If salt Is Nothing Then ' Indicates that the user doesn't exist
             Throw New ArgumentOutOfRangeException()
         End If
@@ -238,7 +238,7 @@ Public Class DriverAccount
             Dim cmd As New SqlCommand(sql, conn)
             cmd.Parameters.AddWithValue("email", email)
 
-            Return cmd.ExecuteScalar()
+            Return TryCast(cmd.ExecuteScalar(), Byte())
         End Using
     End Function
 

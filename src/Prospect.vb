@@ -966,14 +966,16 @@ Public Class Prospect
                     ' prospect's pricing. The insert is skipped because a VALUES list with no rows
                     ' is not valid SQL.
                     If _prices.Count Then
-                        ' Task IDs and prices are written into the SQL text itself; only the
-                        ' prospect ID stays a parameter. Example: {3: 12.5, 7: 40} gives
-                        ' "(@prospectId,3,12.5),(@prospectId,7,40)".
-                        Dim valuesText As String = String.Join(",", _prices.Select(Function(price As KeyValuePair(Of Integer, Double))
-                                                                                       Return "(@prospectId," & price.Key & "," & price.Value & ")"
+                        ' Task IDs and prices go in as numbered parameters. Example: {3: 12.5,
+                        ' 7: 40} gives "(@prospectId,@taskId0,@price0),(@prospectId,@taskId1,@price1)".
+                        ' A NaN price (none set) writes no row.
+                        Dim valuesText As String = String.Join(",", _prices.Where(Function(price) Not Double.IsNaN(price.Value)).Select(Function(price As KeyValuePair(Of Integer, Double), i As Integer)
+                                                                                       sqlCmd.Parameters.AddWithValue("taskId" & i, price.Key)
+                                                                                       sqlCmd.Parameters.AddWithValue("price" & i, price.Value)
+                                                                                       Return "(@prospectId,@taskId" & i & ",@price" & i & ")"
                                                                                    End Function))
                         sqlCmd.CommandText = sqlInsertPrices.Replace("@values", valuesText)
-                        sqlCmd.ExecuteNonQuery()
+                        If valuesText <> "" Then sqlCmd.ExecuteNonQuery()
                     End If
 
                 End If

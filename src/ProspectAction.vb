@@ -36,8 +36,8 @@ Public Class ProspectAction
     End Property
     Private _editedBy As String
 
-    Public Property name As String
-    Public Property description As String
+    Public Property name As String = ""
+    Public Property description As String = ""
 
     ''' <summary>
     ''' Returns ID to Name pairs, kept in the order the query sorted them, which is by name.

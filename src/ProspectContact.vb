@@ -52,9 +52,9 @@ Public Class ProspectContact
             _contactTypeId = value
         End Set
     End Property
-    Public Property shortDescription() As String
-    Public Property description() As String
-    Public Property location() As String
+    Public Property shortDescription() As String = ""
+    Public Property description() As String = ""
+    Public Property location() As String = ""
     Public Property status() As String
 
 

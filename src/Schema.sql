@@ -129,11 +129,11 @@ CREATE TABLE ContactTaskType (
     Name NVARCHAR(255) NOT NULL,
     Description NVARCHAR(MAX) NOT NULL,
     BillableAmount FLOAT NOT NULL,
-    QBItemName NVARCHAR(255) NOT NULL,
+    QBItemName NVARCHAR(255) NULL,
     DriverPreQual BIT NULL,
     EnteredBy NVARCHAR(100) NOT NULL,
     EnteredDate DATETIME NOT NULL,
-    EditedBy NVARCHAR(100) NOT NULL,
+    EditedBy NVARCHAR(100) NULL,
     EditedDate DATETIME NOT NULL
 );
 

@@ -49,6 +49,9 @@ Public Class ClientAccountTests
     Public Sub ClientAccountIsCreatedUpdatedAndDeletedWithItsMapsLogAndEvents()
         SignIn(95102)
         EnsurePermissions()
+        Dim plain As New ClientAccount With {.username = "pr20.plain", .nameFirst = "Jo", .nameLast = "Roe", .email = "", .ContractIds = New List(Of Integer), .PermissionIds = New List(Of Integer)}
+        plain.Create()
+        Assert.Equal("Roe, Jo ", New ClientAccount(plain.id).nameFull)
         Dim heard As New List(Of String)
         Dim onCreate As ClientAccount.DataEventing.CreationEventHandler = Sub(i) heard.Add("C" & i)
         Dim onUpdate As ClientAccount.DataEventing.UpdateEventHandler = Sub(i) heard.Add("U" & i)
@@ -67,8 +70,10 @@ Public Class ClientAccountTests
             Assert.Equal("Doe, Jane ", loaded.nameFull)
             Assert.Equal({"View drivers", "Edit drivers"}, loaded.Permissions)
             loaded.nameLast = "Smith"
+            loaded.username = "pr20.jsmith"
             loaded.ContractIds = New List(Of Integer) From {95701}
             loaded.Save()
+            Assert.Equal("pr20.jsmith", ClientAccount.ListAll()(id))
             Assert.Equal("Smith", CStr(Scalar("SELECT nameLast FROM web_ClientAccount WHERE id=@id", "id", id)))
             Assert.Equal("Doe>Smith", LogOf(id, "Last Name"))
             Assert.Equal("95701,95702>95701", LogOf(id, "Contract Ids"))

@@ -77,6 +77,9 @@ Public Class ClientTests
             Dim loaded As New Customer(id)
             Assert.Equal("PR9 Fleet", loaded.clientType.name)
             Assert.Equal(0, loaded.customerType.id)
+            Database.ConnectionString = ""
+            Assert.ThrowsAny(Of Exception)(Function() loaded.prices)
+            Connect()
             Assert.Equal(2.5, loaded.prices(7))
             Assert.Equal("amy", loaded.enteredBy)
 
@@ -391,6 +394,12 @@ Public Class ClientTests
             Assert.True(loaded.IsEqualTo(other))
             other.statePrices("CA") = 13
             Assert.False(loaded.IsEqualTo(other))
+            Dim unread As New ContactTaskType(type.id)
+            Database.ConnectionString = ""
+            Assert.ThrowsAny(Of Exception)(Function() unread.statePrices)
+            Connect()
+            unread.Update("bob")
+            Assert.Equal(2, Count("SELECT COUNT(*) FROM CustomerContactTaskPricingByState WHERE TaskID=@id", "id", type.id))
 
             loaded.statePrices = New Dictionary(Of String, Double) From {{"CA", Double.NaN}}
             loaded.Update("bob")
@@ -418,6 +427,10 @@ Public Class ClientTests
         Assert.Equal(12.5, ContactTaskType.GetRate(type.id, 999999))
         Assert.Equal(0.0, ContactTaskType.GetRate(999999, 999999))
         Assert.Equal("NA", ContactTaskType.GetQBItemName(type.id))
+        Dim system = Insert("ContactTaskType", "Name", "PR18 System", "Description", "", "BillableAmount", 2.0, "EnteredBy", "t", "EnteredDate", Now, "EditedDate", Now)
+        Dim loaded As New ContactTaskType(system)
+        Assert.Equal("NA", ContactTaskType.GetQBItemName(system))
+        Assert.Equal("|", loaded.qbItemName & "|" & loaded.editedBy)
         Assert.Equal("NA", ContactTaskType.GetQBItemName(999999))
     End Sub
 End Class

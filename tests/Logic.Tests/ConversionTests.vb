@@ -61,7 +61,8 @@ Public Class ConversionTests
         ' A NULL date reads as the NullDate sentinel, and the sentinel itself counts as missing.
         Assert.Equal(DateExtensions.NullDate, Conversion.ToDate(DBNull.Value))
         Assert.Null(Conversion.ToNullableDate(DateExtensions.NullDate))
-        ' Text that is not a value gives no value, or the type's zero where the result cannot be empty.
+        ' Text that is not a value gives no value (NaN for a Double), or the type's zero where the result cannot be empty.
+        Assert.True(Double.IsNaN(Conversion.ToDouble("n/a")))
         Assert.Null(Conversion.ToNullableBoolean("maybe"))
         Assert.Null(Conversion.ToNullableDouble("n/a"))
         Assert.Equal(0, Conversion.ToInteger("n/a"))

@@ -32,6 +32,11 @@ Public Class DriverAccountTests
         a.phone = "555-0199"
         a.Save()
         Assert.Equal("555-0199", Scalar("SELECT phone FROM web_DriverAccount WHERE id=@id", "id", a.id))
+
+        Dim plain As New DriverAccount With {.nameFirst = "Jo", .nameLast = "Roe", .email = Unique("plain") & "@example.com", .phone = ""}
+        Assert.Equal("Roe, Jo ", plain.nameFull)
+        plain.Save()
+        Assert.Equal("Roe, Jo ", New DriverAccount(plain.id).nameFull)
     End Sub
 
     <Fact>

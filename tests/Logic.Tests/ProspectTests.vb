@@ -127,6 +127,21 @@ Public Class ProspectTests
     End Sub
 
     <Fact>
+    Public Sub PricesAreSavedUnderACommaCultureAndANaNPriceWritesNoRow()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim p = NewProspect("Comma Prices " & Tag(), "Active")
+            p.prices = New Dictionary(Of Integer, Double) From {{3, 12.5}, {7, Double.NaN}}
+            p.Create("amy")
+            Assert.Equal({3}, New Prospect(p.id).prices.Keys)
+            Assert.Equal(12.5, CDbl(Scalar("SELECT Price FROM ProspectPricing WHERE ProspectID=@id", "id", p.id)))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub IsEqualToComparesFieldsAndCollectionsAndTakesTwoNaNAsEqual()
         Dim p = NewProspect("Equal " & Tag(), "Active")
         p.trucks = Double.NaN : p.trailers = Double.NaN : p.drivers = Double.NaN
@@ -272,6 +287,9 @@ Public Class ProspectTests
 
     <Fact>
     Public Sub ProspectActionIsCreatedListedUpdatedAndDeleted()
+        Dim plain As New ProspectAction
+        plain.Create("amy")
+        Assert.Equal("", New ProspectAction(plain.id).description)
         Dim heard As New List(Of String)
         Dim onCreation As ProspectAction.DataEventing.CreationEventHandler = Sub(id, n) heard.Add("C" & id & n)
         Dim onUpdate As ProspectAction.DataEventing.UpdateEventHandler = Sub(id, n) heard.Add("U" & id & n)
@@ -386,6 +404,10 @@ Public Class ProspectTests
 
         ProspectContact.Delete(id)
         Assert.Equal(0, Count("SELECT COUNT(*) FROM ProspectContact WHERE ID=@id", id))
+
+        Dim plain As New ProspectContact With {.prospectId = 777001, .contactTypeId = typeId}
+        plain.Save("amy")
+        Assert.Equal("", New ProspectContact(plain.id).location)
     End Sub
 
     <Fact>
