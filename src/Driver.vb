@@ -716,8 +716,8 @@ Public Class Driver
     End Sub
     ''' <summary>
     ''' Lists billable drug and alcohol tests matched by SSN across all contracts, one line per
-    ''' test, each ending in a newline. It returns "" when none match. The query runs on every read
-    ''' of billableDrugTest.
+    ''' test, each ending in a newline. It returns "" when none match, and for an empty or blank
+    ''' SSN. The query runs on every read of billableDrugTest.
     ''' </summary>
     Private Function _GetBillableDrugTest() As String
         Dim result As String = ""
@@ -725,7 +725,7 @@ Public Class Driver
         Dim sql As String = "
             SELECT TestDate, ContractID, DriverName
             FROM DrugAlcoholTest
-            WHERE Billable=1 AND SSN=@ssn"
+            WHERE Billable=1 AND SSN=@ssn AND SSN<>'' AND SSN<>'   -  -'"
         Using dConn As New SqlConnection(ConnectionString)
             dConn.Open()
             Dim dCmd As New SqlCommand(sql, dConn)

@@ -159,6 +159,9 @@ Public Class DriverApplicationSummary
         _dateStarted = Now()
         _dateUpdated = Now()
         _dateSubmitted = Nothing
+        _canDriverEdit = True
+        currentFile = Nothing
+        _transferId = 0
         status = "incomplete"
         Using dbConn As SqlClient.SqlConnection = New SqlClient.SqlConnection(Database.ConnectionString)
             dbConn.Open()
@@ -200,6 +203,7 @@ Public Class DriverApplicationSummary
         Using dbConnection As SqlClient.SqlConnection = New SqlClient.SqlConnection(Database.ConnectionString)
             dbConnection.Open()
             Using dbTran As SqlClient.SqlTransaction = dbConnection.BeginTransaction()
+                status = "deleted"
                 ' Runs before the UPDATE because _LogChanges reads the stored values to compare
                 ' against.
                 _LogChanges(deletedBy, dbConnection, dbTran)
@@ -218,6 +222,7 @@ Public Class DriverApplicationSummary
         Using dbConnection As SqlClient.SqlConnection = New SqlClient.SqlConnection(Database.ConnectionString)
             dbConnection.Open()
             Using dbTran As SqlClient.SqlTransaction = dbConnection.BeginTransaction()
+                status = "rejected"
                 _LogChanges(rejectedBy, dbConnection, dbTran)
                 Dim sqlCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("
                     UPDATE web_DriverApplication SET status='rejected' WHERE ID=@appId", dbConnection, dbTran)
@@ -232,6 +237,10 @@ Public Class DriverApplicationSummary
     ''' that same transaction.
     ''' </summary>
     Public Sub Submit(modifiedBy As String, connection As SqlClient.SqlConnection, transaction As SqlClient.SqlTransaction)
+        _dateSubmitted = Now()
+        currentFile = "Submit.aspx"
+        _canDriverEdit = False
+        status = "submitted"
         _LogChanges(modifiedBy, connection, transaction)
         Dim sqlCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand("
             UPDATE web_DriverApplication
@@ -253,7 +262,7 @@ Public Class DriverApplicationSummary
             " & If(resubmit, ", canDriverEdit=0", "") & "
             WHERE id=@appId;", connection, transaction)
         sqlCmd.Parameters.AddWithValue("appId", id)
-        sqlCmd.Parameters.AddWithValue("currentFile", currentFile)
+        sqlCmd.Parameters.AddWithSafeValue("currentFile", currentFile)
         sqlCmd.Parameters.AddWithValue("status", status)
         sqlCmd.ExecuteNonQuery()
         ' E-mail goes out only when both flags are True. The overload without a transaction always
@@ -277,7 +286,7 @@ Public Class DriverApplicationSummary
         _id = dReader("id")
         _driverAccountId = dReader("driverAccountId")
         _contractId = dReader("clientId")
-        _clientName = dReader("clientName")
+        _clientName = Conversion.ToString(dReader("clientName"))
         _dateStarted = dReader("dateStarted")
         _dateUpdated = dReader("dateUpdated")
         _dateSubmitted = Conversion.ToNullableDate(dReader("dateSubmitted"))
@@ -365,8 +374,8 @@ Public Class DriverApplicationSummary
         ' body. The contract id is numeric and is inserted as it stands.
         Dim htmBody As String = bodyTemplate.Replace("#CONTRACTID#", contractId).Replace("#APPLICANTNAME#", System.Net.WebUtility.HtmlEncode(applicantName)).Replace("#CUSTOMERNAME#", System.Net.WebUtility.HtmlEncode(clientName))
         ' The address field holds a semicolon-separated list. One e-mail record is created for
-        ' each entry.
-        For Each email In clientAddress.Split(";"c)
+        ' each non-blank entry, trimmed.
+        For Each email In clientAddress.Split(";"c).Select(Function(a) a.Trim()).Where(Function(a) a <> "")
             Dim sendEmail As New AutomationServer_EmailsSent With {
                 .EmailFrom = fromAddress, .EmailFromName = fromAddress, .EmailTo = email,
                 .EmailSubject = subject, .EmailBody = htmBody

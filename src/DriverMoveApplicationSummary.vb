@@ -36,12 +36,13 @@ Public Class DriverMoveApplicationSummary
             If reader.Read Then
                 id = reader("id")
                 appId = reader("appId")
-                driverAccountId = reader("driverAccountId")
-                ' Convert.ToString turns a NULL page into an empty string.
+                driverAccountId = Conversion.ToInteger(reader("driverAccountId"))
+                ' Convert.ToString turns a NULL page or name into an empty string, and
+                ' Conversion.ToInteger a NULL id into 0, as the LEFT JOINs may give.
                 currentPage = Convert.ToString(reader("currentPage"))
-                sourceName = reader("sourceName")
-                targetName = reader("targetName")
-                targetId = reader("targetId")
+                sourceName = Convert.ToString(reader("sourceName"))
+                targetName = Convert.ToString(reader("targetName"))
+                targetId = Conversion.ToInteger(reader("targetId"))
                 isComplete = reader("isComplete")
             End If
         End Using

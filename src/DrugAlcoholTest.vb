@@ -135,8 +135,8 @@ Public Class DrugAlcoholTest
     Public Property dpq As Boolean
     Public Property i3ScreenId As String = ""
     Public Property isDot As Boolean?
-    Public Property dlNumber As String
-    Public Property dlState As String
+    Public Property dlNumber As String = ""
+    Public Property dlState As String = ""
     Private _hasBeenBilled As Boolean?
     Private _defaultOverageFee As Double
     Private _defaultOverageFeeNote As String
@@ -443,7 +443,7 @@ Public Class DrugAlcoholTest
         Dim query As String = "
             SELECT ContractID, LastName, FirstName
             FROM Driver
-            WHERE PreQual=1 AND SSN LIKE '%' + @ssn + '%'"
+            WHERE PreQual=1 AND SSN LIKE '%' + @ssn + '%' AND @ssn<>'' AND @ssn<>'   -  -'"
 
         Using connection As New SqlConnection(Database.ConnectionString)
             connection.Open()

@@ -11,7 +11,7 @@ Public Class EmployeeTime
     Public Property TranDate As Date = Today
     Public Property Hours As Double
     Public Property TypeId As Integer = 0
-    Public Property Description As String
+    Public Property Description As String = ""
     Public ReadOnly Property EnteredBy As String
     Public ReadOnly Property EnteredDate As Date
     Public ReadOnly Property EditedBy As String

@@ -131,6 +131,10 @@ Public Class DriverAccountTests
         Assert.Equal("appId", Assert.Throws(Of ArgumentOutOfRangeException)(Sub() DriverApplicationSummary.Delete(-accountId, "ops")).ParamName)
         Dim xfer As New DriverMoveApplicationSummary(-accountId)
         Assert.Equal(0, xfer.id)
+        ' An application or transfer whose contract is gone still loads.
+        Assert.Equal("", New DriverApplicationSummary(NewApplication(accountId, -accountId, "submitted")).clientName)
+        Dim orphan As New DriverMoveApplicationSummary(Insert("web_DriverMoveApplication", "appId", -accountId, "previousContractId", -accountId))
+        Assert.Equal({"", "", "0", "0"}, {orphan.sourceName, orphan.targetName, orphan.driverAccountId.ToString, orphan.targetId.ToString})
     End Sub
 
     <Fact>
@@ -146,6 +150,16 @@ Public Class DriverAccountTests
         Assert.NotEqual(first.id, again.id)
         Assert.Equal(2, Count("SELECT COUNT(*) FROM EditLog WHERE Item='WebApp' AND EditBy='[Driver]' AND FieldName='[New Application]' AND OldValue=@os AND NewValue=@ns AND ItemID IN (@o, @n)",
                               "os", first.id.ToString, "ns", again.id.ToString, "o", first.id, "n", again.id))
+
+        ' From a submitted application in transfer: the new one starts editable, with no page and no transfer.
+        Dim submitted = NewApplication(accountId, contractId, "submitted")
+        Scalar("UPDATE web_DriverApplication SET currentFile='Submit.aspx' WHERE id=@id; INSERT INTO web_DriverMoveApplication (appId) VALUES (@id)", "id", submitted)
+        Dim renewed As New DriverApplicationSummary(submitted)
+        renewed.Create("x")
+        Assert.Equal(0, renewed.transferId)
+        renewed.Update("x")
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM web_DriverApplication WHERE id=@id AND canDriverEdit=1 AND currentFile IS NULL", "id", renewed.id))
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM EditLog WHERE Item='WebApp' AND ItemID=@id AND FieldName='canDriverEdit'", "id", renewed.id))
     End Sub
 
     <Fact>

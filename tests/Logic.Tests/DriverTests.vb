@@ -294,6 +294,12 @@ Public Class DriverTests
         Assert.False(d.clientHazmat)
         Assert.Equal("Tank Co", d.customerName)
         Assert.Equal("Lee, Ann B ", d.name)
+        For Each blank In {"", "   -  -"}
+            InsertFilled("DrugAlcoholTest", "Notes Laboratory AdministeredBy Status Test1 Result1 Test2 Result2 Test3 Result3 Test4 Result4 Test5 Result5 Test6 Result6",
+                         "SSN", blank, "Billable", True, "TestDate", #3/5/2020#, "ContractID", contractId, "DriverName", "Doe, Jo", "DriverID", 0, "TestTypeID", 0, "DueDate", Today)
+            d.ssn = blank
+            Assert.Equal("", d.billableDrugTest)
+        Next
         d.ssn = Unique("")
         Assert.Equal("", d.billableDrugTest)
         WithTemplates(Sub() d.Create("tester", 1))

@@ -92,6 +92,11 @@ Public Class DrugTestingTests
 
         DrugAlcoholTest.Delete(test.id)
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() New DrugAlcoholTest(test.id))
+
+        ' No licence given: saved and reopened as "".
+        Dim noLicence As New DrugAlcoholTest With {.contractID = contractId, .testTypeID = typeId, .driverName = "Doe, John"}
+        noLicence.Save("alice")
+        Assert.Equal({"", ""}, {New DrugAlcoholTest(noLicence.id).dlNumber, New DrugAlcoholTest(noLicence.id).dlState})
     End Sub
 
     <Fact>
@@ -201,6 +206,11 @@ Public Class DrugTestingTests
         Dim found = test.driverPreQual.Split({vbNewLine}, StringSplitOptions.RemoveEmptyEntries).ToList()
         found.Sort()
         Assert.Equal({"Driver found on contract " & otherContract & " for Doe, Jane", "Driver found on contract " & otherContract & " for Roe, Rick"}, found)
+        NewDriver(otherContract, "Moe", "Max", "   -  -", preQual:=True)
+        For Each blank In {"", "   -  -"}
+            test.ssn = blank
+            Assert.Equal("", test.driverPreQual)
+        Next
 
         InsertWithId("InvoiceItems", "ItemType", "3rd Party Collection Overage", "ItemID", test.id)
         Dim billed As New DrugAlcoholTest(test.id)

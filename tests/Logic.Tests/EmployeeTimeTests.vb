@@ -68,6 +68,9 @@ Public Class EmployeeTimeTests
         Assert.Equal(7.5, loaded.Hours)
         Assert.Equal(#3/5/2020#, loaded.TranDate)
         Assert.Equal("tester", loaded.EnteredBy)
+        Dim blank As New EmployeeTime() With {.Hours = 1, .TypeId = type.id}
+        blank.Save("tester")
+        Assert.Equal("", New EmployeeTime(blank.Id).Description)
 
         SignIn(24)
         loaded.Hours = 8
