@@ -12,10 +12,10 @@ Public Class Vendor
         fi.AlcoholCollectionFee = Double.NaN
         fi.AlcoholOverageFee = Double.NaN
         fi.DefaultFee = Double.NaN
-        Using sql As New SqlClient.SqlConnection(Database.ConnectionString)
-            sql.Open()
+        Using cn As New SqlClient.SqlConnection(Database.ConnectionString)
+            cn.Open()
             Dim cmd As New SqlClient.SqlCommand("SELECT Fee, DrugCollectionFee, DrugOverageFee, AlcoholCollectionFee, AlcoholOverageFee, Type2
-                FROM Vendor WHERE ID=@vendorId", sql)
+                FROM Vendor WHERE ID=@vendorId", cn)
             cmd.Parameters.AddWithValue("vendorId", vendorId)
             Dim dr As SqlClient.SqlDataReader = cmd.ExecuteReader()
             ' Only the first matching row is read; Type2 stays Nothing when no row matches.
@@ -72,9 +72,9 @@ Public Class WebClientPerms
         Dim results As New OrderedDictionary(Of Integer, String)()
         ' Uses whatever Database.ConnectionString holds at call time, so it follows any test or
         ' live switch.
-        Using sql As New SqlClient.SqlConnection(ConnectionString)
-            sql.Open()
-            Dim cmd As New SqlClient.SqlCommand("SELECT id,[name] FROM web_ClientPerms ORDER BY [name]", sql)
+        Using cn As New SqlClient.SqlConnection(ConnectionString)
+            cn.Open()
+            Dim cmd As New SqlClient.SqlCommand("SELECT id,[name] FROM web_ClientPerms ORDER BY [name]", cn)
             Dim dr As SqlClient.SqlDataReader = cmd.ExecuteReader()
             While dr.Read()
                 results.Add(dr(0), dr(1))

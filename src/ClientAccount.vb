@@ -40,7 +40,7 @@ Public Class ClientAccount
         Set(value As List(Of Integer))
             ' Both lists must be non-null before this overload runs. It clears them and refills
             ' them in step, so index i in each list comes from the same row.
-            Dim s = Me.Permissions ' The getter loads the values for the setter to replace. This line just ensures that _permIds won't be overwritten by the getter later.
+            Dim loadedPermissions = Me.Permissions ' The getter loads the values for the setter to replace. This line just ensures that _permIds won't be overwritten by the getter later.
             _permIds = value
         End Set
     End Property
@@ -310,7 +310,7 @@ Public Class ClientAccount
                 ' This holds permission names, not ids, taken from the stored row before
                 ' _SavePerms rewrites the map. The comparison at the end is therefore name against
                 ' name.
-                Dim oldPermissionIds = cAccount.Permissions
+                Dim oldPermissions = cAccount.Permissions
                 editLogger = Nothing
 
                 Dim cmdUpdate As New SqlClient.SqlCommand("UPDATE web_ClientAccount
@@ -329,7 +329,7 @@ Public Class ClientAccount
                 _LoadPerms(connection, transaction)
 
                 editLogger = New EditLogger(Me, User.current.username)
-                editLogger.LogIfChanged("Permission ", oldPermissionIds, Permissions)
+                editLogger.LogIfChanged("Permission ", oldPermissions, Permissions)
                 editLogger = Nothing
 
                 transaction.Commit()
@@ -375,13 +375,13 @@ Public Class ClientAccount
                 connection.Open()
                 ' The parameter named contractId is matched against ca.agencyId. The check passes
                 ' when the given id is an agency mapped to any contract this client holds.
-                Dim qry As New SqlClient.SqlCommand("SELECT COUNT(id)
+                Dim cmd As New SqlClient.SqlCommand("SELECT COUNT(id)
                 FROM ContractAgencyMap ca
                 LEFT JOIN web_ClientContractsMap cc ON ca.contractId=cc.contractId
                 WHERE ca.agencyId=@contractId AND cc.clientId=@clientId", connection)
-                qry.Parameters.AddWithValue("clientId", Me.id)
-                qry.Parameters.AddWithValue("contractId", contractId)
-                If (CInt(qry.ExecuteScalar) > 0) Then Exit Sub
+                cmd.Parameters.AddWithValue("clientId", Me.id)
+                cmd.Parameters.AddWithValue("contractId", contractId)
+                If (CInt(cmd.ExecuteScalar) > 0) Then Exit Sub
             End Using
             Dim msg = String.Format("Client {0} does not have access to contract {1}.", Me.id, contractId)
             Throw New Exception(msg)

@@ -4,11 +4,11 @@ Public Class ContractServiceItem
 
     Public Shared Function ListNonCategories() As OrderedDictionary(Of Integer, String)
         Dim results As New OrderedDictionary(Of Integer, String)
-        Using t As New SqlConnection(Database.ConnectionString)
-            t.Open()
+        Using conn As New SqlConnection(Database.ConnectionString)
+            conn.Open()
             ' ISNULL folds NULL and 0 together, so only items that belong to a category are
             ' listed, sorted by name and keyed by id.
-            Dim cmd As New SqlCommand("SELECT id,[Name] From ContractServiceItems WHERE ISNULL(CategoryId,0)<>0 ORDER By [Name]", t)
+            Dim cmd As New SqlCommand("SELECT id,[Name] From ContractServiceItems WHERE ISNULL(CategoryId,0)<>0 ORDER By [Name]", conn)
             Dim dr As SqlDataReader = cmd.ExecuteReader
             While dr.Read
                 results.Add(dr(0), dr(1))
@@ -71,9 +71,9 @@ Public Class ContractServiceItem
             FROM ContractServiceItems
             WHERE ID=@itemId
             ]]>.Value
-        Using t As New SqlConnection(Database.ConnectionString)
-            t.Open()
-            Dim cmd As New SqlCommand(SQL, t)
+        Using conn As New SqlConnection(Database.ConnectionString)
+            conn.Open()
+            Dim cmd As New SqlCommand(SQL, conn)
             cmd.Parameters.AddWithValue("@itemId", itemId)
             Dim rdr As SqlDataReader = cmd.ExecuteReader
             If rdr.Read Then
@@ -97,9 +97,9 @@ Public Class ContractServiceItem
                 @modifiedBy, GETDATE(), @modifiedBy, GETDATE(),
                 @CustomerContactTypeID, @FrequencyInDays, @BillableMileageItem);
             SELECT @@IDENTITY;"
-        Using t As New SqlConnection(Database.ConnectionString)
-            t.Open()
-            Dim cmd As New SqlCommand(SQL, t)
+        Using conn As New SqlConnection(Database.ConnectionString)
+            conn.Open()
+            Dim cmd As New SqlCommand(SQL, conn)
             _AddParams(cmd.Parameters, createdBy)
             _id = CType(cmd.ExecuteScalar, Integer)
         End Using
@@ -116,9 +116,9 @@ Public Class ContractServiceItem
         End If
 
         Dim SQL As String = "DELETE FROM ContractServiceItems WHERE ID=@itemId"
-        Using t As New SqlConnection(Database.ConnectionString)
-            t.Open()
-            Dim cmd As New SqlCommand(SQL, t)
+        Using conn As New SqlConnection(Database.ConnectionString)
+            conn.Open()
+            Dim cmd As New SqlCommand(SQL, conn)
             cmd.Parameters.AddWithValue("itemId", _id)
             cmd.ExecuteNonQuery()
             ' The event fires before _id is reset, so handlers receive the deleted id rather than
@@ -139,9 +139,9 @@ Public Class ContractServiceItem
     End Sub
 
     Public Sub Update(modifiedBy As String)
-        Using t As New SqlConnection(Database.ConnectionString)
-            t.Open()
-            Dim cmd As New SqlCommand("", t)
+        Using conn As New SqlConnection(Database.ConnectionString)
+            conn.Open()
+            Dim cmd As New SqlCommand("", conn)
             _AddParams(cmd.Parameters, modifiedBy)
 
             ' One parameter set serves both statements, so it must be filled before the count and
@@ -202,9 +202,9 @@ Public Class ContractServiceItem
 
     Private Function _IsUsed() As Boolean
         Dim SQL As String = "SELECT COUNT(*) FROM ContractServiceMap WHERE ServiceItemID=@itemId"
-        Using t As New SqlConnection(Database.ConnectionString)
-            t.Open()
-            Dim cmd As New SqlCommand(SQL, t)
+        Using conn As New SqlConnection(Database.ConnectionString)
+            conn.Open()
+            Dim cmd As New SqlCommand(SQL, conn)
             cmd.Parameters.AddWithValue("itemId", _id)
             Return cmd.ExecuteScalar > 0
         End Using

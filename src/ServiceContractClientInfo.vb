@@ -235,7 +235,7 @@ Public Class ServiceContractClientInfo
         End If
     End Sub
     Private Sub _UpdateServiceContractClientInfo(modifiedBy As String, connection As System.Data.SqlClient.SqlConnection, transaction As System.Data.SqlClient.SqlTransaction)
-        Dim sqlCommand As String = "
+        Dim updateQuery As String = "
             UPDATE ServiceContract
             SET CustomerID=@customerID, ContractManagerID=@contractManagerID,
 				dbaName=@dbaName,
@@ -255,7 +255,7 @@ Public Class ServiceContractClientInfo
                 SecondaryContactPhone3Type=@SecondaryContactPhone3Type, PrimaryContactTitle=@PrimaryContactTitle, SecondaryContactTitle=@SecondaryContactTitle,ReviewPortalDocs=@ReviewPortalDocs
             WHERE ID=@contractId;"
 
-        Dim command As New SqlClient.SqlCommand(sqlCommand, connection, transaction)
+        Dim command As New SqlClient.SqlCommand(updateQuery, connection, transaction)
         _FillParams(command.Parameters, modifiedBy)
         ' The row count is ignored. A ContractId with no matching row updates nothing and
         ' raises no error.
