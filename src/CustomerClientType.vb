@@ -33,7 +33,7 @@ Public Class CustomerClientType
     Public Shared Function List() As OrderedDictionary(Of Integer, String)
         ' Keys are IDs and values are names. Rows arrive sorted by name, so the dictionary keeps
         ' them in the alphabetical order a select list shows.
-        Dim l As New OrderedDictionary(Of Integer, String)
+        Dim clientTypes As New OrderedDictionary(Of Integer, String)
         Dim sql = <sql>
             SELECT ID, Name
             FROM CustomerClientType
@@ -44,10 +44,10 @@ Public Class CustomerClientType
             Dim cmd As New SqlCommand(sql, db)
             Dim dr As SqlDataReader = cmd.ExecuteReader()
             While dr.Read()
-                l.Add(dr(0), dr(1))
+                clientTypes.Add(dr(0), dr(1))
             End While
         End Using
-        Return l
+        Return clientTypes
     End Function
     ''' <summary>Create a new Client Type object</summary>
     Public Sub New()

@@ -44,7 +44,7 @@ Public Class EmployeeTimeType
     ''' gives an empty list.
     ''' </summary>
     Public Shared Function List() As OrderedDictionary(Of Integer, String)
-        Dim item As New OrderedDictionary(Of Integer, String)
+        Dim items As New OrderedDictionary(Of Integer, String)
         Dim sql As String = <sql>
             SELECT ID, Name
             FROM EmployeeTimeType
@@ -58,11 +58,11 @@ Public Class EmployeeTimeType
             Dim reader As SqlDataReader = sqlComm.ExecuteReader
             While reader.Read
                 ' CStr throws on a NULL Name, so every row needs a Name.
-                item.Add(CInt(reader(0)), CStr(reader(1)))
+                items.Add(CInt(reader(0)), CStr(reader(1)))
             End While
         End Using
 
-        Return item
+        Return items
     End Function
 
     Public Sub New()

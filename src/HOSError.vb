@@ -5,7 +5,7 @@ Public Class HOSError
     ''' Only active error types, keyed by ID.
     ''' </summary>
     Public Shared Function List() As Dictionary(Of Integer, String)
-        Dim item As New Dictionary(Of Integer, String)
+        Dim items As New Dictionary(Of Integer, String)
         Dim sql As String = <sql>
             SELECT ID, Name
             FROM HOSErrors
@@ -19,11 +19,11 @@ Public Class HOSError
             Dim sqlComm As New SqlCommand(sql, sqlConnect)
             Dim reader As SqlDataReader = sqlComm.ExecuteReader
             While reader.Read
-                item.Add(CInt(reader(0)), CStr(reader(1)))
+                items.Add(CInt(reader(0)), CStr(reader(1)))
             End While
         End Using
 
-        Return item
+        Return items
     End Function
     ''' <summary>
     ''' Builds a text report. For each active error type, it lists the drivers on the contract whose
@@ -53,7 +53,7 @@ Public Class HOSError
                 Dim reader1 As SqlClient.SqlDataReader = sqlComm1.ExecuteReader
                 While reader1.Read
                     Dim hosLine As String = ""
-                    Dim rangeDriverLastName As String = ""
+                    Dim rangeLastDriverName As String = ""
                     Dim rangeLastLogDate As String = ""
                     If isOBDAVIO Then
                         ' The error type's ID selects the DriverLogBook.Error<ID> column. BETWEEN
@@ -67,7 +67,7 @@ Public Class HOSError
                     Dim reader2 As SqlClient.SqlDataReader = sqlComm2.ExecuteReader
                     While reader2.Read
                         'Driver name changed?
-                        If rangeDriverLastName <> reader2("DriverName") Then
+                        If rangeLastDriverName <> reader2("DriverName") Then
                             ' Closes the previous driver's open range before starting the new
                             ' driver's heading.
                             If rangeInProgress = True Then
@@ -102,7 +102,7 @@ Public Class HOSError
                         If isOBDAVIO AndAlso reader2("Location") <> "" Then
                             hosLine &= " (" & reader2("Location") & ")"
                         End If
-                        rangeDriverLastName = reader2("DriverName")
+                        rangeLastDriverName = reader2("DriverName")
                         ' Kept as a string and read back through CDate and DateDiff, so it uses
                         ' the current culture's date format.
                         rangeLastLogDate = reader2("LogDate")

@@ -1078,7 +1078,7 @@ Public Class Prospect
         ' Random), (Testing, Annual), (NULL, Audit) give " - Testing" with "     - Random" and "
         ' - Annual", then " - Audit" with no sub-items. An item without a category becomes a
         ' heading of its own.
-        Dim serviceItems As New OrderedDictionary(Of String, List(Of String))
+        Dim itemsByCategory As New OrderedDictionary(Of String, List(Of String))
         cmdContractInfo.CommandText = "SELECT cat.Name catName, item.Name itemName
             FROM ContractServiceMap map LEFT JOIN ContractServiceItems item ON map.ServiceItemId=item.ID
             LEFT JOIN ContractServiceItems cat ON item.CategoryId=cat.ID
@@ -1088,19 +1088,19 @@ Public Class Prospect
         Using dReader As SqlDataReader = cmdContractInfo.ExecuteReader
             While dReader.Read
                 If IsDBNull(dReader(0)) Then
-                    If Not serviceItems.ContainsKey(dReader(1)) Then
-                        serviceItems.Add(New KeyValuePair(Of String, List(Of String))(dReader(1), New List(Of String)))
+                    If Not itemsByCategory.ContainsKey(dReader(1)) Then
+                        itemsByCategory.Add(New KeyValuePair(Of String, List(Of String))(dReader(1), New List(Of String)))
                     End If
                 Else
-                    If Not serviceItems.ContainsKey(dReader(0)) Then
-                        serviceItems.Add(New KeyValuePair(Of String, List(Of String))(dReader(0), New List(Of String)))
+                    If Not itemsByCategory.ContainsKey(dReader(0)) Then
+                        itemsByCategory.Add(New KeyValuePair(Of String, List(Of String))(dReader(0), New List(Of String)))
                     End If
-                    serviceItems(dReader(0)).Add(dReader(1))
+                    itemsByCategory(dReader(0)).Add(dReader(1))
                 End If
             End While
         End Using
         emailBody &= "Service Items:" & vbCrLf
-        For Each category In serviceItems
+        For Each category In itemsByCategory
             emailBody &= " - " & category.Key & vbCrLf
             For Each item In category.Value
                 emailBody &= "     - " & item & vbCrLf

@@ -36,8 +36,8 @@ Public Class ServiceContractSpecialistIds
             If _specialistIds.Count > 0 Then
                 ' The IDs are Integers, so their text is only digits. For example, {5, 7} gives
                 ' "(@contractId,5),(@contractId,7)".
-                Dim params = String.Join(",", _specialistIds.Select(Function(specialistId) "(@contractId," & specialistId & ")"))
-                command.CommandText = insertSql.Replace("@values", params)
+                Dim values = String.Join(",", _specialistIds.Select(Function(specialistId) "(@contractId," & specialistId & ")"))
+                command.CommandText = insertSql.Replace("@values", values)
                 command.ExecuteNonQuery()
             End If
         End If
