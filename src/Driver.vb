@@ -428,12 +428,12 @@ Public Class Driver
 
     ' Save / create methods
     Public Function CopyToContract(contractId As Integer, copiedBy As String, copiedById As Integer) As Integer
-        Dim oldDriver As New Driver(id) With {
+        Dim newDriver As New Driver(id) With {
             .contractID = contractId
         }
         ' Create resets the ID to 0, so this call inserts a new row. It runs the full creation
         ' path for the copy: issues, prequalification billing, emails and the creation event.
-        oldDriver.Create(copiedBy, copiedById)
+        newDriver.Create(copiedBy, copiedById)
         ' copy training records and driver notes
         Using dConn As New SqlClient.SqlConnection(ConnectionString)
             dConn.Open()
@@ -449,10 +449,10 @@ Public Class Driver
                 ", dConn)
             sCmd.Parameters.AddWithValue("ContractId", contractId)
             sCmd.Parameters.AddWithValue("OldDriverId", id)
-            sCmd.Parameters.AddWithValue("NewDriverId", oldDriver.id)
+            sCmd.Parameters.AddWithValue("NewDriverId", newDriver.id)
             sCmd.ExecuteNonQuery()
         End Using
-        Return oldDriver.id
+        Return newDriver.id
     End Function
     ''' <summary>
     ''' Inserts this object as a new driver whatever id it held. It then raises issues, bills
@@ -695,7 +695,7 @@ Public Class Driver
                 End With
                 ' The parameters added for the earlier SELECT stay on the command and serve
                 ' @itemId in the task insert below.
-                Dim id2 = cmd.ExecuteScalar
+                Dim contactId = cmd.ExecuteScalar
 
                 cmd.CommandText = "
                         INSERT INTO CustomerContactTask (
@@ -704,7 +704,7 @@ Public Class Driver
                         VALUES (@id2, @dpqItemId, 1, 'Driver', 
                             @itemDesc, '', 1, NULL, @itemId)"
                 With cmd.Parameters
-                    .AddWithValue("id2", id2)
+                    .AddWithValue("id2", contactId)
                     .AddWithValue("dpqItemId", dpqItemId)
                     ' Here the suffix goes in parentheses, e.g. "Last, First M (Jr)", unlike the
                     ' issue description.

@@ -77,16 +77,16 @@ Public Class QBCreditMemo
         ' Now to copy all items
         memo.LineItems.Clear()
         For Each item As QBInvoiceItem In Items
-            ' Despite the local names, Rate receives PriceEach and Quantity receives Quantity.
+            ' Rate receives PriceEach and Quantity receives Quantity.
             ' For example, price 12.50 with quantity 4 becomes Rate 12.50, Quantity 4.
-            Dim qty As Double = item.PriceEach
-            Dim rate As Double = item.Quantity
+            Dim rate As Double = item.PriceEach
+            Dim qty As Double = item.Quantity
             memo.LineItems.Add(New CreditMemoItem() With {
                 .ItemName = item.ItemName,
                 .Description = item.ItemDescription,
                 .ClassName = item.ItemClassName,
-                .Rate = qty,
-                .Quantity = rate
+                .Rate = rate,
+                .Quantity = qty
             })
         Next
 

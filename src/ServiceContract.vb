@@ -594,7 +594,7 @@ Public Class ServiceContract
     ''' </summary>
     ''' <param name="createdBy"></param>
     Public Sub Create(createdBy As String)
-        Dim oneTimeId = _id
+        Dim previousId = _id
         Try
             Using scon As New SqlConnection(Database.ConnectionString)
                 scon.Open()
@@ -611,7 +611,7 @@ Public Class ServiceContract
             ' By now _CreateContract may already have set _id to the new identity, but the
             ' transaction was rolled back. Putting the old id back keeps the object looking
             ' unsaved. Otherwise the next Save would call Update for a row that does not exist.
-            _id = oneTimeId
+            _id = previousId
             Throw
         End Try
         ' Raised outside the Try and only after Commit, so listeners hear only of contracts that
@@ -626,14 +626,14 @@ Public Class ServiceContract
     ''' </summary>
     ''' <param name="createdBy"></param>
     Public Sub Create(createdBy As String, connection As SqlConnection, transaction As SqlTransaction)
-        Dim oneTimeId = _id
+        Dim previousId = _id
         Try
             _CreateContract(createdBy, connection, transaction)
             _SaveLinkedData(connection, transaction)
 
             _SendEmails(connection, transaction)
         Catch ex As Exception
-            _id = oneTimeId
+            _id = previousId
             Throw
         End Try
         ' This overload never commits; the caller owns the transaction. The event therefore fires
