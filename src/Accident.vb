@@ -128,20 +128,20 @@ Public Class Accident
     Private Sub _AddIssues()
         ' An issue is opened only for a recordable accident that has no police report.
         If recordable And Not accidentReport Then
-            Dim temp As String
-            temp = "(AUTO ISSUE) No Police Report for DOT Recordable Accident on: " & accidentDate.Format("M/d/yyyy")
+            Dim issueDescription As String
+            issueDescription = "(AUTO ISSUE) No Police Report for DOT Recordable Accident on: " & accidentDate.Format("M/d/yyyy")
 
             ' This calls Create, not CreateUnique, so an existing open issue for this accident is
             ' not checked. The issue is due immediately.
-            Dim i = New AutoIssue("No accident report on file") With {
+            Dim newIssue = New AutoIssue("No accident report on file") With {
                 .contractID = contractID,
                 .category = "Accident",
                 .itemId = id,
                 .itemDesc = accidentDate.Format("M/d/yyyy") & " - " & driverName,
                 .dueDate = DateAndTime.Now,
-                .description = temp
+                .description = issueDescription
                 }
-            i.Create()
+            newIssue.Create()
         End If
     End Sub
 

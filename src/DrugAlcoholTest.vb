@@ -204,19 +204,19 @@ Public Class DrugAlcoholTest
     End Sub
     'New
     Public Sub New()
-        Dim q, r As Double
-        ' Default due date is the last day of the current calendar quarter. For a date in May: q =
-        ' Fix(4 / 3) = 1, r = 4, April 1 plus 3 months is July 1, minus one day gives June 30.
-        q = Fix((Month(Today()) - 1) / 3)
-        r = q * 3 + 1
-        Dim dueDte As Date = New DateTime(Year(Today()), r, 1)
-        Dim rtnG As Date = dueDte.AddMonths(3)
-        Dim rtn As Date = rtnG.AddDays(-1)
+        Dim quarterIndex, startMonth As Double
+        ' Default due date is the last day of the current calendar quarter. For a date in May:
+        ' quarterIndex = Fix(4 / 3) = 1, startMonth = 4, April 1 plus 3 months is July 1, minus one
+        ' day gives June 30.
+        quarterIndex = Fix((Month(Today()) - 1) / 3)
+        startMonth = quarterIndex * 3 + 1
+        Dim quarterStart As Date = New DateTime(Year(Today()), startMonth, 1)
+        Dim quarterEnd As Date = quarterStart.AddMonths(3).AddDays(-1)
         Me.testDate = Today()
         Me.completedDate = Today()
         Me.resultsDate = Today()
         Me.ccfDate = Today()
-        Me.dueDate = rtn
+        Me.dueDate = quarterEnd
     End Sub
     ''' <summary>
     ''' Works inside the caller's connection and transaction. Committing is left to the caller.
@@ -341,8 +341,8 @@ Public Class DrugAlcoholTest
         ' Type names containing "PreEmp" or "Pre Emp" (case-sensitive) get no auto issues; a
         ' hyphenated "Pre-Emp" does not match. testTypeID must resolve to a type name, because
         ' Match needs a non-Nothing string.
-        Dim searchstring As New Regex("Pre ?Emp")
-        Dim match = searchstring.Match(testTypeName)
+        Dim preEmpPattern As New Regex("Pre ?Emp")
+        Dim match = preEmpPattern.Match(testTypeName)
 
         If Not match.Success Then
             If Me.completed And Not Me.ccf Then
@@ -551,11 +551,11 @@ Public Class DrugAlcoholTest
             EmailBody = EmailBody.Replace("'", "")
 
             ' Don't care about actual value so not set on me
-            Dim result = New AutomationServer_EmailsSent With {.EmailFromId = fromId, .EmailTo = EmailTo,
+            Dim eSent = New AutomationServer_EmailsSent With {.EmailFromId = fromId, .EmailTo = EmailTo,
                    .EmailSubject = EmailSubject, .EmailBody = EmailBody}
             ' The email record is written inside the caller's transaction, so a rollback removes
             ' it too.
-            result.Create(connection, transaction)
+            eSent.Create(connection, transaction)
         Next
     End Sub
     'Load

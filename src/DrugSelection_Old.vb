@@ -316,7 +316,7 @@ Public Class DrugSelection_Old
 		End If
 
 		'change selection sets from the existing "ordered by customer" to random (exclude alternate sets)
-		Dim cc = New Random
+		Dim rng = New Random
 		' The alcohol list was filled from the first drug picks in customer order, which favours
 		' customers early in the alphabet. This replaces it with a random subset of the drug
 		' selections of the same size, then sorts that subset for display. It runs only when the
@@ -326,15 +326,15 @@ Public Class DrugSelection_Old
 			' The count is captured before Clear because the query below is lazy and only runs at
 			' ToArray, after the list has been emptied.
 			Dim alcoholCount = AlcoholSelections.Count
-			' OrderBy evaluates cc.Next once per item, which shuffles the list; Take then keeps
+			' OrderBy evaluates rng.Next once per item, which shuffles the list; Take then keeps
 			' the first alcoholCount items.
-			Dim randomSelections = DrugSelections.Select(Function(test) test).OrderBy(Function(test) cc.Next).Take(alcoholCount).Select(Function(test) test).OrderBy(Function(test) test.CustomerName).ThenBy(Function(test) test.DriverName).ThenBy(Function(test) test.DriverSSN)
+			Dim randomSelections = DrugSelections.Select(Function(test) test).OrderBy(Function(test) rng.Next).Take(alcoholCount).Select(Function(test) test).OrderBy(Function(test) test.CustomerName).ThenBy(Function(test) test.DriverName).ThenBy(Function(test) test.DriverSSN)
 			AlcoholSelections.Clear()
 			AlcoholSelections.AddRange(randomSelections.ToArray)
 		End If
 		If AlcoholAlternateSelections.Count < DrugAlternateSelections.Count Then
 			Dim alcoholAlternateCount = AlcoholAlternateSelections.Count
-			Dim randomAlternates = DrugAlternateSelections.Select(Function(test) test).OrderBy(Function(test) cc.Next).Take(alcoholAlternateCount).Select(Function(test) test).OrderBy(Function(test) test.CustomerName).ThenBy(Function(test) test.DriverName).ThenBy(Function(test) test.DriverSSN)
+			Dim randomAlternates = DrugAlternateSelections.Select(Function(test) test).OrderBy(Function(test) rng.Next).Take(alcoholAlternateCount).Select(Function(test) test).OrderBy(Function(test) test.CustomerName).ThenBy(Function(test) test.DriverName).ThenBy(Function(test) test.DriverSSN)
 			AlcoholAlternateSelections.Clear()
 			AlcoholAlternateSelections.AddRange(randomAlternates.ToArray)
 		End If

@@ -28,11 +28,11 @@ Public Module ObjectExtensions
 
                     'formatting
                     Dim propName As String = String.Empty
-                    Dim s1 = "|   "
-                    Dim s2 = "|..."
+                    Dim levelIndent = "|   "
+                    Dim entryMarker = "|..."
                     ' Indent is recursion-1 copies of "|   " followed by "|...", e.g. recursion 2
                     ' gives "|   |...".
-                    If recursion > 0 Then propName = New StringBuilder(s2).Insert(0, s1, recursion - 1).ToString()
+                    If recursion > 0 Then propName = New StringBuilder(entryMarker).Insert(0, levelIndent, recursion - 1).ToString()
 
                     If propValue IsNot Nothing Then
                         Dim propStr = propValue.ToString
@@ -52,7 +52,7 @@ Public Module ObjectExtensions
                                     Dim idx As Integer = 0
                                     For Each o As Object In CType(propValue, ICollection)
                                         Dim itemName As String = String.Format("{0}[{1}]", objProperty.Name, idx)
-                                        propName = New StringBuilder(s2).Insert(0, s1, recursion).ToString()
+                                        propName = New StringBuilder(entryMarker).Insert(0, levelIndent, recursion).ToString()
                                         output.AppendFormat("{0}{1} = {2}" & vbCrLf, propName, itemName, o.ToString)
                                         ' Elements sit one level below their list entry, so their
                                         ' properties start at recursion + 2.

@@ -83,10 +83,10 @@ Public Class OnsiteContract
     End Sub
     ''' <summary>
     ''' Fills reportData from the user's template, falling back to the template of UserID 1.
-    ''' Bracketed placeholders are then replaced. sr is the RTF line-break control word.
+    ''' Bracketed placeholders are then replaced. rtfLineBreak is the RTF line-break control word.
     ''' </summary>
     Public Sub FillFromTemplateFor(userId As Integer, hos As String)
-        Dim sr As String = "{\line}"
+        Dim rtfLineBreak As String = "{\line}"
 
         Using sqlConnection As New SqlConnection(Database.ConnectionString)
             sqlConnection.Open()
@@ -119,7 +119,7 @@ Public Class OnsiteContract
                     Using dReader As SqlDataReader = cmd.ExecuteReader()
                         Dim newValue As String = ""
                         While dReader.Read()
-                            newValue &= "* " & dReader.Item("ItemDesc") & " - " & Regex.Replace(CStr(dReader.Item("Description")), "\(auto (added|issue)\)", "", RegexOptions.IgnoreCase) & sr
+                            newValue &= "* " & dReader.Item("ItemDesc") & " - " & Regex.Replace(CStr(dReader.Item("Description")), "\(auto (added|issue)\)", "", RegexOptions.IgnoreCase) & rtfLineBreak
                         End While
                         replacements.Add(target, newValue)
                     End Using
@@ -138,7 +138,7 @@ Public Class OnsiteContract
             Using dReader As SqlDataReader = cmd.ExecuteReader()
                 Dim newValue As String = ""
                 While dReader.Read()
-                    newValue &= "* " & dReader.Item("ItemDesc") & " - " & Regex.Replace(CStr(dReader.Item("Description")), "\(auto (added|issue)\)", "", RegexOptions.IgnoreCase) & If(InStr(CStr(dReader.Item("Description")), "MC MVR Expire") > 0, " (MVR needs to be completed after the Medical Card has been submitted to the State.)", "") & sr
+                    newValue &= "* " & dReader.Item("ItemDesc") & " - " & Regex.Replace(CStr(dReader.Item("Description")), "\(auto (added|issue)\)", "", RegexOptions.IgnoreCase) & If(InStr(CStr(dReader.Item("Description")), "MC MVR Expire") > 0, " (MVR needs to be completed after the Medical Card has been submitted to the State.)", "") & rtfLineBreak
                 End While
                 replacements.Add("[DRIVER_ISSUES]", newValue)
             End Using
@@ -146,11 +146,11 @@ Public Class OnsiteContract
             cmd.CommandText = "SELECT Customer.Name,ServiceContract.PrimaryContact,ServiceContract.PrimaryContactAddress,ServiceContract.PrimaryContactCity,ServiceContract.PrimaryContactState,ServiceContract.PrimaryContactZip,ServiceContract.DERName FROM ServiceContract LEFT JOIN Customer ON ServiceContract.CustomerID=Customer.ID WHERE ServiceContract.ID=@contractId"
             Using dReader As SqlDataReader = cmd.ExecuteReader()
                 ' Gives an empty value when the contract row is missing.
-                replacements.Add("[CLIENT_NAME_AND_ADDRESS]", If(dReader.Read(), dReader.Item("Name") & sr & dReader.Item("PrimaryContactAddress") & sr & dReader.Item("PrimaryContactCity") & ", " & dReader.Item("PrimaryContactState") & " " & dReader.Item("PrimaryContactZip") & sr, ""))
+                replacements.Add("[CLIENT_NAME_AND_ADDRESS]", If(dReader.Read(), dReader.Item("Name") & rtfLineBreak & dReader.Item("PrimaryContactAddress") & rtfLineBreak & dReader.Item("PrimaryContactCity") & ", " & dReader.Item("PrimaryContactState") & " " & dReader.Item("PrimaryContactZip") & rtfLineBreak, ""))
             End Using
 
             Dim comp As CompanySettings = CompanySettings.LoadCached()
-            replacements.Add("[COMP_CONTACT_INFO]", comp.name & sr & comp.address1 & sr & comp.city & ", " & comp.state & " " & comp.zip & sr)
+            replacements.Add("[COMP_CONTACT_INFO]", comp.name & rtfLineBreak & comp.address1 & rtfLineBreak & comp.city & ", " & comp.state & " " & comp.zip & rtfLineBreak)
             replacements.Add("[HOS]", hos)
             replacements.Add("[CURRENT_DATE]", Now.Format("M/d/yy"))
 

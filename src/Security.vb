@@ -8,7 +8,7 @@ Public Module Security
     ''' A length of zero or less returns "" because the loop never runs.
     ''' </summary>
     Public Function GeneratePassword(Optional length As Integer = 8) As String
-        Dim buffer As String = "ABCDEFGHIJKLMNPQRSTUVWXYZabcdefghjkmnpqrstuvwxyz23456789@#$=+?"
+        Dim alphabet As String = "ABCDEFGHIJKLMNPQRSTUVWXYZabcdefghjkmnpqrstuvwxyz23456789@#$=+?"
         Dim r As New RNGCryptoServiceProvider()
         Dim result As New StringBuilder()
         Dim bytes(3) As Byte
@@ -16,8 +16,8 @@ Public Module Security
             r.GetBytes(bytes)
             ' Four random bytes, taken as an unsigned integer modulo the alphabet length, pick
             ' each character.
-            Dim p As Integer = CInt(BitConverter.ToUInt32(bytes, 0) Mod CUInt(buffer.Length))
-            Dim c As Char = buffer.Chars(p)
+            Dim p As Integer = CInt(BitConverter.ToUInt32(bytes, 0) Mod CUInt(alphabet.Length))
+            Dim c As Char = alphabet.Chars(p)
             result.Append(c)
         Next
         Return result.ToString()
@@ -36,11 +36,11 @@ Public Module Security
             Throw New ArgumentNullException()
         End If
         ' Nothing for src throws NullReferenceException here.
-        Dim i As Integer = src.Length
+        Dim srcLength As Integer = src.Length
         ' Array.Resize replaces only the local src reference; the caller's array stays unchanged.
         ' The hash covers src bytes followed by salt.
-        Array.Resize(src, i + salt.Length)
-        salt.CopyTo(src, i)
+        Array.Resize(src, srcLength + salt.Length)
+        salt.CopyTo(src, srcLength)
         Return New SHA256Managed().ComputeHash(src)
     End Function
 
