@@ -686,8 +686,6 @@ Public Class CompanySettings
 
     Private Function _LoadBytes(src As Image) As Byte()
         ' ImageConverter turns the image into the byte array stored in LogoBlob.
-        Dim bytes As Byte() = New ImageConverter().ConvertTo(src, GetType(Byte()))
-
-        Return bytes
+        Return New ImageConverter().ConvertTo(src, GetType(Byte()))
     End Function
 End Class

@@ -194,8 +194,8 @@ Public Class Issue
     ''' <summary>Roll up common parameters</summary>
     ''' <param name="params">Parameters collection to fill</param>
     ''' <param name="modifiedBy">ID of the user that modified the object.</param>
-    Private Sub _FillParams(ByVal [params] As SqlClient.SqlParameterCollection, modifiedBy As String)
-        With [params]
+    Private Sub _FillParams(ByVal params As SqlClient.SqlParameterCollection, modifiedBy As String)
+        With params
             .AddWithValue("@modifiedBy", modifiedBy)
             ' The INSERT and UPDATE texts share this parameter set. INSERT leaves @issueId
             ' unreferenced, and UPDATE needs it for its WHERE clause.
