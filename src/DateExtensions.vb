@@ -23,8 +23,8 @@ Public Module DateExtensions
     <Extension()>
     Public Function Clip(ByVal src As Date) As Date
         ' Dates before 1900 or past the sentinel collapse to it, e.g. 1/1/0001 becomes 9/9/9998.
-        If src.Year >= 1900 AndAlso src <= #9/9/9998# Then Return src
-        Return #9/9/9998#
+        If src.Year >= 1900 AndAlso src <= NullDate Then Return src
+        Return NullDate
     End Function
 
     <Extension()>
@@ -35,7 +35,7 @@ Public Module DateExtensions
     <Extension()>
     Public Function Unclip(ByVal src As Date) As Date
         ' Only the exact sentinel maps to 9/9/9999; every other date passes through.
-        If src = #9/9/9998# Then Return #9/9/9999#
+        If src = NullDate Then Return #9/9/9999#
         Return src
     End Function
 
